@@ -1,0 +1,4 @@
+Partial Class AboutForm
+    Inherits DpiForm
+
+End Class

@@ -1,0 +1,4 @@
+Partial Class ReminderForm
+    Private _list As ListView
+    Private _countLabel As Label
+End Class

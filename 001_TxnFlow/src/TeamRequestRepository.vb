@@ -1,0 +1,83 @@
+' ======== TeamRequestInfo 数据类 ========
+
+Public NotInheritable Class TeamRequestInfo
+    ''' <summary>
+    ''' One team membership request. Direction tells a user's application apart from an admin's
+    ''' invitation.
+    ''' </summary>
+    Public Property Id As Long
+    Public Property TeamId As Long
+    Public Property TeamName As String = ""
+    Public Property UserId As Long                ' 请求者（user）= 被邀请者（admin_invite）
+    Public Property UserName As String = ""
+    Public Property Direction As String = ""      ' user_apply|admin_invite
+    Public Property Status As String = "pending"
+    Public Property CreatedAt As Date
+    Public Property Note As String = ""
+
+    Public ReadOnly Property DirectionText As String
+        Get
+            ' Any value other than "admin_invite", including an empty one, is shown as a user
+            ' application.
+            Return If(Direction = "admin_invite", "管理员邀请", "用户申请")
+        End Get
+    End Property
+
+    Public ReadOnly Property StatusText As String
+        Get
+            ' "pending", an empty value and any unknown status all display as 待处理.
+            Select Case Status
+                Case "approved" : Return "已同意"
+                Case "rejected" : Return "已拒绝"
+                Case "cancelled" : Return "已取消"
+                Case Else : Return "待处理"
+            End Select
+        End Get
+    End Property
+
+    Public ReadOnly Property CreatedText As String
+        Get
+            ' The format has no year, so entries from different years can look identical.
+            Return CreatedAt.ToString("MM-dd HH:mm")
+        End Get
+    End Property
+End Class
+
+''' <summary>团队申请表（user ↔ admin 双向共用一张表，以 direction 区分方向）。</summary>
+Public Module TeamRequestRepository
+
+#Region "旧版兼容方法（redirect to JSON storage）"
+
+    ''' <summary>旧版——已弃用，请通过 TeamMemberRepository.RequestJoinTeam 申请。</summary>
+    <Obsolete("Use TeamMemberRepository.RequestJoinTeam")>
+    Public Sub CreateTeamRequest(teamId As Long, userId As Long)
+    End Sub
+
+    ''' <summary>旧版接口 — 转发到 GetMemberRequestsForTeam。</summary>
+    <Obsolete("Use GetMemberRequestsForTeam")>
+    Public Function GetTeamRequests(teamId As Long) As List(Of TeamRequestInfo)
+        Return GetMemberRequestsForTeam(teamId)
+    End Function
+
+    ''' <summary>旧版新方法——已弃用，改用 GetAdminVisiblePendingMemberRequests。</summary>
+    <Obsolete("Use GetAdminVisiblePendingMemberRequests")>
+    Public Function GetPendingTeamRequests(Optional orgId As Long? = Nothing) As List(Of TeamMemberRequestInfo)
+        ' The orgId argument is ignored. The results depend only on CheckAuth.AdminID.
+        Return GetAdminVisiblePendingMemberRequests(CheckAuth.AdminID)
+    End Function
+
+    ''' <summary>旧版新方法——已弃用，改用 GetAdminVisibleMemberRequestHistory。</summary>
+    <Obsolete("Use GetAdminVisibleMemberRequestHistory")>
+    Public Function GetTeamRequestHistory() As List(Of TeamMemberRequestInfo)
+        ' The results depend only on CheckAuth.AdminID.
+        Return GetAdminVisibleMemberRequestHistory(CheckAuth.AdminID)
+    End Function
+
+    ''' <summary>旧版——已弃用，请通过 TeamMemberRepository.ApproveMemberRequest / RejectMemberRequest 审批。</summary>
+    <Obsolete("Use TeamMemberRepository.ApproveMemberRequest / RejectMemberRequest")>
+    Public Sub SetTeamRequestStatus(requestId As Long, status As String)
+    End Sub
+
+#End Region
+
+End Module

@@ -1,0 +1,7 @@
+Partial Class UserPickerForm
+    Inherits DpiForm
+
+    Private _search As TextBox
+    Private _list As ListBox
+    Private _errorLabel As Label
+End Class

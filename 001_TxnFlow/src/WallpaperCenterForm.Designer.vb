@@ -1,0 +1,8 @@
+Partial Class WallpaperCenterForm
+    Inherits DpiForm
+
+    Private _enabled As CheckBox
+    Private _wallGrid As DataGridView
+    Private _preview As PictureBox
+    Private _taskGrid As DataGridView
+End Class

@@ -1,0 +1,192 @@
+Option Strict On
+Option Explicit On
+
+Imports System.Drawing
+Imports System.Windows.Forms
+
+Public Class WorkflowForm
+    Inherits DpiForm
+
+    Private ReadOnly _auth As AuthService
+    Private ReadOnly _repo As WorkflowRepository
+    Private ReadOnly _session As UserSession
+
+    Private _grid As DataGridView
+    Private _workflowCombo As ComboBox
+    Private _titleBox As TextBox
+    Private _instances As New List(Of WorkflowInstanceInfo)
+    Private _workflows As New List(Of WorkflowInfo)
+    Private _orgCombo As ComboBox
+    Private _newButton As Button
+
+    Public Sub New(auth As AuthService, repo As WorkflowRepository, session As UserSession)
+        _auth = auth
+        _repo = repo
+        _session = session
+        Me.Text = "流程定义"
+        Me.Font = UiTheme.BaseFont
+        Me.StartPosition = FormStartPosition.CenterParent
+        Me.ClientSize = New Size(1080, 650)
+        Me.BackColor = Color.White
+        Me.Icon = UiTheme.LoadAppIcon()
+
+        Dim orgBar As New FlowLayoutPanel With {
+            .Dock = DockStyle.Top, .Height = 46,
+            .Padding = New Padding(12, 8, 12, 0), .WrapContents = False}
+        orgBar.Controls.Add(New Label With {.Text = "组织", .AutoSize = True, .Margin = New Padding(0, 8, 8, 0)})
+        _orgCombo = New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 260, .Margin = New Padding(0, 4, 0, 0)}
+        If _session.IsSuperAdmin Then _orgCombo.Items.Add("全部组织")
+        For Each org In _session.Organizations
+            _orgCombo.Items.Add(org.Name)
+        Next
+        ' Selecting the first entry here does not trigger a load, because the handler is attached
+        ' only on the next line; the first load runs on Shown.
+        If _orgCombo.Items.Count > 0 Then _orgCombo.SelectedIndex = 0
+        orgBar.Controls.Add(_orgCombo)
+        AddHandler _orgCombo.SelectedIndexChanged, Async Sub(s, e) Await RefreshAllAsync()
+        Me.Controls.Add(orgBar)
+
+        _grid = New DataGridView With {
+            .Dock = DockStyle.Fill,
+            .ReadOnly = True,
+            .AllowUserToAddRows = False,
+            .AllowUserToDeleteRows = False,
+            .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill,
+            .SelectionMode = DataGridViewSelectionMode.FullRowSelect,
+            .MultiSelect = False,
+            .RowHeadersVisible = False,
+            .BackgroundColor = Color.White
+        }
+        Me.Controls.Add(_grid)
+
+        Dim buttons As New FlowLayoutPanel With {
+            .Dock = DockStyle.Bottom, .Height = 52,
+            .Padding = New Padding(12, 8, 12, 0), .WrapContents = False}
+        ' Create, edit and delete appear only for admins or super admins. Refresh is always
+        ' present.
+        If _session.IsAdmin OrElse _session.IsSuperAdmin Then
+            AddButton(buttons, "新建流程", AddressOf NewWorkflowClicked)
+            AddButton(buttons, "编辑流程", AddressOf EditWorkflowClicked)
+            AddButton(buttons, "删除流程", AddressOf DeleteWorkflowClicked)
+        End If
+        AddButton(buttons, "刷新", AddressOf RefreshClicked)
+        Me.Controls.Add(buttons)
+
+        AddHandler Me.Shown, Async Sub(s, e) Await RefreshAllAsync()
+    End Sub
+
+    Private Sub AddButton(parent As Control, text As String, handler As EventHandler)
+        Dim button As New Button With {.Text = text, .AutoSize = True}
+        AddHandler button.Click, handler
+        parent.Controls.Add(button)
+    End Sub
+
+    Private Function SelectedWorkflow() As WorkflowInfo
+        ' Returns Nothing when no row is current, for example when the grid is empty.
+        Return TryCast(_grid.CurrentRow?.DataBoundItem, WorkflowInfo)
+    End Function
+
+    ''' <summary>
+    ''' Every failure is caught and shown here, because the Async Sub handlers that await this have
+    ''' no caller to pass an exception to.
+    ''' </summary>
+    Private Async Function RefreshAllAsync() As Task
+        ' With no combo entries, for example a non-super-admin with no organizations, the grid is
+        ' emptied instead of queried.
+        If _orgCombo.SelectedIndex < 0 Then
+            _workflows.Clear()
+            _grid.DataSource = Nothing
+            Return
+        End If
+        Try
+            Dim orgId As Long = 0
+            ' When a super admin picks the first entry, orgId stays 0 and that value is passed to
+            ' the repository.
+            If Not (_session.IsSuperAdmin AndAlso _orgCombo.SelectedIndex = 0) Then
+                ' For a super admin, combo index 0 is the extra all-organizations entry, so the
+                ' combo index is one ahead of the Organizations index. For example, combo index 2
+                ' maps to Organizations(1).
+                Dim selectedIndex = If(_session.IsSuperAdmin, _orgCombo.SelectedIndex - 1, _orgCombo.SelectedIndex)
+                If selectedIndex >= 0 AndAlso selectedIndex < _session.Organizations.Count Then
+                    orgId = _session.Organizations(selectedIndex).Id
+                End If
+            End If
+            Dim t As List(Of WorkflowInfo) = Await _repo.ListWorkflowsAsync(orgId)
+            _workflows = t
+            Logging.Info($"流程定义组织 {orgId}，共 {_workflows.Count} 条")
+            ' Clearing the binding first makes the grid regenerate its columns from the new list,
+            ' so the column settings below apply to fresh columns.
+            _grid.DataSource = Nothing
+            _grid.DataSource = _workflows
+            ' Columns are generated from WorkflowInfo's properties. Each Contains check keeps an
+            ' absent property from throwing.
+            If _grid.Columns.Count > 0 Then
+                If _grid.Columns.Contains("Id") Then _grid.Columns("Id").Visible = False
+                If _grid.Columns.Contains("TeamId") Then _grid.Columns("TeamId").Visible = False
+                If _grid.Columns.Contains("TableColumns") Then _grid.Columns("TableColumns").Visible = False
+                If _grid.Columns.Contains("DisplayText") Then _grid.Columns("DisplayText").Visible = False
+                If _grid.Columns.Contains("Name") Then _grid.Columns("Name").HeaderText = "流程名称"
+                If _grid.Columns.Contains("TeamName") Then _grid.Columns("TeamName").Visible = False
+                If _grid.Columns.Contains("OrgName") Then _grid.Columns("OrgName").HeaderText = "所属组织"
+                If _grid.Columns.Contains("StepCount") Then _grid.Columns("StepCount").HeaderText = "步骤数"
+                If _grid.Columns.Contains("CreatedByName") Then _grid.Columns("CreatedByName").HeaderText = "创建人"
+                If _grid.Columns.Contains("CreatedAt") Then _grid.Columns("CreatedAt").HeaderText = "创建时间"
+            End If
+        Catch ex As Exception
+            Logging.WriteError("刷新流程定义失败", ex)
+            MessageBox.Show(Me, ex.ToString(), "流程定义", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        End Try
+    End Function
+
+    Private Async Sub NewWorkflowClicked(sender As Object, e As EventArgs)
+        If _orgCombo.SelectedIndex < 0 Then Return
+        Dim selIdx = If(_session.IsSuperAdmin, _orgCombo.SelectedIndex - 1, _orgCombo.SelectedIndex)
+        ' A super admin on the all-organizations entry gets selIdx -1 and returns silently,
+        ' because creating a workflow needs a concrete organization.
+        If selIdx < 0 OrElse selIdx >= _session.Organizations.Count Then Return
+        Dim org = _session.Organizations(selIdx)
+        ' Super admins skip this check. Anyone else must be the organization's admin user or its
+        ' creator, even if the button was shown to them.
+        If Not _session.IsSuperAdmin AndAlso org.AdminUserId <> _session.UserId AndAlso org.CreatedBy <> _session.UserId Then
+            MessageBox.Show(Me, "只有组织管理员或组织创建者可以新建流程。", "流程定义", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        End If
+        ' Passing Nothing as the workflow id opens the dialog without an existing definition. The
+        ' edit path passes wf.Id instead.
+        Using dlg As New WorkflowDesignForm(_auth, _repo, _session, org.Id, Nothing)
+            ' The list is reloaded only when the dialog closes with OK.
+            If dlg.ShowDialog(Me) = DialogResult.OK Then
+                Await RefreshAllAsync()
+            End If
+        End Using
+    End Sub
+
+    Private Async Sub EditWorkflowClicked(sender As Object, e As EventArgs)
+        Dim wf = SelectedWorkflow()
+        If wf Is Nothing Then Return
+        Using dlg As New WorkflowDesignForm(_auth, _repo, _session, wf.OrgId, wf.Id)
+            If dlg.ShowDialog(Me) = DialogResult.OK Then
+                Await RefreshAllAsync()
+            End If
+        End Using
+    End Sub
+
+    Private Async Sub DeleteWorkflowClicked(sender As Object, e As EventArgs)
+        Dim wf = SelectedWorkflow()
+        If wf Is Nothing Then Return
+        If MessageBox.Show(Me, "删除该流程及其事务？", "流程", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) <> DialogResult.Yes Then Return
+        Try
+            ' The grid is refreshed only after a successful delete. On failure the message is
+            ' shown and the grid is left as it was.
+            Await _repo.DeleteWorkflowAsync(wf.Id)
+            Await RefreshAllAsync()
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, "流程", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        End Try
+    End Sub
+
+    Private Async Sub RefreshClicked(sender As Object, e As EventArgs)
+        Await RefreshAllAsync()
+    End Sub
+
+End Class
