@@ -1,4 +1,4 @@
-Imports MySql.Data.MySqlClient
+Imports TxnFlow.Data
 
 ''' <summary>
 ''' One row of admin_applications with the applicant's username and display name from users.

@@ -10,6 +10,7 @@ Public NotInheritable Class UiSettings
 End Class
 Module StringExtensions
     '<summary>Boşluk ise varsayılanı döndür, değilse kendisi.</summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function IfBlank(value As String, fallback As String) As String
         ' A whitespace-only value also counts as blank.
         Return If(String.IsNullOrWhiteSpace(value), fallback, value)
@@ -30,8 +31,11 @@ Public NotInheritable Class PasswordHasher
     Public Shared Function Hash(password As String) As String
         ' A fresh random salt per call means the same password yields a different string each
         ' time.
-        Dim salt = RandomNumberGenerator.GetBytes(16)
-        Dim digest = Rfc2898DeriveBytes.Pbkdf2(password, salt, Iterations, HashAlgorithmName.SHA256, 32)
+        Dim salt(15) As Byte
+        Using rng = RandomNumberGenerator.Create()
+            rng.GetBytes(salt)
+        End Using
+        Dim digest = New Rfc2898DeriveBytes(password, salt, Iterations, HashAlgorithmName.SHA256).GetBytes(32)
         ' Example: "120000$" + 24 Base64 chars (16-byte salt) + "$" + 44 chars (32-byte digest).
         ' Base64 never contains "$", so Verify's split gives exactly 3 parts.
         Return $"{Iterations}${Convert.ToBase64String(salt)}${Convert.ToBase64String(digest)}"
@@ -50,10 +54,15 @@ Public NotInheritable Class PasswordHasher
             Dim expected = Convert.FromBase64String(parts(2))
             ' Uses the stored iteration count and hash length instead of the constant, so hashes
             ' made with a different Iterations value still verify.
-            Dim actual = Rfc2898DeriveBytes.Pbkdf2(password, salt, iter, HashAlgorithmName.SHA256, expected.Length)
+            Dim actual = New Rfc2898DeriveBytes(password, salt, iter, HashAlgorithmName.SHA256).GetBytes(expected.Length)
             ' FixedTimeEquals takes time independent of where the bytes differ, and returns False
             ' when the lengths differ.
-            Return CryptographicOperations.FixedTimeEquals(actual, expected)
+            If actual.Length <> expected.Length Then Return False
+            Dim diff = 0
+            For i = 0 To actual.Length - 1
+                diff = diff Or (CInt(actual(i)) Xor CInt(expected(i)))
+            Next
+            Return diff = 0
         Catch
             ' Bad Base64 or any other parse error counts as a mismatch, so Verify never throws.
             Return False

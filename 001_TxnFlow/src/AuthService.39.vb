@@ -53,7 +53,7 @@ Partial Public NotInheritable Class AuthService
 
         ' The token is only compared as its lowercase hex SHA-256, so stored hashes must use the
         ' same form; ToHexString alone gives uppercase.
-        Dim tokenHash = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(token))).ToLowerInvariant()
+        Dim tokenHash = BitConverter.ToString(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(token))).Replace("-", "").ToLowerInvariant()
         Using conn = Await OpenAsync()
             Dim userId As Long
             ' A token matches only for its own username, while it is unexpired (NULL expiry never

@@ -1,6 +1,5 @@
 Imports TxnFlow.Data
 Imports System.Net.Http
-Imports System.Net.Http.Json
 Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.Json
@@ -42,13 +41,15 @@ Partial Public NotInheritable Class AuthService
     ''' <summary>Create a new auto-login token for userId, store its hash in DB, return raw token.</summary>
     Public Async Function CreateAutoLoginTokenAsync(userId As Long, Optional permanent As Boolean = False) As Task(Of String)
         Dim bytes(31) As Byte
-        System.Security.Cryptography.RandomNumberGenerator.Fill(bytes)
+        Using rng = System.Security.Cryptography.RandomNumberGenerator.Create()
+            rng.GetBytes(bytes)
+        End Using
         ' 32 random bytes become 64 lowercase hex characters.
-        Dim rawToken = Convert.ToHexString(bytes).ToLowerInvariant()
+        Dim rawToken = BitConverter.ToString(bytes).Replace("-", "").ToLowerInvariant()
         ' The hash covers the UTF-8 bytes of the lowercase hex text, not the raw random bytes. A
         ' presented token must be hashed the same way to match.
-        Dim tokenHash = Convert.ToHexString(System.Security.Cryptography.SHA256.HashData(
-            System.Text.Encoding.UTF8.GetBytes(rawToken))).ToLowerInvariant()
+        Dim tokenHash = BitConverter.ToString(System.Security.Cryptography.SHA256.Create().ComputeHash(
+            System.Text.Encoding.UTF8.GetBytes(rawToken))).Replace("-", "").ToLowerInvariant()
         Using conn = Await OpenAsync()
             Using cmd As New MySqlCommand(
                 "INSERT INTO auth_tokens (user_id, token_hash, expires_at) VALUES (@user_id, @hash, " &

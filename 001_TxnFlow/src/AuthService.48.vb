@@ -9,7 +9,7 @@ Partial Public NotInheritable Class AuthService
 
         ' Tokens are stored only as lowercase hex SHA-256 of their UTF-8 bytes, so the lookup must
         ' build exactly that form.
-        Dim hash = Convert.ToHexString(Security.Cryptography.SHA256.HashData(Text.Encoding.UTF8.GetBytes(token))).ToLowerInvariant()
+        Dim hash = BitConverter.ToString(Security.Cryptography.SHA256.Create().ComputeHash(Text.Encoding.UTF8.GetBytes(token))).Replace("-", "").ToLowerInvariant()
         Using connection = Await OpenAsync()
             Using cmd As New MySqlCommand("DELETE FROM auth_tokens WHERE token_hash = @hash", connection, Nothing)
                 cmd.Parameters.AddWithValue("@hash", hash)

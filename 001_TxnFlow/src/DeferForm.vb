@@ -162,9 +162,9 @@ Public Class DeferForm
             .Height = 68,
             .MaxLength = 500,
             .ScrollBars = ScrollBars.Vertical,
-            .PlaceholderText = "例如：等待客户回复、材料未到齐、需要外部确认…",
             .Font = UiTheme.BaseFont
         }
+        SetPlaceholder(_reasonBox, "例如：等待客户回复、材料未到齐、需要外部确认…")
         _errorLabel = New Label() With {
             .Dock = DockStyle.Top,
             .Height = 28,

@@ -239,7 +239,7 @@ Partial Public Class LogsForm
             For Each org In orgs
                 If orgSeen.Add(org.Id) Then _orgCombo.Items.Add(New ComboItem() With {.Id = org.Id, .Name = org.Name})
             Next
-            For Each team In _session.Teams
+            For Each team As TeamInfo In _session.Teams
                 If team.OrgId.HasValue AndAlso orgSeen.Add(team.OrgId.Value) Then
                     _orgCombo.Items.Add(New ComboItem() With {.Id = team.OrgId.Value, .Name = team.OrgName})
                 End If
@@ -248,13 +248,13 @@ Partial Public Class LogsForm
             _orgCombo.SelectedIndex = 0
 
             _teamCombo.Items.Add(New ComboItem() With {.Id = 0, .Name = "全部团队"})
-            For Each team In _session.Teams
+            For Each team As TeamInfo In _session.Teams
                 _teamCombo.Items.Add(New ComboItem() With {.Id = team.Id, .Name = team.Name})
             Next
             _teamCombo.SelectedIndex = 0
 
             _roleCombo.Items.Add(New ComboItem() With {.Id = 0, .Name = "全部角色"})
-            For Each role In _session.Roles
+            For Each role As OrgRoleInfo In _session.Roles
                 _roleCombo.Items.Add(New ComboItem() With {.Id = role.Id, .Name = role.Name})
             Next
             _roleCombo.SelectedIndex = 0

@@ -214,6 +214,7 @@ Partial Public Class MainForm
         If _session.IsSuperAdmin Then
             AddToolButton(row1, "组织管理", AddressOf OrganizationClicked)
             AddToolButton(row1, "系统事件", AddressOf OrgApplicationsClicked)
+            AddToolButton(row1, "管理员管理", AddressOf AdminManageClicked)
         ElseIf _session.IsAdmin OrElse _session.OrgCreateQuota > 0 _
                OrElse _session.Teams.Any(Function(x) x.FunctionType = "org_create" OrElse x.FunctionType = "org_lifecycle") _
                OrElse Not _session.IsTeamOnly Then
@@ -221,6 +222,7 @@ Partial Public Class MainForm
         End If
         AddToolButton(row1, "组织事件", AddressOf OrgEventsClicked)
         AddToolButton(row1, "流程定义", AddressOf WorkflowClicked)
+        AddToolButton(row1, "团队申请", AddressOf TeamRequestClicked)
         ' 非超管的系统组织成员显示系统事件
         If (Not _session.IsSuperAdmin) AndAlso _session.IsSystemOrgMember Then
             ' This "系统事件" button uses a different handler from the super-admin one. The two
@@ -339,7 +341,8 @@ Partial Public Class MainForm
         row.Controls.Add(_scopeFilter)
 
         row.Controls.Add(New Label With {.Text = "搜索", .AutoSize = True, .ForeColor = UiTheme.TextMuted, .Margin = New Padding(0, 7, 6, 0)})
-        _searchBox = New TextBox With {.Width = 210, .Margin = New Padding(0, 3, 8, 0), .PlaceholderText = "标题或说明关键字…", .Font = UiTheme.BaseFont}
+        _searchBox = New TextBox With {.Width = 210, .Margin = New Padding(0, 3, 8, 0), .Font = UiTheme.BaseFont}
+        SetPlaceholder(_searchBox, "标题或说明关键字…")
         AddHandler _searchBox.KeyDown, AddressOf SearchBox_KeyDown
         row.Controls.Add(_searchBox)
 
@@ -363,7 +366,8 @@ Partial Public Class MainForm
         ' _orgFilterBox exists only for super admins and stays Nothing otherwise, so any code
         ' reading it must check for Nothing.
         If _session.IsSuperAdmin Then
-            _orgFilterBox = New TextBox With {.Width = 90, .PlaceholderText = "组织 ID", .Margin = New Padding(12, 3, 0, 0)}
+            _orgFilterBox = New TextBox With {.Width = 90, .Margin = New Padding(12, 3, 0, 0)}
+            SetPlaceholder(_orgFilterBox, "组织 ID")
             ' This box shares the search box's KeyDown handler, so it reacts to the same keys.
             AddHandler _orgFilterBox.KeyDown, AddressOf SearchBox_KeyDown
             row.Controls.Add(_orgFilterBox)

@@ -12,7 +12,7 @@ Partial Public NotInheritable Class SelfTest
         ' Time HHmmss plus a random number from 1000 to 9998 gives, for example, "1430251234".
         ' Appending it keeps usernames, team and organization names distinct from earlier runs
         ' against the same database.
-        Dim suffix As String = DateTime.Now.ToString("HHmmss") & Random.Shared.Next(1000, 9999).ToString()
+        Dim suffix As String = DateTime.Now.ToString("HHmmss") & New Random().Next(1000, 9999).ToString()
         Say("TxnFlow 自检开始（v7：团队双向同意 / 回收站 / 多团队）")
         Say($"目标：{_config.ConnectionSummary}")
         Say($"时间：{DateTime.Now:yyyy-MM-dd HH:mm:ss}")
@@ -80,7 +80,7 @@ Partial Public NotInheritable Class SelfTest
             Dim aliceRepo As New TaskRepository(_config, alice)
             Dim bobRepo As New TaskRepository(_config, bob)
             Dim carolRepo As New TaskRepository(_config, carol)
-            Check("用户可属于多个团队", alice.Teams.Count = 2 AndAlso alice.Teams.Any(Function(t) t.TeamId = _teamId) AndAlso alice.Teams.Any(Function(t) t.TeamId = _team2Id), alice.TeamDisplay)
+            Check("用户可属于多个团队", alice.Teams.Count = 2 AndAlso alice.Teams.Any(Function(t) t.Id = _teamId) AndAlso alice.Teams.Any(Function(t) t.Id = _team2Id), alice.TeamDisplay)
 
             Dim personalTaskId As Long = Await aliceRepo.CreateTaskAsync(New TaskItem() With {
                 .Title = "自检-个人事务",
@@ -139,25 +139,25 @@ Partial Public NotInheritable Class SelfTest
             Dim invite = invites.First(Function(r) r.TeamId = teamCId)
             ' The invite must exist while team C is still missing from Bob's teams, so
             ' inviting alone does not add him.
-            Check("管理员邀请需用户同意", invite IsNot Nothing AndAlso bobTeams.All(Function(t) t.TeamId <> teamCId), "未入队")
+            Check("管理员邀请需用户同意", invite IsNot Nothing AndAlso bobTeams.All(Function(t) t.Id <> teamCId), "未入队")
             Await auth.AcceptTeamInviteAsync(bobId, invite.Id)
             Dim bobSession As UserSession = Await auth.GetSessionAsync(bobId)
             ' The session is re-read after accepting. Two teams means A plus C.
-            Check("用户同意后加入团队", bobSession.Teams.Count = 2 AndAlso bobSession.Teams.Any(Function(t) t.TeamId = teamCId), bobSession.TeamDisplay)
+            Check("用户同意后加入团队", bobSession.Teams.Count = 2 AndAlso bobSession.Teams.Any(Function(t) t.Id = teamCId), bobSession.TeamDisplay)
 
             Await auth.RequestJoinTeamByKeyAsync(carolId, "自检团队A-" & suffix)
             Dim carolTeams = Await auth.GetUserTeamsAsync(carolId)
             Dim requests = Await auth.ListTeamRequestsForAdminAsync(_adminId)
             Dim joinRequest = requests.First(Function(r) r.UserId = carolId)
-            Check("用户申请需管理员同意", joinRequest IsNot Nothing AndAlso carolTeams.All(Function(t) t.TeamId <> _teamId), "未入队")
+            Check("用户申请需管理员同意", joinRequest IsNot Nothing AndAlso carolTeams.All(Function(t) t.Id <> _teamId), "未入队")
             Await auth.ApproveJoinRequestAsync(_adminId, joinRequest.Id)
             Dim teamsAfterJoin = Await auth.GetUserTeamsAsync(carolId)
-            Check("管理员同意后用户入队", teamsAfterJoin.Any(Function(t) t.TeamId = _teamId), "已入队")
+            Check("管理员同意后用户入队", teamsAfterJoin.Any(Function(t) t.Id = _teamId), "已入队")
             ' Carol joined A through the approved request. After leaving she must still be in
             ' B only.
             Await auth.LeaveTeamAsync(carolId, _teamId)
             Dim teamsAfterLeave = Await auth.GetUserTeamsAsync(carolId)
-            Check("用户可以自行退出团队", teamsAfterLeave.All(Function(t) t.TeamId <> _teamId), "已退出")
+            Check("用户可以自行退出团队", teamsAfterLeave.All(Function(t) t.Id <> _teamId), "已退出")
 
             Dim memberCreateRejected As Boolean = False
             Try
@@ -378,10 +378,10 @@ Partial Public NotInheritable Class SelfTest
             _teamIds.Add(orgTeamId)
             Await auth.DeleteTeamAsync(_adminId, orgTeamId)
             Dim teamsAfterDelete = Await auth.ListTeamsForOrgAdminAsync(_adminId)
-            Check("团队可软删除", teamsAfterDelete.Any(Function(t) t.TeamId = orgTeamId AndAlso t.IsDeleted), "已删除")
+            Check("团队可软删除", teamsAfterDelete.Any(Function(t) t.Id = orgTeamId AndAlso t.IsDeleted), "已删除")
             Await auth.RestoreTeamAsync(_adminId, orgTeamId)
             Dim teamsAfterRestore = Await auth.ListTeamsForOrgAdminAsync(_adminId)
-            Check("团队可恢复", teamsAfterRestore.Any(Function(t) t.TeamId = orgTeamId AndAlso Not t.IsDeleted), "已恢复")
+            Check("团队可恢复", teamsAfterRestore.Any(Function(t) t.Id = orgTeamId AndAlso Not t.IsDeleted), "已恢复")
             Await auth.GrantTeamManagerAsync(_adminId, orgTeamId, bobId)
             Check("可授予团队管理权", True, "已授予")
 
@@ -419,7 +419,7 @@ Partial Public NotInheritable Class SelfTest
             orgsBeforeExtension.First(Function(o) o.Id = orgId)
             Await auth.ApplyOrganizationExtensionAsync(_adminId, orgId, 30, "测试延期", Nothing, Nothing)
             Dim extRequests = Await auth.ListExtensionRequestsAsync(_adminId)
-            Dim extRequest = extRequests.First(Function(r) r.OrganizationId = orgId)
+            Dim extRequest = extRequests.First(Function(r) r.OrgId = orgId)
             Await auth.ReviewExtensionRequestAsync(_adminId, extRequest.Id, True)
             Dim orgsAfterExtension = Await auth.ListOrganizationsAsync(_adminId)
             Dim extendedOrg As OrganizationInfo = orgsAfterExtension.First(Function(o) o.Id = orgId)
@@ -439,7 +439,7 @@ Partial Public NotInheritable Class SelfTest
             Await auth.SetOrganizationExpiryAsync(_adminId, orgId, Nothing)
             Await auth.DissolveOrganizationAsync(_adminId, orgId)
             Dim dissolvedOrgs = Await auth.ListOrganizationsAsync(_adminId)
-            Check("组织可解散", dissolvedOrgs.Any(Function(o) o.Id = orgId AndAlso o.IsDissolved), "已解散")
+            Check("组织可解散", dissolvedOrgs.Any(Function(o) o.Id = orgId AndAlso o.IsDeleted), "已解散")
 
             Dim restoreRejected As Boolean = False
             Try
@@ -450,7 +450,7 @@ Partial Public NotInheritable Class SelfTest
             Check("组织恢复仅超级管理员", restoreRejected, "已拒绝")
             Await auth.RestoreOrganizationAsync(_adminId, orgId)
             Dim restoredOrgs = Await auth.ListOrganizationsAsync(_adminId)
-            Check("组织可恢复", restoredOrgs.Any(Function(o) o.Id = orgId AndAlso Not o.IsDissolved), "已恢复")
+            Check("组织可恢复", restoredOrgs.Any(Function(o) o.Id = orgId AndAlso Not o.IsDeleted), "已恢复")
 
             Dim logs = Await auth.ListOrgTeamLogsAsync(30)
             Check("组织团队操作有独立日志", logs.Any(Function(l) l.TargetType = "organization") AndAlso logs.Any(Function(l) l.TargetType = "team"), $"{logs.Count} 条")
@@ -495,7 +495,7 @@ Partial Public NotInheritable Class SelfTest
             Dim functionalTeamId As Long = Await auth.CreateFunctionalTeamAsync(_adminId, "延期功能团队-" & suffix, "extension")
             _teamIds.Add(functionalTeamId)
             Dim allTeams = Await auth.ListTeamsForOrgAdminAsync(_adminId)
-            Check("超级管理员可建立功能团队", allTeams.Any(Function(t) t.TeamId = functionalTeamId), "延期团队")
+            Check("超级管理员可建立功能团队", allTeams.Any(Function(t) t.Id = functionalTeamId), "延期团队")
 
             Dim deleteUserId As Long = Await InsertUserAsync("st_delete_" & suffix, "测试-删除", _adminId, False, False)
             _userIds.Add(deleteUserId)
@@ -561,7 +561,7 @@ Partial Public NotInheritable Class SelfTest
             _orgIds.Add(systemOrg.Id)
             Check("超级管理员默认建立系统管理组织", Not systemOrg.ExpiresAt.HasValue, "永久有效")
             Dim systemTeams = Await auth.ListTeamsForOrgAdminAsync(_adminId)
-            Check("系统管理组织包含功能团队", systemTeams.Where(Function(t) t.OrganizationId = systemOrg.Id).Count() >= 2, "延期/审批")
+            Check("系统管理组织包含功能团队", systemTeams.Where(Function(t) t.OrgId = systemOrg.Id).Count() >= 2, "延期/审批")
 
             ' This check depends on an account that this run never creates.
             Dim testSuper As Integer = Convert.ToInt32(Await ExecuteScalarAsync("SELECT COUNT(*) FROM users WHERE username = 'TestSuper' AND is_test_account = 1"))

@@ -109,7 +109,7 @@ Public Class TaskEditForm
         For Each org In _session.Organizations
             _scopeOptions.Add(New ScopeOption With {.Kind = "organization", .Id = org.Id, .Label = "组织：" & org.Name})
         Next
-        For Each team In _session.Teams
+        For Each team As TeamInfo In _session.Teams
             _scopeOptions.Add(New ScopeOption With {.Kind = "team", .Id = team.Id, .Label = "团队：" & team.Name})
         Next
         ' Combo items are added in the same order as _scopeOptions, because SelectedScope maps the

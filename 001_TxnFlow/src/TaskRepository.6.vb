@@ -28,7 +28,7 @@ Partial Public NotInheritable Class TaskRepository
             End Using
         End Using
         ' All counts stay 0 when no row is read.
-        GetSummaryAsync = summary
+        Return summary
     End Function
 
     Public Async Function ListDeletedTasksAsync() As Task(Of List(Of TaskItem))

@@ -98,6 +98,13 @@ Public NotInheritable Class OrganizationInfo
     Public Property MaxTeams As Integer = 3
     Public Property IsSystem As Boolean
     Public Property TeamCount As Integer
+
+    ''' <summary>The team limit; Nothing when there is none (max_teams of 0 or less).</summary>
+    Public ReadOnly Property TeamLimit As Integer?
+        Get
+            Return If(Me.MaxTeams > 0, Me.MaxTeams, CType(Nothing, Integer?))
+        End Get
+    End Property
     Public ReadOnly Property IsDeleted As Boolean
         Get
             Return Me.DeletedAt.HasValue
@@ -153,6 +160,16 @@ Public NotInheritable Class OperationLogInfo
     Public Property Action As String = ""
     Public Property Note As String = ""
     Public Property CreatedAt As Date
+
+    ''' <summary>What the entry is about: "team" when it names a team, else "organization" when it names one, else "system".</summary>
+    Public ReadOnly Property TargetType As String
+        Get
+            If Me.TeamId.HasValue Then Return "team"
+            If Me.OrgId.HasValue Then Return "organization"
+            Return "system"
+        End Get
+    End Property
+
     Public ReadOnly Property CreatedText As String
         Get
             ' Log times keep seconds so entries within the same minute can be told apart.

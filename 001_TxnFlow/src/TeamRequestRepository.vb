@@ -1,3 +1,5 @@
+Imports TxnFlow.Data
+
 ' ======== TeamRequestInfo 数据类 ========
 
 Public NotInheritable Class TeamRequestInfo
@@ -61,14 +63,14 @@ Public Module TeamRequestRepository
 
     ''' <summary>旧版新方法——已弃用，改用 GetAdminVisiblePendingMemberRequests。</summary>
     <Obsolete("Use GetAdminVisiblePendingMemberRequests")>
-    Public Function GetPendingTeamRequests(Optional orgId As Long? = Nothing) As List(Of TeamMemberRequestInfo)
+    Public Function GetPendingTeamRequests(Optional orgId As Long? = Nothing) As List(Of TeamRequestInfo)
         ' The orgId argument is ignored. The results depend only on CheckAuth.AdminID.
         Return GetAdminVisiblePendingMemberRequests(CheckAuth.AdminID)
     End Function
 
     ''' <summary>旧版新方法——已弃用，改用 GetAdminVisibleMemberRequestHistory。</summary>
     <Obsolete("Use GetAdminVisibleMemberRequestHistory")>
-    Public Function GetTeamRequestHistory() As List(Of TeamMemberRequestInfo)
+    Public Function GetTeamRequestHistory() As List(Of TeamRequestInfo)
         ' The results depend only on CheckAuth.AdminID.
         Return GetAdminVisibleMemberRequestHistory(CheckAuth.AdminID)
     End Function
@@ -80,4 +82,49 @@ Public Module TeamRequestRepository
 
 #End Region
 
+    Private Const RequestSelect As String =
+        "SELECT r.id, r.team_id, t.name AS team_name, r.user_id, u.display_name AS user_name, r.direction, r.status, r.created_at, r.note " &
+        "FROM team_requests r INNER JOIN teams t ON t.id = r.team_id INNER JOIN users u ON u.id = r.user_id WHERE "
+
+    ''' <summary>Every request of one team, newest first.</summary>
+    Public Function GetMemberRequestsForTeam(teamId As Long) As List(Of TeamRequestInfo)
+        Return ReadRequests("r.team_id = @id", teamId)
+    End Function
+
+    ''' <summary>Pending requests for the teams this admin created.</summary>
+    Public Function GetAdminVisiblePendingMemberRequests(adminId As Long) As List(Of TeamRequestInfo)
+        Return ReadRequests("r.status = 'pending' AND t.created_by = @id", adminId)
+    End Function
+
+    ''' <summary>Handled requests for the teams this admin created.</summary>
+    Public Function GetAdminVisibleMemberRequestHistory(adminId As Long) As List(Of TeamRequestInfo)
+        Return ReadRequests("r.status <> 'pending' AND t.created_by = @id", adminId)
+    End Function
+
+    Private Function ReadRequests(whereSql As String, id As Long) As List(Of TeamRequestInfo)
+        CheckDatabase(True)
+        Dim cmd As New MySqlCommand(RequestSelect & whereSql & " ORDER BY r.created_at DESC, r.id DESC")
+        AddParam(cmd, "@id", id)
+        Dim list As New List(Of TeamRequestInfo)
+        For Each row As DataRow In SqlOperate(cmd).Rows
+            list.Add(New TeamRequestInfo With {
+                .Id = CLng(row("id")),
+                .TeamId = CLng(row("team_id")),
+                .TeamName = row("team_name").ToString(),
+                .UserId = CLng(row("user_id")),
+                .UserName = row("user_name").ToString(),
+                .Direction = row("direction").ToString(),
+                .Status = row("status").ToString(),
+                .CreatedAt = CDate(row("created_at")),
+                .Note = row("note").ToString()
+            })
+        Next
+        Return list
+    End Function
+
+End Module
+
+''' <summary>The administrator the legacy request lists are read for; the start sets it at login.</summary>
+Public Module CheckAuth
+    Public Property AdminID As Long
 End Module

@@ -17,6 +17,9 @@ Public Module UiTheme
     Public ReadOnly Danger As Color = Color.FromArgb(200, 55, 55)
     Public ReadOnly Success As Color = Color.FromArgb(25, 135, 84)
 
+    Public ReadOnly Light As New UiThemeBase With {.BgCard = Color.White, .BgInput = Color.FromArgb(248, 249, 251), .Primary = AccentDark, .Accent = Accent, .Success = Success, .Info = Color.FromArgb(13, 202, 240)}
+    Public ReadOnly Dark As New UiThemeBase With {.BgCard = Color.FromArgb(36, 40, 47), .BgInput = Color.FromArgb(52, 58, 64), .Primary = Color.FromArgb(110, 168, 254), .Accent = Accent, .Success = Color.FromArgb(117, 183, 152), .Info = Color.FromArgb(110, 223, 246)}
+
     Public Function LoadAppIcon() As Icon
         Try
             Dim ico As Icon = Icon.ExtractAssociatedIcon(Application.ExecutablePath)
@@ -25,6 +28,20 @@ Public Module UiTheme
         End Try
         Return SystemIcons.Application
     End Function
+
+    ''' <summary>
+    ''' The hint a TextBox shows while it is empty and unfocused (net48's TextBox has no
+    ''' PlaceholderText): a grey label inside the box.
+    ''' </summary>
+    Public Sub SetPlaceholder(box As TextBox, hint As String)
+        Dim cue As New Label With {.Text = hint, .ForeColor = TextMuted, .BackColor = box.BackColor, .Dock = DockStyle.Fill, .Cursor = Cursors.IBeam}
+        Dim update As EventHandler = Sub() cue.Visible = box.TextLength = 0 AndAlso Not box.Focused
+        AddHandler cue.Click, Sub() box.Focus()
+        AddHandler box.TextChanged, update
+        AddHandler box.GotFocus, update
+        AddHandler box.LostFocus, update
+        box.Controls.Add(cue)
+    End Sub
 
     Public Function PriorityColor(priority As Integer) As Color
         Select Case priority
@@ -37,6 +54,16 @@ Public Module UiTheme
     End Function
 
 End Module
+
+''' <summary>The colour set of a control that can be drawn light or dark (UiTheme.Light, UiTheme.Dark).</summary>
+Public NotInheritable Class UiThemeBase
+    Public Property BgCard As Color
+    Public Property BgInput As Color
+    Public Property Primary As Color
+    Public Property Accent As Color
+    Public Property Success As Color
+    Public Property Info As Color
+End Class
 
 ''' <summary>
 ''' All dialogs inherit this. Scales the form for the current screen DPI itself in OnLoad, and once shown
@@ -54,7 +81,10 @@ Public Class DpiForm : Inherits Form
             _dpiScaled = True
             ' At 144 DPI this gives 1.5; at 96 DPI it gives 1.0, and the 1.01 threshold leaves
             ' the form unscaled.
-            Dim f As Single = DeviceDpi / 96.0F
+            Dim f As Single
+            Using g = CreateGraphics()
+                f = g.DpiX / 96.0F
+            End Using
             If f > 1.01F Then Scale(New SizeF(f, f))
         End If
         MyBase.OnLoad(e)

@@ -58,7 +58,7 @@ Public Class UserAvatarControl
     End Property
 
     Public Sub New()
-        SetStyle(ControlStyles.AllPaintingInDoubleBuffer Or ControlStyles.ResizeRedraw Or ControlStyles.UserPaint Or ControlStyles.SupportsTransparentBackColor, True)
+        SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.ResizeRedraw Or ControlStyles.UserPaint Or ControlStyles.SupportsTransparentBackColor, True)
         BackColor = Color.Transparent
     End Sub
 
@@ -130,13 +130,13 @@ Public Class UserAvatarControl
         Using req As New HttpRequestMessage(HttpMethod.Get, url)
             req.Headers.TryAddWithoutValidation("X-API-Key", apiKey)
             req.Headers.TryAddWithoutValidation("User-Agent", "TxnFlow-Client/1.0")
-            Using resp = SharedHttp.Send(req)
+            Using resp = SharedHttp.SendAsync(req).GetAwaiter().GetResult()
                 ' A non-success status returns Nothing, so nothing is cached and the pending mark
                 ' is cleared.
                 If Not resp.IsSuccessStatusCode Then
                     Return Nothing
                 End If
-                Using stream = resp.Content.ReadAsStream()
+                Using stream = resp.Content.ReadAsStreamAsync().GetAwaiter().GetResult()
                     ' ToRounded copies the pixels into a new bitmap, so the returned image
                     ' outlives both the stream and rawImage, which are disposed here.
                     Using rawImage = Image.FromStream(stream)

@@ -99,7 +99,7 @@ Public Class UserProfileCardControl
     End Sub
 
     Public Sub New()
-        SetStyle(ControlStyles.AllPaintingInDoubleBuffer Or ControlStyles.ResizeRedraw Or ControlStyles.UserPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.Selectable, True)
+        SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.ResizeRedraw Or ControlStyles.UserPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.Selectable, True)
         UpdateStyles()
         Size = New Size(320, 180)
         BackColor = Color.Gray
@@ -293,4 +293,8 @@ Public Class UserProfileCardControl
         g.DrawLine(topStroke, bottomInner, bottomCenter)
     End Sub
 
+End Class
+
+''' <summary>The data a profile card shows beyond its names; the card draws nothing from it yet.</summary>
+Public NotInheritable Class UserProfileCardData
 End Class

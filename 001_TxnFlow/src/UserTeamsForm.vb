@@ -176,7 +176,7 @@ Public Class UserTeamsForm
             Dim userTeams = Await _auth.GetUserTeamsAsync(_user.Id)
             Dim currentIds = New HashSet(Of Long)(userTeams.Select(Function(t) t.Id))
 
-            For Each team In allTeams
+            For Each team As TeamInfo In allTeams
                 Dim idx = _list.Items.Add(team)
                 If currentIds.Contains(team.Id) Then
                     _list.SetItemChecked(idx, True)

@@ -11,7 +11,7 @@ Public NotInheritable Class WallpaperRepository
     Public Shared Async Function UploadAsync(userId As Long, name As String, data As Byte(), mime As String) As Task
         If data Is Nothing OrElse data.Length = 0 Then Throw New InvalidOperationException("壁纸文件为空。")
         If data.Length > MaxBytes Then Throw New InvalidOperationException("壁纸压缩后不能超过 2MB。")
-        Using conn As New MySqlConnection(Database.CS)
+        Using conn As New MySqlConnection(AppConst.ConnectionString)
             Await conn.OpenAsync()
             Using tx = conn.BeginTransaction()
                 Using cInsert As New MySqlCommand(
@@ -38,7 +38,7 @@ Public NotInheritable Class WallpaperRepository
     ''' <summary>列出某用户的壁纸（不含二进制）。</summary>
     Public Shared Async Function ListAsync(userId As Long) As Task(Of List(Of WallpaperInfo))
         Dim list As New List(Of WallpaperInfo)()
-        Using conn As New MySqlConnection(Database.CS)
+        Using conn As New MySqlConnection(AppConst.ConnectionString)
             Await conn.OpenAsync()
             Using c As New MySqlCommand(
                 "SELECT id,name,size_bytes,created_at FROM user_wallpapers WHERE user_id = @u ORDER BY id DESC", conn, Nothing)
@@ -59,7 +59,7 @@ Public NotInheritable Class WallpaperRepository
 
     ''' <summary>下载壁纸原图二进制。</summary>
     Public Shared Async Function GetDataAsync(id As Long) As Task(Of Byte())
-        Using conn As New MySqlConnection(Database.CS)
+        Using conn As New MySqlConnection(AppConst.ConnectionString)
             Await conn.OpenAsync()
             Using c As New MySqlCommand("SELECT data FROM user_wallpapers WHERE id = @id", conn, Nothing)
                 c.Parameters.AddWithValue("@id", id)
@@ -73,7 +73,7 @@ Public NotInheritable Class WallpaperRepository
 
     ''' <summary>删除壁纸（仅主人）。</summary>
     Public Shared Async Function DeleteAsync(userId As Long, id As Long) As Task
-        Using conn As New MySqlConnection(Database.CS)
+        Using conn As New MySqlConnection(AppConst.ConnectionString)
             Await conn.OpenAsync()
             Using c As New MySqlCommand("DELETE FROM user_wallpapers WHERE id = @id AND user_id = @u", conn, Nothing)
                 c.Parameters.AddWithValue("@id", id)
@@ -88,7 +88,7 @@ Public NotInheritable Class WallpaperRepository
                                                  targetId As Long, wallpaperId As Long,
                                                  dueAt As DateTime, endAt As DateTime?) As Task
         If endAt.HasValue AndAlso endAt.Value <= dueAt Then Throw New InvalidOperationException("结束时间必须晚于开始时间。")
-        Using conn As New MySqlConnection(Database.CS)
+        Using conn As New MySqlConnection(AppConst.ConnectionString)
             Await conn.OpenAsync()
             ' 仅管理员可建立
             Using cA As New MySqlCommand(
@@ -121,7 +121,7 @@ Public NotInheritable Class WallpaperRepository
     ''' <summary>列出已到期且未过结束日的有效壁纸事务。</summary>
     Public Shared Async Function ListDueAsync(userId As Long) As Task(Of List(Of WallpaperTaskInfo))
         Dim list As New List(Of WallpaperTaskInfo)()
-        Using conn As New MySqlConnection(Database.CS)
+        Using conn As New MySqlConnection(AppConst.ConnectionString)
             Await conn.OpenAsync()
             Using c As New MySqlCommand(
                 "SELECT id,target_user_id,wallpaper_id,due_at,end_at FROM wallpaper_tasks " &
@@ -145,7 +145,7 @@ Public NotInheritable Class WallpaperRepository
 
     ''' <summary>清理：把过结束日的置为 expired；删除已过期满 2 周的纪录。</summary>
     Public Shared Async Function CleanupAsync() As Task
-        Using conn As New MySqlConnection(Database.CS)
+        Using conn As New MySqlConnection(AppConst.ConnectionString)
             Await conn.OpenAsync()
             Using c As New MySqlCommand(
                 "UPDATE wallpaper_tasks SET status = 'expired' WHERE status = 'active' AND end_at IS NOT NULL AND end_at <= NOW()", conn, Nothing)

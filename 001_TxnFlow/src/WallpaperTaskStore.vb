@@ -4,7 +4,7 @@ Public NotInheritable Class WallpaperTaskStore
 
         Public Shared Async Function ListAsync(creatorId As Long) As Task(Of List(Of WallpaperTaskDisplay))
             Dim list As New List(Of WallpaperTaskDisplay)()
-            Using conn As New MySqlConnection(DbConnectionFactory.ConnectionString)
+            Using conn As New MySqlConnection(AppConst.ConnectionString)
                 Await conn.OpenAsync()
                 ' Inner joins leave out tasks whose target user or wallpaper row is missing. The
                 ' teams left join keeps teamless tasks and puts a dash in as their name.
@@ -37,7 +37,7 @@ Public NotInheritable Class WallpaperTaskStore
             ' Equal start and end times are rejected. A missing end skips the check and means the
             ' task runs open-ended.
             If endAt.HasValue AndAlso endAt.Value <= dueAt Then Throw New InvalidOperationException("结束时间必须晚于开始时间。")
-            Using conn As New MySqlConnection(DbConnectionFactory.ConnectionString)
+            Using conn As New MySqlConnection(AppConst.ConnectionString)
                 Await conn.OpenAsync()
                 Dim orgObj As Object
                 ' Soft-deleted teams count as missing.
@@ -70,7 +70,7 @@ Public NotInheritable Class WallpaperTaskStore
         End Function
 
         Public Shared Async Function DeleteAsync(callerId As Long, taskId As Long) As Task
-            Using conn As New MySqlConnection(DbConnectionFactory.ConnectionString)
+            Using conn As New MySqlConnection(AppConst.ConnectionString)
                 Await conn.OpenAsync()
                 Using cmd As New MySqlCommand("DELETE FROM wallpaper_tasks WHERE id=@id AND creator_id=@me", conn, Nothing)
                     cmd.Parameters.AddWithValue("@id", taskId)

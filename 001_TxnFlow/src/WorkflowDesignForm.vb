@@ -284,7 +284,7 @@ Partial Public Class WorkflowDesignForm
             If scopedTeams.Count = 0 Then scopedTeams.Add(scopeTeam)
 
             Dim users As New List(Of UserInfo)()
-            For Each team In scopedTeams
+            For Each team As TeamInfo In scopedTeams
                 For Each user In Await _auth.ListTeamMembersAsync(team.Id)
                     ' A user in several scoped teams is offered once, matched by Id.
                     If Not users.Any(Function(x) x.Id = user.Id) Then users.Add(user)

@@ -22,7 +22,7 @@ Partial Public NotInheritable Class WorkflowRepository
     Private Sub EnsureOrgAdmin(orgId As Long)
         ' A super admin skips the membership check and may act on any organization.
         If Not _session.IsSuperAdmin Then
-            Dim org = _session.Organizations.FirstOrDefault(Function(p) p.OrgId = orgId)
+            Dim org = _session.Organizations.FirstOrDefault(Function(p) p.Id = orgId)
             If org Is Nothing Then Throw New InvalidOperationException("请选择当前账号所属的组织。")
             ' Either role is enough. Only an account that is neither the admin nor the creator is
             ' refused.

@@ -18,7 +18,7 @@ public static class ResourceCodec
     /// for byte.
     /// </summary>
     static byte[] KeyFromToken(string token) =>
-        SHA256.HashData(Encoding.UTF8.GetBytes(token + "|txnflow-payload-v1"));
+        SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(token + "|txnflow-payload-v1"));
 
     public static string Encrypt(string json, string token)
     {
@@ -30,7 +30,8 @@ public static class ResourceCodec
 
         // A fresh 12-byte nonce is drawn for each message, since reusing one under the same key
         // breaks AES-GCM.
-        var nonce = RandomNumberGenerator.GetBytes(12);
+        var nonce = new byte[12];
+        using (var rng = RandomNumberGenerator.Create()) rng.GetBytes(nonce);
         var data = new byte[payload.Length];
         var tag = new byte[16];
         using var aes = new AesGcm(key, 16);

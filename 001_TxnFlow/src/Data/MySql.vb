@@ -152,6 +152,7 @@ Public Class MySqlCommand
     Private ReadOnly _sql As String
     Private ReadOnly _connection As MySqlConnection
     Private ReadOnly _transaction As MySqlTransaction
+    Private ReadOnly _ownsConnection As Boolean
 
 
     Public Property Parameters As New MySqlParameterCollection()
@@ -164,6 +165,15 @@ Public Class MySqlCommand
         _transaction = transaction
     End Sub
 
+    ''' <summary>
+    ''' The older repositories' form: the command has a connection of its own, opened on first use
+    ''' and closed by Dispose.
+    ''' </summary>
+    Public Sub New(sql As String)
+        Me.New(sql, New MySqlConnection())
+        _ownsConnection = True
+    End Sub
+
     Private Function EnsureOpen() As String
         If String.IsNullOrWhiteSpace(_connection.ConnectionId) Then
             ' The connection opens lazily on first use. This blocks the calling thread.
@@ -174,7 +184,7 @@ Public Class MySqlCommand
 
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ' Nothing to dispose for now
+        If _ownsConnection Then _connection.Dispose()
     End Sub
 
     Public Async Function ExecuteReaderAsync() As Task(Of MySqlDataReader)
