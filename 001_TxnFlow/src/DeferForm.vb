@@ -252,7 +252,6 @@ Public Class DeferForm
             .Value = value,
             .Width = 66
         }
-        n.TextAlign = HorizontalAlignment.Right
         n.Margin = New Padding(0, 2, 4, 0)
         Return n
     End Function

@@ -120,7 +120,7 @@ Partial Public Class MainForm
                     Await _repo.MarkRemindedAsync(item, "弹窗提醒")
                 Next
             End If
-            _reminderLabel.Text = $"提醒：每 {_timer.Interval \ 1000} 秒检查，{DateTime.Now:HH:mm:ss} 到期 {due.Count} 条"
+            _reminderLabel.Text = $"提醒：到期 {due.Count} 条（{DateTime.Now:HH:mm}）"
             For Each ev In Await _auth.GetDueRecurringEventsAsync(_session.UserId)
                 Await _auth.MarkRecurringNotifiedAsync(ev)
                 MessageBox.Show(ev.Content, "周期通知：" & ev.Title, MessageBoxButtons.OK, MessageBoxIcon.Information)

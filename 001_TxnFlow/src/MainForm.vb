@@ -222,13 +222,13 @@ Partial Public Class MainForm
         End If
         AddToolButton(row1, "组织事件", AddressOf OrgEventsClicked)
         AddToolButton(row1, "流程定义", AddressOf WorkflowClicked)
-        AddToolButton(row1, "团队申请", AddressOf TeamRequestClicked)
         ' 非超管的系统组织成员显示系统事件
         If (Not _session.IsSuperAdmin) AndAlso _session.IsSystemOrgMember Then
             ' This "系统事件" button uses a different handler from the super-admin one. The two
             ' conditions exclude each other, so at most one button with this label is added.
             AddToolButton(row1, "系统事件", AddressOf ExtensionEventsClicked)
         End If
+        AddToolButton(statusBar, "团队申请", AddressOf TeamRequestClicked)
         If Not _session.IsTeamOnly Then AddToolButton(statusBar, "周期通知", AddressOf RecurringClicked)
         If Not _session.IsTeamOnly Then AddToolButton(statusBar, "提醒设置", AddressOf SettingsClicked)
 

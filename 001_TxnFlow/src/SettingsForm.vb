@@ -125,7 +125,6 @@ Public Class SettingsForm
                                                .Value = Math.Min(maximum, Math.Max(minimum, value)),
                                                .Increment = increment,
                                                .Width = 110}
-        numeric.TextAlign = HorizontalAlignment.Right
         numeric.Margin = New Padding(0, 6, 0, 8)
         table.Controls.Add(numeric, 1, row)
         Return numeric

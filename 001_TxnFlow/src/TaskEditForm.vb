@@ -180,7 +180,6 @@ Public Class TaskEditForm
         ' 0 means use the personal setting and is saved as Nothing. Any value from 1 to 1440 is
         ' saved as given.
         _repeat = New NumericUpDown() With {.Minimum = 0, .Maximum = 1440, .Width = 78}
-        _repeat.TextAlign = HorizontalAlignment.Right
         _repeat.Margin = New Padding(0, 2, 8, 0)
         repeatRow.Controls.Add(_repeat)
         repeatRow.Controls.Add(New Label() With {.Text = $"分钟（0 = 使用个人设置 {_session.RepeatRemindMinutes} 分钟）", .AutoSize = True, .ForeColor = UiTheme.TextMuted, .Font = UiTheme.SmallFont, .Margin = New Padding(0, 7, 0, 0)})
@@ -222,7 +221,6 @@ Public Class TaskEditForm
 
     Private Shared Function MakeNumber(minimum As Integer, maximum As Integer, value As Integer) As NumericUpDown
         Dim n As New NumericUpDown() With {.Minimum = minimum, .Maximum = maximum, .Value = value, .Width = 66}
-        n.TextAlign = HorizontalAlignment.Right
         n.Margin = New Padding(0, 2, 4, 0)
         Return n
     End Function

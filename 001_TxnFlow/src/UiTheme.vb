@@ -34,7 +34,7 @@ Public Module UiTheme
     ''' PlaceholderText): a grey label inside the box.
     ''' </summary>
     Public Sub SetPlaceholder(box As TextBox, hint As String)
-        Dim cue As New Label With {.Text = hint, .ForeColor = TextMuted, .BackColor = box.BackColor, .Dock = DockStyle.Fill, .Cursor = Cursors.IBeam}
+        Dim cue As New Label With {.Text = hint, .ForeColor = TextMuted, .BackColor = box.BackColor, .AutoSize = True, .Cursor = Cursors.IBeam}
         Dim update As EventHandler = Sub() cue.Visible = box.TextLength = 0 AndAlso Not box.Focused
         AddHandler cue.Click, Sub() box.Focus()
         AddHandler box.TextChanged, update

@@ -41,12 +41,12 @@ Public Module TestData
         Return (Await Auth.LoginAsync(admin.Username, Password), orgId)
     End Function
 
-    ''' <summary>A team of a new organisation with the given members; sessions re-read after joining.</summary>
+    ''' <summary>A team of a new organisation; the members join it by a request the administrator approves.</summary>
     Public Async Function NewTeamAsync(ParamArray members As UserSession()) As Task(Of (Admin As UserSession, TeamId As Long))
         Dim org = Await NewOrganizationAsync()
         Dim teamId = Await Auth.CreateTeamAsync(org.Admin.UserId, Unique("团队"))
         For Each member In members
-            Await Auth.AddTeamMemberDirectAsync(org.Admin.UserId, teamId, member.UserId)
+            Await Auth.ApproveJoinRequestAsync(org.Admin.UserId, Await Auth.RequestJoinTeamAsync(member.UserId, teamId))
         Next
         Return (Await Auth.GetSessionAsync(org.Admin.UserId), teamId)
     End Function
