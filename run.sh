@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
 # TxnFlow on this machine.
-#   ./run.sh test              build everything and run the tests (own database and server stand-in)
+#   ./run.sh test [ARGS...]    build everything and run the tests (own database and server stand-in;
+#                              ARGS go to dotnet test, TXNFLOW_TEST_PORT sets another port)
 #   ./run.sh start [ARGS...]   start the program (--selftest, --minimized) with MariaDB and the stand-ins
 set -euo pipefail
 root=$(cd "$(dirname "$0")" && pwd)
@@ -48,15 +49,17 @@ start_server() {
 
 case "${1:-}" in
 test)
+    shift
     # The tests get a database and a server of their own, so they never touch the program's data.
-    export TXNFLOW_DB_NAME=txn_progress_test TXNFLOW_WS_URL=ws://127.0.0.1:8766/
-    export TXNFLOW_UPDATE_URL=http://127.0.0.1:8766/update.json TXNFLOW_OUTBOX="$root/stubs/server/outbox-test.txt"
-    if (exec 3<>/dev/tcp/127.0.0.1/8766) 2>/dev/null; then echo "port 8766 is in use" >&2; exit 1; fi
+    port=${TXNFLOW_TEST_PORT:-8766}
+    export TXNFLOW_DB_NAME=txn_progress_test${TXNFLOW_TEST_PORT:+_$port} TXNFLOW_WS_URL=ws://127.0.0.1:$port/
+    export TXNFLOW_UPDATE_URL=http://127.0.0.1:$port/update.json TXNFLOW_OUTBOX="$root/stubs/server/outbox-test.txt"
+    if (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null; then echo "port $port is in use" >&2; exit 1; fi
     ensure_database "$TXNFLOW_DB_NAME" fresh
     rm -f "$TXNFLOW_OUTBOX"
     start_server "$TXNFLOW_WS_URL"
     trap 'kill $server_pid 2>/dev/null' EXIT
-    dotnet test "$root/tests/TxnFlow.Tests" -nologo
+    dotnet test "$root/tests/TxnFlow.Tests" -nologo "$@"
     ;;
 start)
     shift
