@@ -69,6 +69,7 @@ start)
     start_server "${TXNFLOW_WS_URL:-$(setting Server.WebSocketUrl)}"
     dotnet build -v q -nologo "$root/001_TxnFlow/src" >/dev/null
     cd "$root/001_TxnFlow/src/bin/Debug/net48"
+    export FONTCONFIG_FILE=$root/stubs/fonts/fonts.conf
     if [ -n "${DISPLAY:-}" ] || [[ " $* " == *" --selftest "* ]]; then
         exec mono TxnFlow.exe "$@"
     fi
