@@ -30,16 +30,13 @@ Public Module UiTheme
     End Function
 
     ''' <summary>
-    ''' The hint a TextBox shows while it is empty and unfocused (net48's TextBox has no
+    ''' The hint a TextBox shows while it is empty (net48's TextBox has no
     ''' PlaceholderText): a grey label inside the box.
     ''' </summary>
     Public Sub SetPlaceholder(box As TextBox, hint As String)
         Dim cue As New Label With {.Text = hint, .ForeColor = TextMuted, .BackColor = box.BackColor, .AutoSize = True, .Cursor = Cursors.IBeam}
-        Dim update As EventHandler = Sub() cue.Visible = box.TextLength = 0 AndAlso Not box.Focused
         AddHandler cue.Click, Sub() box.Focus()
-        AddHandler box.TextChanged, update
-        AddHandler box.GotFocus, update
-        AddHandler box.LostFocus, update
+        AddHandler box.TextChanged, Sub() cue.Visible = box.TextLength = 0
         box.Controls.Add(cue)
     End Sub
 
