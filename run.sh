@@ -47,6 +47,12 @@ start_server() {
     cat "$root/stubs/server/server-$port.log" >&2; exit 1
 }
 
+# The desktop stand-in (user32's SystemParametersInfo), which the build copies beside TxnFlow.exe
+build_desktop() {
+    mkdir -p "$root/stubs/desktop/bin"
+    gcc -shared -fPIC -O2 -o "$root/stubs/desktop/bin/libuser32.so" "$root/stubs/desktop/user32.c"
+}
+
 case "${1:-}" in
 test)
     shift
@@ -54,19 +60,25 @@ test)
     port=${TXNFLOW_TEST_PORT:-8766}
     export TXNFLOW_DB_NAME=txn_progress_test${TXNFLOW_TEST_PORT:+_$port} TXNFLOW_WS_URL=ws://127.0.0.1:$port/
     export TXNFLOW_UPDATE_URL=http://127.0.0.1:$port/update.json TXNFLOW_OUTBOX="$root/stubs/server/outbox-test.txt"
+    export TXNFLOW_WALLPAPER_RECORD="$root/stubs/desktop/wallpaper-test.txt"
     if (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null; then echo "port $port is in use" >&2; exit 1; fi
     ensure_database "$TXNFLOW_DB_NAME" fresh
-    rm -f "$TXNFLOW_OUTBOX"
+    rm -f "$TXNFLOW_OUTBOX" "$TXNFLOW_WALLPAPER_RECORD"
     start_server "$TXNFLOW_WS_URL"
     trap 'kill $server_pid 2>/dev/null' EXIT
-    dotnet test "$root/tests/TxnFlow.Tests" -nologo "$@"
+    build_desktop
+    # No shadow copies: the program's native stand-in is found beside TxnFlow.exe, as when it runs.
+    dotnet test "$root/tests/TxnFlow.Tests" -nologo "$@" -- xUnit.ShadowCopy=false
     ;;
 start)
     shift
     ensure_database "${TXNFLOW_DB_NAME:-$(setting Database.Name)}"
     export TXNFLOW_OUTBOX=${TXNFLOW_OUTBOX:-$root/outbox.txt}
     echo "Mail outbox: $TXNFLOW_OUTBOX"
+    export TXNFLOW_WALLPAPER_RECORD=${TXNFLOW_WALLPAPER_RECORD:-$root/wallpaper.txt}
+    echo "Desktop wallpaper record: $TXNFLOW_WALLPAPER_RECORD"
     start_server "${TXNFLOW_WS_URL:-$(setting Server.WebSocketUrl)}"
+    build_desktop
     dotnet build -v q -nologo "$root/001_TxnFlow/src" >/dev/null
     cd "$root/001_TxnFlow/src/bin/Debug/net48"
     if [ -n "${DISPLAY:-}" ] || [[ " $* " == *" --selftest "* ]]; then
