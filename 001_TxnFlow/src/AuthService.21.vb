@@ -45,7 +45,7 @@ Partial Public NotInheritable Class AuthService
     Public Async Function GetUserOrganizationsAsync(userId As Long) As Task(Of List(Of OrganizationInfo))
         ' Soft-deleted organizations are excluded. Each access path is an EXISTS test, so an
         ' organization matching several paths still yields one row.
-        Dim sql = "SELECT DISTINCT o.id,o.name FROM organizations o WHERE o.deleted_at IS NULL AND " &
+        Dim sql = "SELECT DISTINCT o.id,o.name,o.admin_user_id,o.created_by FROM organizations o WHERE o.deleted_at IS NULL AND " &
                   "(o.admin_user_id=@user OR EXISTS (SELECT 1 FROM org_admins a WHERE a.org_id=o.id AND a.user_id=@user) " &
                   "OR EXISTS (SELECT 1 FROM users u WHERE u.id=@user AND u.home_org_id=o.id) " &
                   "OR EXISTS (SELECT 1 FROM team_members m JOIN teams t ON t.id=m.team_id WHERE m.user_id=@user AND t.org_id=o.id)) " &
@@ -56,7 +56,7 @@ Partial Public NotInheritable Class AuthService
                 cmd.Parameters.AddWithValue("@user", userId)
                 Using reader = Await cmd.ExecuteReaderAsync()
                     While Await reader.ReadAsync()
-                        list.Add(New OrganizationInfo With {.Id = Convert.ToInt64(reader.GetValue(0)), .Name = Convert.ToString(reader.GetValue(1))})
+                        list.Add(New OrganizationInfo With {.Id = Convert.ToInt64(reader.GetValue(0)), .Name = Convert.ToString(reader.GetValue(1)), .AdminUserId = Convert.ToInt64(reader.GetValue(2)), .CreatedBy = Convert.ToInt64(reader.GetValue(3))})
                     End While
                 End Using
             End Using

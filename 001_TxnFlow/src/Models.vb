@@ -11,7 +11,9 @@ Partial Public NotInheritable Class WorkflowRepository
             ' without Commit and rolls back.
             Using tx = conn.BeginTransaction()
                 Dim workflowId As Long
-                Using cmd As New MySqlCommand("INSERT INTO workflows (org_id,name,table_columns,created_by) VALUES (@org,@name,@cols,@user)", conn, tx)
+                ' The workflow belongs to its organisation's first team (the lowest undeleted id, the
+                ' rule of GetDefaultTeamIdAsync); its runs take their team from it.
+                Using cmd As New MySqlCommand("INSERT INTO workflows (org_id,team_id,name,table_columns,created_by) VALUES (@org,(SELECT MIN(id) FROM teams WHERE org_id=@org AND deleted_at IS NULL),@name,@cols,@user)", conn, tx)
                     cmd.Parameters.AddWithValue("@org", orgId)
                     cmd.Parameters.AddWithValue("@name", name.Trim())
                     cmd.Parameters.AddWithValue("@cols", If(tableColumns, "").Trim())

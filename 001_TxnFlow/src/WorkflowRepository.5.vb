@@ -17,7 +17,7 @@ Partial Public NotInheritable Class WorkflowRepository
                 ' reveal whether the id exists.
                 If tid Is Nothing OrElse tid Is DBNull.Value Then Throw New InvalidOperationException("流程不存在或无权使用。")
                 ' Every new case starts at step order 1.
-                Using cmd As New MySqlCommand("INSERT INTO workflow_instances (workflow_id,team_id,title,created_by,current_step_order) VALUES (@wf,@team,@title,@user,1)", conn, Nothing)
+                Using cmd As New MySqlCommand("INSERT INTO workflow_instances (workflow_id,team_id,org_id,title,created_by,current_step_order) VALUES (@wf,@team,(SELECT org_id FROM workflows WHERE id=@wf),@title,@user,1)", conn, Nothing)
                     cmd.Parameters.AddWithValue("@wf", workflowId)
                     cmd.Parameters.AddWithValue("@team", Convert.ToInt64(tid))
                     cmd.Parameters.AddWithValue("@title", title.Trim())
