@@ -18,6 +18,7 @@ Public Class WorkflowForm
     Private _workflows As New List(Of WorkflowInfo)
     Private _orgCombo As ComboBox
     Private _newButton As Button
+    Private _instanceGrid As DataGridView
 
     Public Sub New(auth As AuthService, repo As WorkflowRepository, session As UserSession)
         _auth = auth
@@ -72,6 +73,38 @@ Public Class WorkflowForm
         AddButton(buttons, "刷新", AddressOf RefreshClicked)
         Me.Controls.Add(buttons)
 
+        ' The running workflows of the user's organisations: start one of the listed workflows,
+        ' then work on the selected run. The grid is added first so that it fills what the two
+        ' bars leave.
+        Dim instancePanel As New Panel With {.Dock = DockStyle.Bottom, .Height = 300}
+        _instanceGrid = New DataGridView With {
+            .Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False,
+            .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill, .SelectionMode = DataGridViewSelectionMode.FullRowSelect,
+            .MultiSelect = False, .RowHeadersVisible = False, .BackgroundColor = Color.White}
+        instancePanel.Controls.Add(_instanceGrid)
+        Dim startBar As New FlowLayoutPanel With {
+            .Dock = DockStyle.Top, .Height = 46,
+            .Padding = New Padding(12, 8, 12, 0), .WrapContents = False}
+        startBar.Controls.Add(New Label With {.Text = "流程事务", .AutoSize = True, .Margin = New Padding(0, 8, 8, 0)})
+        _workflowCombo = New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 300, .DisplayMember = "DisplayText", .Margin = New Padding(0, 4, 12, 0)}
+        startBar.Controls.Add(_workflowCombo)
+        startBar.Controls.Add(New Label With {.Text = "标题", .AutoSize = True, .Margin = New Padding(0, 8, 8, 0)})
+        _titleBox = New TextBox With {.Width = 300, .Margin = New Padding(0, 4, 8, 0)}
+        startBar.Controls.Add(_titleBox)
+        _newButton = New Button With {.Text = "发起流程", .AutoSize = True}
+        AddHandler _newButton.Click, AddressOf NewInstanceClicked
+        startBar.Controls.Add(_newButton)
+        instancePanel.Controls.Add(startBar)
+        Dim instanceButtons As New FlowLayoutPanel With {
+            .Dock = DockStyle.Bottom, .Height = 52,
+            .Padding = New Padding(12, 8, 12, 0), .WrapContents = False}
+        AddButton(instanceButtons, "流程表格", AddressOf TableClicked)
+        AddButton(instanceButtons, "流程日志", AddressOf LogsClicked)
+        AddButton(instanceButtons, "完成当前步骤", AddressOf CompleteStepClicked)
+        AddButton(instanceButtons, "添加记录", AddressOf AddNoteClicked)
+        instancePanel.Controls.Add(instanceButtons)
+        Me.Controls.Add(instancePanel)
+
         AddHandler Me.Shown, Async Sub(s, e) Await RefreshAllAsync()
     End Sub
 
@@ -84,6 +117,10 @@ Public Class WorkflowForm
     Private Function SelectedWorkflow() As WorkflowInfo
         ' Returns Nothing when no row is current, for example when the grid is empty.
         Return TryCast(_grid.CurrentRow?.DataBoundItem, WorkflowInfo)
+    End Function
+
+    Private Function SelectedInstance() As WorkflowInstanceInfo
+        Return TryCast(_instanceGrid.CurrentRow?.DataBoundItem, WorkflowInstanceInfo)
     End Function
 
     ''' <summary>
@@ -131,6 +168,23 @@ Public Class WorkflowForm
                 If _grid.Columns.Contains("StepCount") Then _grid.Columns("StepCount").HeaderText = "步骤数"
                 If _grid.Columns.Contains("CreatedByName") Then _grid.Columns("CreatedByName").HeaderText = "创建人"
                 If _grid.Columns.Contains("CreatedAt") Then _grid.Columns("CreatedAt").HeaderText = "创建时间"
+            End If
+            ' The workflows that can be started are those listed above; the runs are those of all
+            ' the user's organisations.
+            _workflowCombo.Items.Clear()
+            _workflowCombo.Items.AddRange(_workflows.ToArray())
+            If _workflowCombo.Items.Count > 0 Then _workflowCombo.SelectedIndex = 0
+            _instances = Await _repo.ListInstancesAsync()
+            _instanceGrid.DataSource = Nothing
+            _instanceGrid.DataSource = _instances
+            If _instanceGrid.Columns.Count > 0 Then
+                For Each col In {"Id", "WorkflowId", "Status", "CurrentStepOrder", "CurrentStepName"}
+                    _instanceGrid.Columns(col).Visible = False
+                Next
+                For Each h In {("WorkflowName", "流程"), ("TeamName", "团队"), ("Title", "标题"), ("CreatedByName", "发起人"),
+                               ("CreatedAt", "发起时间"), ("CompletedAt", "完成时间"), ("StatusText", "状态"), ("CurrentStepText", "当前步骤")}
+                    _instanceGrid.Columns(h.Item1).HeaderText = h.Item2
+                Next
             End If
         Catch ex As Exception
             Logging.WriteError("刷新流程定义失败", ex)
@@ -187,6 +241,60 @@ Public Class WorkflowForm
 
     Private Async Sub RefreshClicked(sender As Object, e As EventArgs)
         Await RefreshAllAsync()
+    End Sub
+
+    Private Async Sub NewInstanceClicked(sender As Object, e As EventArgs)
+        Dim wf = TryCast(_workflowCombo.SelectedItem, WorkflowInfo)
+        If wf Is Nothing Then Return
+        Try
+            Await _repo.CreateInstanceAsync(wf.Id, _titleBox.Text)
+            _titleBox.Clear()
+            Await RefreshAllAsync()
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, "流程", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        End Try
+    End Sub
+
+    Private Sub TableClicked(sender As Object, e As EventArgs)
+        Dim item = SelectedInstance()
+        If item Is Nothing Then Return
+        Using dlg As New WorkflowTableForm(_repo, item, _session)
+            dlg.ShowDialog(Me)
+        End Using
+    End Sub
+
+    Private Sub LogsClicked(sender As Object, e As EventArgs)
+        Dim item = SelectedInstance()
+        If item Is Nothing Then Return
+        Using dlg As New WorkflowLogsForm(_repo, item)
+            dlg.ShowDialog(Me)
+        End Using
+    End Sub
+
+    Private Async Sub CompleteStepClicked(sender As Object, e As EventArgs)
+        Dim item = SelectedInstance()
+        If item Is Nothing Then Return
+        Try
+            ' True means the last step was completed and the run closed.
+            Dim finished = Await _repo.CompleteStepAsync(item.Id)
+            MessageBox.Show(Me, If(finished, "流程已完成。", "已进入下一步骤。"), "流程", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Await RefreshAllAsync()
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, "流程", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        End Try
+    End Sub
+
+    Private Async Sub AddNoteClicked(sender As Object, e As EventArgs)
+        Dim item = SelectedInstance()
+        If item Is Nothing Then Return
+        Using dlg As New PromptForm("添加记录", "操作内容")
+            If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
+            Try
+                Await _repo.AddLogAsync(item.Id, dlg.Value)
+            Catch ex As Exception
+                MessageBox.Show(Me, ex.Message, "流程", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End Try
+        End Using
     End Sub
 
 End Class
