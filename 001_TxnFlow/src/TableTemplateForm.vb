@@ -136,7 +136,8 @@ Public Class TableTemplateForm : Inherits DpiForm
 
         Dim ok As New Button() With {.Text = "保存模板", .DialogResult = DialogResult.OK, .Location = New Point(680, 720), .Width = 100}
         Dim cancel As New Button() With {.Text = "取消", .DialogResult = DialogResult.Cancel, .Location = New Point(790, 720), .Width = 80}
-        Controls.Add(ok) : Controls.Add(cancel)
+        ' Brought to the front: added after the right panel, they would lie under it.
+        Controls.Add(ok) : Controls.Add(cancel) : ok.BringToFront() : cancel.BringToFront()
         AcceptButton = ok : CancelButton = cancel
 
         ' The button's DialogResult closes the form after this handler unless it is reset to None

@@ -59,6 +59,9 @@ Public Class WorkflowForm
             .BackgroundColor = Color.White
         }
         Me.Controls.Add(_grid)
+        ' Docking runs from the last control to the first, so the grid goes first to fill what the
+        ' bars leave instead of lying under the organisation bar.
+        _grid.BringToFront()
 
         Dim buttons As New FlowLayoutPanel With {
             .Dock = DockStyle.Bottom, .Height = 52,

@@ -122,8 +122,8 @@ Public Class WorkflowTableForm
             .Padding = New Padding(12, 0, 0, 0),
             .ForeColor = UiTheme.TextMuted
         }
-        Controls.Add(_titleLabel)
         Controls.Add(_subtitleLabel)
+        Controls.Add(_titleLabel)
         Controls.Add(_footerLabel)
         _footerLabel.Visible = False
         ' The footer label stays hidden and its text is painted under the last grid row instead.
@@ -138,6 +138,9 @@ Public Class WorkflowTableForm
                                            End Using
                                        End Sub
         Controls.Add(_grid)
+        ' Docking runs from the last control to the first: the title is docked before the
+        ' subtitle below it, and the grid, put first, fills what the labels and buttons leave.
+        _grid.BringToFront()
 
         Dim actions As New FlowLayoutPanel() With {.Dock = DockStyle.Bottom, .Height = 52, .Padding = New Padding(12, 8, 12, 0), .WrapContents = False}
         AddButton(actions, "新建表格行", AddressOf AddRowClicked)
@@ -161,9 +164,9 @@ Public Class WorkflowTableForm
         container.Controls.Add(b)
     End Sub
 
-    Private Sub PrintClicked(sender As Object, e As EventArgs)
+    Private Async Sub PrintClicked(sender As Object, e As EventArgs)
         Try
-            If Not _repo.GetPrintPermissionAsync(_instance.Id).GetAwaiter().GetResult() Then
+            If Not Await _repo.GetPrintPermissionAsync(_instance.Id) Then
                 MessageBox.Show(Me, "当前账号没有打印权限。", "流程表格", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Return
             End If
