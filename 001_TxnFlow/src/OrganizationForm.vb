@@ -57,6 +57,7 @@ Public Class OrganizationForm
         Dim restoreBtn = AddButton(toolbar, "恢复", AddressOf RestoreClicked)
         Dim limitBtn = AddButton(toolbar, "团队上限", AddressOf TeamLimitClicked)
         AddButton(toolbar, "申请团队数量", AddressOf RequestTeamLimitClicked)
+        AddButton(toolbar, "申请延期", AddressOf ApplyExtensionClicked).Visible = Not _isSuper
         dissolveBtn.Visible = _session.IsAdmin OrElse _canOrgLifecycle
         restoreBtn.Visible = _session.IsAdmin OrElse _canOrgLifecycle
         limitBtn.Visible = _isSuper

@@ -39,6 +39,7 @@ Public Class TeamAdminForm
                                                  .Padding = New Padding(16, 6, 16, 4), .WrapContents = False}
         AddButton(toolbar, "＋ 新建团队", AddressOf NewTeamClicked, True)
         AddButton(toolbar, "成员", AddressOf MembersClicked, False)
+        AddButton(toolbar, "邀请", AddressOf InviteByIdClicked, False)
         AddButton(toolbar, "改名", AddressOf RenameTeamClicked, False)
         ' 功能团队：仅超管且系统组织成员可见
         If _session.IsSuperAdmin AndAlso _session.IsSystemOrgMember Then

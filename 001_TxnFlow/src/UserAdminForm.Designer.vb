@@ -28,6 +28,7 @@ Partial Public Class UserAdminForm
         AddToolbarButton(toolbar, "改名", AddressOf RenameUserClicked)
         AddToolbarButton(toolbar, "启用/停用", AddressOf ToggleActiveClicked)
         AddToolbarButton(toolbar, "删除用户", AddressOf DeleteUserClicked)
+        AddToolbarButton(toolbar, "分配团队", AddressOf AssignTeamsClicked)
         AddToolbarButton(toolbar, "刷新", AddressOf RefreshClicked)
         If _session.IsReadOnly Then
             For Each b As Button In toolbar.Controls.OfType(Of Button)()
