@@ -12,7 +12,7 @@ Partial Public NotInheritable Class AuthService
             "o.created_by, o.created_at, o.expires_at, o.max_teams, o.deleted_at, " &
             "(SELECT COUNT(*) FROM teams t WHERE t.org_id = o.id AND t.deleted_at IS NULL) AS team_count, o.is_system " &
             "FROM organizations o JOIN users u ON u.id = o.admin_user_id " &
-            "WHERE o.admin_user_id = @user OR EXISTS (SELECT 1 FROM org_admins a WHERE a.org_id = o.id AND a.user_id = @user) " &
+            "WHERE o.admin_user_id = @user OR o.created_by = @user OR EXISTS (SELECT 1 FROM org_admins a WHERE a.org_id = o.id AND a.user_id = @user) " &
             "ORDER BY o.deleted_at IS NOT NULL, o.name", conn, Nothing)
             cmd.Parameters.AddWithValue("@user", userId)
             Using rd = Await cmd.ExecuteReaderAsync()

@@ -58,14 +58,14 @@ Public Class FunctionSelectForm
             .Text = "确定",
             .DialogResult = DialogResult.OK,
             .Location = New Point(240, 165),
-            .Width = 75
+            .Width = 75, .Height = 32
         }
 
         Dim cancelBtn = New Button With {
             .Text = "取消",
             .DialogResult = DialogResult.Cancel,
             .Location = New Point(325, 165),
-            .Width = 75
+            .Width = 75, .Height = 32
         }
 
         ' Values are captured only on OK, including Enter through AcceptButton. An empty team
