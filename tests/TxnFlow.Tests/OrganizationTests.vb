@@ -150,10 +150,10 @@ Public Class OrganizationTests
             New TaskItem With {.Title = title, .Scope = "team", .TeamId = team.TeamId, .DueAt = DateTime.Now.AddDays(1)})
 
         Dim teamLogs = Function(userId As Long, filter As Long?) TestData.Auth.ListOrgTeamLogsForUserAsync(userId, 7, filter)
-        Assert.Contains(Await teamLogs(team.Admin.UserId, Nothing), Function(l) l.TeamId = team.TeamId AndAlso l.Action = "team_create")
-        Assert.Contains(Await teamLogs(super.UserId, orgId), Function(l) l.TeamId = team.TeamId)
-        Assert.DoesNotContain(Await teamLogs(super.UserId, -1), Function(l) l.TeamId = team.TeamId)
-        Assert.DoesNotContain(Await teamLogs(member.UserId, Nothing), Function(l) l.TeamId = team.TeamId)
+        Assert.Contains(Await teamLogs(team.Admin.UserId, Nothing), Function(l) l.TeamId.GetValueOrDefault() = team.TeamId AndAlso l.Action = "team_create")
+        Assert.Contains(Await teamLogs(super.UserId, orgId), Function(l) l.TeamId.GetValueOrDefault() = team.TeamId)
+        Assert.DoesNotContain(Await teamLogs(super.UserId, -1), Function(l) l.TeamId.GetValueOrDefault() = team.TeamId)
+        Assert.DoesNotContain(Await teamLogs(member.UserId, Nothing), Function(l) l.TeamId.GetValueOrDefault() = team.TeamId)
         Assert.Contains(Await TestData.Auth.ListTaskLogsForUserAsync(team.Admin.UserId, 7), Function(l) l.TeamName = title)
         Assert.Contains(Await TestData.Auth.ListTaskLogsForUserAsync(member.UserId, 7), Function(l) l.TeamName = title)
     End Function
