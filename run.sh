@@ -41,10 +41,18 @@ start_server() {
     local port=${1##*:}; port=${port%%/*}
     (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null && return
     dotnet build -c Release -v q -nologo "$root/stubs/server" >/dev/null
-    nohup dotnet "$root/stubs/server/bin/Release/net10.0/TxnFlowServer.dll" "$settings" >"$root/stubs/server/server-$port.log" 2>&1 &
+    TXNFLOW_UPDATE_MANIFEST=${TXNFLOW_UPDATE_MANIFEST:-$root/stubs/server/update.json} \
+        nohup dotnet "$root/stubs/server/bin/Release/net10.0/TxnFlowServer.dll" "$settings" >"$root/stubs/server/server-$port.log" 2>&1 &
     server_pid=$!
     for _ in $(seq 60); do (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null && return; sleep 1; done
     cat "$root/stubs/server/server-$port.log" >&2; exit 1
+}
+
+# The print preview needs a printer: cups-pdf's PDF printer, when cups-pdf is installed
+start_printer() {
+    [ -e /usr/lib/cups/backend/cups-pdf ] || return 0
+    lpstat -r >/dev/null 2>&1 || service cups start >/dev/null
+    lpstat -v PDF >/dev/null 2>&1 || lpadmin -p PDF -E -v cups-pdf:/ -m lsb/usr/cups-pdf/CUPS-PDF_opt.ppd 2>/dev/null
 }
 
 # The desktop stand-in (user32's SystemParametersInfo), which the build copies beside TxnFlow.exe
@@ -78,6 +86,7 @@ start)
     export TXNFLOW_WALLPAPER_RECORD=${TXNFLOW_WALLPAPER_RECORD:-$root/wallpaper.txt}
     echo "Desktop wallpaper record: $TXNFLOW_WALLPAPER_RECORD"
     start_server "${TXNFLOW_WS_URL:-$(setting Server.WebSocketUrl)}"
+    start_printer
     build_desktop
     dotnet build -v q -nologo "$root/001_TxnFlow/src" >/dev/null
     cd "$root/001_TxnFlow/src/bin/Debug/net48"

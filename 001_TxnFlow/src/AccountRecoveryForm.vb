@@ -47,7 +47,7 @@ Public Class AccountRecoveryForm
                                              .Location = New Point(29, 50)})
 
         Dim body As New Panel With {.Dock = DockStyle.Fill, .Padding = New Padding(30, 16, 30, 12)}
-        Dim table As New TableLayoutPanel With {.Dock = DockStyle.Fill, .AutoSize = True, .ColumnCount = 2, .RowCount = 5}
+        Dim table As New TableLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True, .ColumnCount = 2, .RowCount = 5}
         table.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 82))
         table.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
 
@@ -67,7 +67,7 @@ Public Class AccountRecoveryForm
                                                 End Sub
         table.Controls.Add(showPassword, 1, 4)
 
-        _errorLabel = New Label With {.Dock = DockStyle.Fill, .Height = 38, .ForeColor = UiTheme.Danger, .Font = UiTheme.SmallFont, .TextAlign = ContentAlignment.MiddleLeft}
+        _errorLabel = New Label With {.Dock = DockStyle.Top, .Height = 38, .ForeColor = UiTheme.Danger, .Font = UiTheme.SmallFont, .TextAlign = ContentAlignment.MiddleLeft}
         ' RightToLeft flow puts the first control added on the right, so Cancel sits rightmost and
         ' the send-code button leftmost.
         Dim footer As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .FlowDirection = FlowDirection.RightToLeft, .Height = 52, .Padding = New Padding(0, 8, 0, 0)}

@@ -50,6 +50,7 @@ Public Class AdminApplicationsForm
             .RowTemplate = New DataGridViewRow With {.Height = 30},
             .DefaultCellStyle = New DataGridViewCellStyle With {
                 .Font = UiTheme.BaseFont,
+                .ForeColor = UiTheme.TextPrimary,
                 .SelectionBackColor = Color.FromArgb(219, 234, 254),
                 .SelectionForeColor = UiTheme.TextPrimary,
                 .Padding = New Padding(4, 0, 4, 0)

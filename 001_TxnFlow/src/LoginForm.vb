@@ -81,7 +81,7 @@ Public Class LoginForm
         Dim optionsPanel As New Panel With {.Dock = DockStyle.Fill, .AutoSize = True}
         _rememberCheck = New CheckBox With {.Text = "记住密码，自动登录", .AutoSize = True, .ForeColor = UiTheme.TextMuted, .Location = New Point(0, 4)}
         optionsPanel.Controls.Add(_rememberCheck)
-        _permanentCheck = New CheckBox With {.Text = "永久有效", .AutoSize = True, .ForeColor = UiTheme.TextMuted, .Location = New Point(300, 4), .Enabled = False}
+        _permanentCheck = New CheckBox With {.Text = "永久有效", .AutoSize = True, .ForeColor = UiTheme.TextMuted, .Location = New Point(0, 30), .Enabled = False}
         ' The permanent option is read only when remember is checked, so its state while disabled
         ' is ignored.
         AddHandler _rememberCheck.CheckedChanged, Sub(s, e) _permanentCheck.Enabled = _rememberCheck.Checked

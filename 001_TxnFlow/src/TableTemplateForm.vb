@@ -134,14 +134,12 @@ Public Class TableTemplateForm : Inherits DpiForm
         AddHandler _footerBox.TextChanged, Sub(s, e) _preview.Invalidate()
         AddHandler _showSubtitle.CheckedChanged, Sub(s, e) _preview.Invalidate()
 
-        Dim ok As New Button() With {.Text = "保存模板", .DialogResult = DialogResult.OK, .Location = New Point(680, 720), .Width = 100}
+        Dim ok As New Button() With {.Text = "保存模板", .Location = New Point(680, 720), .Width = 100}
         Dim cancel As New Button() With {.Text = "取消", .DialogResult = DialogResult.Cancel, .Location = New Point(790, 720), .Width = 80}
         ' Brought to the front: added after the right panel, they would lie under it.
         Controls.Add(ok) : Controls.Add(cancel) : ok.BringToFront() : cancel.BringToFront()
         AcceptButton = ok : CancelButton = cancel
 
-        ' The button's DialogResult closes the form after this handler unless it is reset to None
-        ' below.
         AddHandler ok.Click, Sub(s, e)
                                  Dim t As New TableTemplateInfo() With {
                                      .Name = _nameBox.Text.Trim(), .ShowSubtitle = _showSubtitle.Checked, .Subtitle = _subtitleBox.Text.Trim(), .Footer = _footerBox.Text.Trim(),
@@ -160,10 +158,9 @@ Public Class TableTemplateForm : Inherits DpiForm
                                      Integer.TryParse(Convert.ToString(r.Cells("colWidth").Value), w)
                                      t.Columns.Add(New TableTemplateColumn() With {.Name = cn, .Width = Math.Max(40, w)})
                                  Next
-                                 ' Resetting DialogResult to None keeps the dialog open so the
-                                 ' user can add a column.
-                                 If t.Columns.Count = 0 Then MessageBox.Show(Me, "至少保留一列。", "模板", MessageBoxButtons.OK, MessageBoxIcon.Warning) : DialogResult = DialogResult.None : Return
+                                 If t.Columns.Count = 0 Then MessageBox.Show(Me, "至少保留一列。", "模板", MessageBoxButtons.OK, MessageBoxIcon.Warning) : Return
                                  TemplateJson = t.ToJson()
+                                 DialogResult = DialogResult.OK
                              End Sub
     End Sub
 

@@ -150,6 +150,7 @@ Public Class TeamAdminForm
         _busy = True
         Try
             Dim t = Await _auth.ListTeamsForOrgAdminAsync(_session.UserId)
+            If _orgFilterId.HasValue Then t = t.Where(Function(x) Nullable.Equals(x.OrgId, _orgFilterId)).ToList()
             _teams = t
             ' Clearing first makes the grid rebind even if the same list instance comes back. The
             ' hand-made columns stay because AutoGenerateColumns is off.

@@ -96,10 +96,8 @@ Public Class WallpaperTaskModifyForm
         AddHandler _endCheck.CheckedChanged, Sub(s, e) _end.Enabled = _endCheck.Checked
         Controls.Add(l4) : Controls.Add(_due) : Controls.Add(_endCheck) : Controls.Add(_end)
 
-        Dim ok As New Button() With {.Text = "确定", .DialogResult = DialogResult.OK, .Location = New Point(390, 410), .Width = 85, .Height = 32}
+        Dim ok As New Button() With {.Text = "确定", .Location = New Point(390, 410), .Width = 85, .Height = 32}
         Dim cc As New Button() With {.Text = "取消", .DialogResult = DialogResult.Cancel, .Location = New Point(485, 410), .Width = 85, .Height = 32}
-        ' The button's DialogResult is assigned to the form before Click runs. SaveClicked can
-        ' therefore reset it to None to keep the dialog open.
         AddHandler ok.Click, AddressOf SaveClicked
         AcceptButton = ok : CancelButton = cc
         Controls.Add(ok) : Controls.Add(cc)
@@ -134,7 +132,6 @@ Public Class WallpaperTaskModifyForm
     Private Sub SaveClicked(sender As Object, e As EventArgs)
         If _teamBox.SelectedItem Is Nothing OrElse _targets.CheckedItems.Count = 0 OrElse _wallBox.SelectedItem Is Nothing Then
             MessageBox.Show(Me, "请选择团队、用户和壁纸。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Information)
-            DialogResult = DialogResult.None
             Return
         End If
 

@@ -25,7 +25,7 @@ Public Class WorkflowPickForm
         _list = New ListBox() With {.Location = New Point(20, 20), .Size = New Size(480, 310)}
         Controls.Add(_list)
 
-        Dim okBtn As New Button With {.Text = "确定", .DialogResult = DialogResult.OK, .Location = New Point(320, 350), .Width = 80}
+        Dim okBtn As New Button With {.Text = "确定", .Location = New Point(320, 350), .Width = 80}
         Dim cancelBtn As New Button With {.Text = "取消", .DialogResult = DialogResult.Cancel, .Location = New Point(410, 350), .Width = 80}
         Controls.Add(okBtn)
         Controls.Add(cancelBtn)
@@ -48,14 +48,12 @@ Public Class WorkflowPickForm
         AddHandler okBtn.Click, Sub(s, e)
                                     If _list.SelectedIndex < 0 Then
                                         MessageBox.Show(Me, "请选择流程。", "流程", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                                        ' Cancels the OK button's close so the user can pick
-                                        ' again.
-                                        DialogResult = DialogResult.None
                                     Else
                                         ' List rows are added one per workflow in _workflows
                                         ' order, so the row index maps straight to the workflow.
                                         ' Keep both in step if rows are ever filtered or sorted.
                                         SelectedWorkflowId = _workflows(_list.SelectedIndex).Id
+                                        DialogResult = DialogResult.OK
                                     End If
                                 End Sub
     End Sub

@@ -51,8 +51,8 @@ Partial Public NotInheritable Class WorkflowRepository
                     .AffectedData = If(rd.IsDBNull(8), "流程表格", Convert.ToString(rd.GetValue(8))),
                     .TableColumns = If(rd.IsDBNull(10), "", Convert.ToString(rd.GetValue(10)))
                 }
-                ' affected_variables may be a JSON string array or a plain comma list. For
-                ' example, "a, b,,c" becomes a, b, c.
+                ' affected_variables may be a JSON string array or a plain list split on CR, LF or
+                ' commas. For example, "a, b,,c" becomes a, b, c.
                 Dim affectedValue = If(rd.IsDBNull(9), "", Convert.ToString(rd.GetValue(9)))
                 If Not String.IsNullOrWhiteSpace(affectedValue) Then
                     Try
@@ -60,9 +60,9 @@ Partial Public NotInheritable Class WorkflowRepository
                         ' JSON null deserializes to Nothing and adds no variables.
                         If variables IsNot Nothing Then stepInfo.AffectedVariables.AddRange(variables)
                     Catch
-                        ' Any parse failure falls back to splitting on commas, trimming each
-                        ' item and dropping empties.
-                        stepInfo.AffectedVariables.AddRange(affectedValue.Split(","c).Select(Function(x) x.Trim()).Where(Function(x) x.Length > 0))
+                        ' Any parse failure falls back to splitting on CR, LF and commas, trimming
+                        ' each item and dropping empties.
+                        stepInfo.AffectedVariables.AddRange(affectedValue.Split(New Char() {ChrW(13), ChrW(10), ","c}).Select(Function(x) x.Trim()).Where(Function(x) x.Length > 0))
                     End Try
                 End If
             End Using

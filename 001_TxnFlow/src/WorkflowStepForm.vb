@@ -172,7 +172,6 @@ Public Class WorkflowStepForm
         ' 按钮
         Dim btnOK As New Button With {
             .Text = "确定",
-            .DialogResult = DialogResult.OK,
             .Location = New Point(260, 660),
             .Width = 80
         }
@@ -191,17 +190,12 @@ Public Class WorkflowStepForm
         AddHandler btnOK.Click, Sub(s, e)
                                     If String.IsNullOrWhiteSpace(txtStep.Text) Then
                                         MessageBox.Show(Me, "请填写步骤名称。", "流程", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                                        ' OK already carries DialogResult.OK, which is set before
-                                        ' Click runs. Resetting it to None keeps the dialog open
-                                        ' so the user can correct the input.
-                                        Me.DialogResult = DialogResult.None
                                         Return
                                     End If
                                     ' Either one checked user or one checked team is enough to
                                     ' pass. Both may also be given.
                                     If clbUsers.CheckedItems.Count = 0 AndAlso clbTeams.CheckedItems.Count = 0 Then
                                         MessageBox.Show(Me, "每个步骤至少指定一个操作人。", "流程", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                                        Me.DialogResult = DialogResult.None
                                         Return
                                     End If
 
@@ -242,6 +236,7 @@ Public Class WorkflowStepForm
                                         ' 用 Id 作为选中标识，重名也不误勾
                                         SelectedUserIds.Add(members(clbUsers.CheckedIndices(i)).Id)
                                     Next
+                                    Me.DialogResult = DialogResult.OK
                                 End Sub
 
         If selected IsNot Nothing AndAlso selected.Count > 0 Then txtStep.Text = ""

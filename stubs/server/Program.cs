@@ -8,7 +8,7 @@
 // Settings: that file (or TXNFLOW_SETTINGS), overridden by TXNFLOW_WS_URL, TXNFLOW_WS_TOKEN and
 // TXNFLOW_DB_HOST/PORT/NAME/USER/PASSWORD as in AppConfig.vb. TXNFLOW_OUTBOX names the mail outbox
 // (default: outbox.txt in the current directory); TXNFLOW_UPDATE_MANIFEST the manifest file
-// (default: update.json beside this file, copied to the build output).
+// (default: update.json in the build output; run.sh passes this folder's update.json).
 using System.Collections.Concurrent;
 using System.Globalization;
 using System.Net;

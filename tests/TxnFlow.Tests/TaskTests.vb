@@ -107,12 +107,15 @@ Public Class TaskTests
         Await Assert.ThrowsAsync(Of InvalidOperationException)(Function() aliceRepo.PurgeDeletedTaskAsync(id))
         Await TestData.RepoFor(Await TestData.SuperAsync()).PurgeDeletedTaskAsync(id)
         Assert.Null(Await TestData.ScalarAsync("SELECT id FROM tasks WHERE id = @p0", id))
+        ' The purge takes the task's steps and progress with it.
+        Assert.Null(Await TestData.ScalarAsync("SELECT task_id FROM task_progress WHERE task_id = @p0 UNION SELECT task_id FROM task_steps WHERE task_id = @p0", id))
 
         Dim old = Await aliceRepo.CreateTaskAsync(New TaskItem With {.Title = "一年前删除"})
         Await aliceRepo.DeleteTaskAsync(old)
         Await TestData.ScalarAsync("UPDATE tasks SET deleted_at = DATE_SUB(NOW(), INTERVAL 2 YEAR) WHERE id = @p0", old)
         Assert.True(Await aliceRepo.PurgeExpiredDeletedAsync() >= 1)
         Assert.Null(Await TestData.ScalarAsync("SELECT id FROM tasks WHERE id = @p0", old))
+        Assert.Null(Await TestData.ScalarAsync("SELECT task_id FROM task_progress WHERE task_id = @p0", old))
     End Function
 
     <Fact>

@@ -49,8 +49,26 @@ Public Class WorkflowTests
         Await w.Admin.UpdateWorkflowAsync(w.WorkflowId, "报销二", "", Steps(w.B.UserId, w.A.UserId).Take(1).ToList())
         listed = Assert.Single(Await w.Admin.ListWorkflowsAsync(w.OrgId))
         Assert.Equal(("报销二", 1), (listed.Name, listed.StepCount))
+        Dim run = Await Wf(w.B).CreateInstanceAsync(w.WorkflowId, "收尾")
+        Await Wf(w.B).AddTableRowAsync(run, New Dictionary(Of String, String) From {{"项目", "纸"}})
+        Await Wf(w.B).CompleteStepAsync(run)
         Await w.Admin.DeleteWorkflowAsync(w.WorkflowId)
         Assert.Empty(Await w.Admin.ListWorkflowsAsync(w.OrgId))
+        ' The delete takes the steps, their operators, the finished run, its rows and its log with it.
+        Assert.Equal(0L, Convert.ToInt64(Await TestData.ScalarAsync(
+            "SELECT (SELECT COUNT(*) FROM workflow_steps WHERE workflow_id = @p0) + (SELECT COUNT(*) FROM workflow_step_users WHERE user_id = @p1) + " &
+            "(SELECT COUNT(*) FROM workflow_instances WHERE id = @p2) + (SELECT COUNT(*) FROM workflow_table_rows WHERE instance_id = @p2) + " &
+            "(SELECT COUNT(*) FROM workflow_logs WHERE instance_id = @p2)", w.WorkflowId, w.B.UserId, run)))
+    End Function
+
+    <Fact>
+    Public Async Function TheRunningStepGetsTheVariablesItsDesignerSaved() As Task
+        Dim w = Await TwoStepAsync()
+        Dim drafts = Steps(w.A.UserId, w.B.UserId)
+        drafts(0).AffectedVariables = New List(Of String) From {"物品", "数量"}
+        Await w.Admin.UpdateWorkflowAsync(w.WorkflowId, "领用", TableTemplateInfo.Parse("物品,数量,备注").ToJson(), drafts)
+        Dim run = Await Wf(w.A).CreateInstanceAsync(w.WorkflowId, "领用")
+        Assert.Equal({"物品", "数量"}, (Await Wf(w.A).GetCurrentStepInfoAsync(run)).AffectedVariables)
     End Function
 
     <Fact>

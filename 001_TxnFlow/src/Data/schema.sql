@@ -2,8 +2,10 @@
 -- statement in the VB sources needs. Load it into a freshly created database:
 --   CREATE DATABASE txn_progress CHARACTER SET utf8mb4;
 --   mariadb txn_progress < schema.sql
--- No foreign keys (the code deletes parents before children), no seed rows (the first run's
--- SetupForm creates the super admin, the system organisation and its function teams).
+-- Foreign keys only where a delete of the parent alone must take its children (ON DELETE
+-- CASCADE: a purged task's steps and progress, a deleted workflow's steps, runs, rows and logs);
+-- no seed rows (the first run's SetupForm creates the super admin, the system organisation and
+-- its function teams).
 -- Flags are TINYINT(1) 0/1; ids are BIGINT; times are DATETIME in server local time.
 
 SET NAMES utf8mb4;
@@ -276,7 +278,8 @@ CREATE TABLE task_steps (
     created_at    DATETIME    NOT NULL DEFAULT CURRENT_TIMESTAMP,
     PRIMARY KEY (id),
     KEY ix_task_steps_task (task_id),
-    KEY ix_task_steps_user (user_id)
+    KEY ix_task_steps_user (user_id),
+    FOREIGN KEY (task_id) REFERENCES tasks (id) ON DELETE CASCADE
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 -- user_id becomes NULL when the user is deleted.
@@ -292,7 +295,8 @@ CREATE TABLE task_progress (
     PRIMARY KEY (id),
     KEY ix_task_progress_task (task_id),
     KEY ix_task_progress_user (user_id),
-    KEY ix_task_progress_created (created_at)
+    KEY ix_task_progress_created (created_at),
+    FOREIGN KEY (task_id) REFERENCES tasks (id) ON DELETE CASCADE
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 -- frequency: 'daily', 'weekly', 'monthly', 'yearly', ...; time_of_day is read back with
@@ -342,19 +346,22 @@ CREATE TABLE workflow_steps (
     affected_data      VARCHAR(200) NULL,
     affected_variables TEXT         NULL,
     PRIMARY KEY (id),
-    KEY ix_workflow_steps_workflow (workflow_id, step_order)
+    KEY ix_workflow_steps_workflow (workflow_id, step_order),
+    FOREIGN KEY (workflow_id) REFERENCES workflows (id) ON DELETE CASCADE
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE workflow_step_users (
     step_id BIGINT NOT NULL,
     user_id BIGINT NOT NULL,
-    PRIMARY KEY (step_id, user_id)
+    PRIMARY KEY (step_id, user_id),
+    FOREIGN KEY (step_id) REFERENCES workflow_steps (id) ON DELETE CASCADE
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE workflow_step_teams (
     step_id BIGINT NOT NULL,
     team_id BIGINT NOT NULL,
-    PRIMARY KEY (step_id, team_id)
+    PRIMARY KEY (step_id, team_id),
+    FOREIGN KEY (step_id) REFERENCES workflow_steps (id) ON DELETE CASCADE
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 -- status: 'running' or 'completed'.
@@ -372,7 +379,8 @@ CREATE TABLE workflow_instances (
     completed_at       DATETIME     NULL,
     PRIMARY KEY (id),
     KEY ix_workflow_instances_org (org_id),
-    KEY ix_workflow_instances_workflow (workflow_id)
+    KEY ix_workflow_instances_workflow (workflow_id),
+    FOREIGN KEY (workflow_id) REFERENCES workflows (id) ON DELETE CASCADE
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE workflow_logs (
@@ -384,7 +392,8 @@ CREATE TABLE workflow_logs (
     note        TEXT        NULL,
     created_at  DATETIME    NOT NULL DEFAULT CURRENT_TIMESTAMP,
     PRIMARY KEY (id),
-    KEY ix_workflow_logs_instance (instance_id)
+    KEY ix_workflow_logs_instance (instance_id),
+    FOREIGN KEY (instance_id) REFERENCES workflow_instances (id) ON DELETE CASCADE
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 -- data_json: a JSON object of column name -> text; status: 'pending', 'approved', 'rejected'.
@@ -399,7 +408,8 @@ CREATE TABLE workflow_table_rows (
     reviewed_by BIGINT      NULL,
     reviewed_at DATETIME    NULL,
     PRIMARY KEY (id),
-    KEY ix_workflow_table_rows_instance (instance_id)
+    KEY ix_workflow_table_rows_instance (instance_id),
+    FOREIGN KEY (instance_id) REFERENCES workflow_instances (id) ON DELETE CASCADE
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 -- definition: the table template as JSON.
