@@ -51,7 +51,10 @@ start_server() {
 # The print preview needs a printer: cups-pdf's PDF printer, when cups-pdf is installed
 start_printer() {
     [ -e /usr/lib/cups/backend/cups-pdf ] || return 0
-    lpstat -r >/dev/null 2>&1 || service cups start >/dev/null
+    if ! lpstat -r | grep -q 'scheduler is running'; then
+        service cups start >/dev/null
+        for _ in $(seq 20); do lpstat -r | grep -q 'scheduler is running' && break; sleep 0.5; done
+    fi
     lpstat -v PDF >/dev/null 2>&1 || lpadmin -p PDF -E -v cups-pdf:/ -m lsb/usr/cups-pdf/CUPS-PDF_opt.ppd 2>/dev/null
 }
 
