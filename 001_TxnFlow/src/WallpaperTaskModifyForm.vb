@@ -151,8 +151,9 @@ Public Class WallpaperTaskModifyForm
             Dim members As List(Of UserInfo) = Await _auth.ListTeamMembersAsync(team.Id)
             _targets.Items.Clear()
             For Each member In members
-                ' Only the task's current target user starts checked.
-                _targets.Items.Add(member, member.Id = _task.TargetUserId)
+                ' Only the task's current target user starts checked. Checked through
+                ' SetItemChecked, which Mono draws; Items.Add(item, True) on a shown list it does not.
+                _targets.SetItemChecked(_targets.Items.Add(member), member.Id = _task.TargetUserId)
             Next
 
             LoadWalls()
