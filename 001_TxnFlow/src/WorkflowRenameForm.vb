@@ -52,7 +52,7 @@ Public Class WorkflowRenameForm
                                       End Using
                                   End Sub
 
-        Dim okBtn As New Button With {.Text = "保存", .Location = New Point(310, 170), .Width = 80}
+        Dim okBtn As New Button With {.Text = "保存", .DialogResult = DialogResult.OK, .Location = New Point(310, 170), .Width = 80}
         Dim cancelBtn As New Button With {.Text = "取消", .DialogResult = DialogResult.Cancel, .Location = New Point(400, 170), .Width = 80}
         Controls.Add(okBtn)
         Controls.Add(cancelBtn)
@@ -62,12 +62,14 @@ Public Class WorkflowRenameForm
         AddHandler okBtn.Click, Sub(s, e)
                                     If String.IsNullOrWhiteSpace(nameBox.Text) Then
                                         MessageBox.Show(Me, "请填写流程名称。", "流程", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                                        ' Keeps the dialog open. Whitespace-only names are
+                                        ' rejected as well as empty ones.
+                                        DialogResult = DialogResult.None
                                     Else
                                         ' Only the trimmed name is returned, e.g. "  Intake  "
                                         ' becomes "Intake".
                                         WorkflowName = nameBox.Text.Trim()
                                         TableColumns = _columns
-                                        DialogResult = DialogResult.OK
                                     End If
                                 End Sub
     End Sub
