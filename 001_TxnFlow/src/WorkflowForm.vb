@@ -174,9 +174,11 @@ Public Class WorkflowForm
             End If
             ' The workflows that can be started are those listed above; the runs are those of all
             ' the user's organisations.
+            ' The chosen workflow stays chosen while it is still listed.
+            Dim chosen = TryCast(_workflowCombo.SelectedItem, WorkflowInfo)
             _workflowCombo.Items.Clear()
             _workflowCombo.Items.AddRange(_workflows.ToArray())
-            If _workflowCombo.Items.Count > 0 Then _workflowCombo.SelectedIndex = 0
+            If _workflowCombo.Items.Count > 0 Then _workflowCombo.SelectedIndex = Math.Max(0, _workflows.FindIndex(Function(w) chosen IsNot Nothing AndAlso w.Id = chosen.Id))
             _instances = Await _repo.ListInstancesAsync()
             _instanceGrid.DataSource = Nothing
             _instanceGrid.DataSource = _instances

@@ -238,8 +238,6 @@ Public Class WorkflowStepForm
                                     Next
                                     Me.DialogResult = DialogResult.OK
                                 End Sub
-
-        If selected IsNot Nothing AndAlso selected.Count > 0 Then txtStep.Text = ""
     End Sub
 
 End Class
