@@ -172,9 +172,8 @@ Public Class WorkflowForm
                 If _grid.Columns.Contains("CreatedByName") Then _grid.Columns("CreatedByName").HeaderText = "创建人"
                 If _grid.Columns.Contains("CreatedAt") Then _grid.Columns("CreatedAt").HeaderText = "创建时间"
             End If
-            ' The workflows that can be started are those listed above; the runs are those of all
-            ' the user's organisations.
-            ' The chosen workflow stays chosen while it is still listed.
+            ' The workflows that can be started are those listed above, and the chosen one stays
+            ' chosen while it is still listed; the runs are those of all the user's organisations.
             Dim chosen = TryCast(_workflowCombo.SelectedItem, WorkflowInfo)
             _workflowCombo.Items.Clear()
             _workflowCombo.Items.AddRange(_workflows.ToArray())
