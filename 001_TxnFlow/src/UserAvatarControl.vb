@@ -7,11 +7,12 @@ Public Class UserAvatarControl
 
     ''' <summary>
     ''' One client with a 20-second timeout is shared by every avatar control. The cache and the
-    ''' pending set are shared too, and both are only touched inside SyncLock AvatarCache.
+    ''' pending loads, each with the controls waiting for it, are shared too, and both are only
+    ''' touched inside SyncLock AvatarCache.
     ''' </summary>
     Private Shared ReadOnly SharedHttp As New HttpClient() With {.Timeout = TimeSpan.FromSeconds(20)}
     Private Shared ReadOnly AvatarCache As New Dictionary(Of String, Image)(StringComparer.OrdinalIgnoreCase)
-    Private Shared ReadOnly PendingLoads As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+    Private Shared ReadOnly PendingLoads As New Dictionary(Of String, List(Of UserAvatarControl))(StringComparer.OrdinalIgnoreCase)
 
     Private _avatarUrl As String = ""
     Private _avatarImage As Image
@@ -62,7 +63,7 @@ Public Class UserAvatarControl
         BackColor = Color.Transparent
     End Sub
 
-    Private Sub LoadAvatarFromUrl()
+    Private Async Sub LoadAvatarFromUrl()
         ' Without both a URL and a key the image is cleared. This also discards anything set
         ' earlier through AvatarImage.
         If String.IsNullOrWhiteSpace(_avatarUrl) OrElse String.IsNullOrWhiteSpace(_apiKey) Then
@@ -80,46 +81,48 @@ Public Class UserAvatarControl
                 Return
             End If
 
-            ' A download for this key is already queued. This control returns without an image and
-            ' is not updated when that download finishes.
-            If PendingLoads.Contains(cacheKey) Then
+            ' A download for this key is already running. This control waits for it and gets the
+            ' image when it finishes.
+            Dim waiting As List(Of UserAvatarControl) = Nothing
+            If PendingLoads.TryGetValue(cacheKey, waiting) Then
+                waiting.Add(Me)
                 Return
             End If
 
-            PendingLoads.Add(cacheKey)
+            PendingLoads.Add(cacheKey, New List(Of UserAvatarControl) From {Me})
         End SyncLock
 
         Dim targetKey = cacheKey
         Dim targetUrl = _avatarUrl
         Dim targetApiKey = _apiKey
-        Dim targetControl As UserAvatarControl = Me
 
-        ' BeginInvoke needs a created window handle. The download then runs later on the UI
-        ' thread, after the property setter has returned.
-        BeginInvoke(Sub()
-                        Try
-                            Dim img = DownloadAvatar(targetUrl, targetApiKey)
-                            SyncLock AvatarCache
-                                PendingLoads.Remove(targetKey)
-                                If img IsNot Nothing Then
-                                    AvatarCache(targetKey) = img
-                                    ' The properties may have changed while the download was
-                                    ' queued. The image is still cached, but it is only applied if
-                                    ' this control still shows the same URL and key.
-                                    If targetControl._avatarUrl = targetUrl AndAlso targetControl._apiKey = targetApiKey Then
-                                        targetControl._avatarImage = img
-                                        targetControl.Invalidate()
-                                    End If
-                                End If
-                            End SyncLock
-                        Catch
-                            ' Any failure clears the pending mark without caching anything, so a
-                            ' later property change can retry the download.
-                            SyncLock AvatarCache
-                                PendingLoads.Remove(targetKey)
-                            End SyncLock
-                        End Try
-                    End Sub)
+        ' The download runs on a worker thread. What follows the Await runs on the UI thread
+        ' again, after the property setter has returned.
+        Try
+            Dim img = Await Task.Run(Function() DownloadAvatar(targetUrl, targetApiKey))
+            SyncLock AvatarCache
+                Dim waiting = PendingLoads(targetKey)
+                PendingLoads.Remove(targetKey)
+                If img IsNot Nothing Then
+                    AvatarCache(targetKey) = img
+                    ' The properties may have changed while the download ran. The image is still
+                    ' cached, but it is only applied to a control that still shows the same URL
+                    ' and key.
+                    For Each targetControl In waiting
+                        If targetControl._avatarUrl = targetUrl AndAlso targetControl._apiKey = targetApiKey Then
+                            targetControl._avatarImage = img
+                            targetControl.Invalidate()
+                        End If
+                    Next
+                End If
+            End SyncLock
+        Catch
+            ' Any failure clears the pending mark without caching anything, so a later property
+            ' change can retry the download.
+            SyncLock AvatarCache
+                PendingLoads.Remove(targetKey)
+            End SyncLock
+        End Try
     End Sub
 
     Private Shared Function DownloadAvatar(url As String, apiKey As String) As Image

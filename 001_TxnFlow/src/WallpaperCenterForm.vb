@@ -239,6 +239,8 @@ Public Class WallpaperCenterForm
         If item Is Nothing Then Return
         Try
             Dim bytes = Await WallpaperRepository.GetDataAsync(item.Id)
+            ' A later selection may have been loaded first. This older result is dropped.
+            If _wallGrid.CurrentRow Is Nothing OrElse _wallGrid.CurrentRow.DataBoundItem IsNot item Then Return
             ' The image is copied into a new Bitmap so the preview does not depend on dataStream,
             ' which is disposed when this block ends.
             Using dataStream As New MemoryStream(bytes), loaded = Image.FromStream(dataStream)
@@ -251,7 +253,10 @@ Public Class WallpaperCenterForm
         Catch
             ' Any failure to fetch or decode the wallpaper just clears the preview instead of
             ' showing an error.
+            If _wallGrid.CurrentRow Is Nothing OrElse _wallGrid.CurrentRow.DataBoundItem IsNot item Then Return
+            Dim failedOld = _preview.Image
             _preview.Image = Nothing
+            failedOld?.Dispose()
         End Try
     End Sub
 End Class

@@ -113,6 +113,8 @@ Public Class WallpaperTaskCreateForm
         Try
             Dim t = DirectCast(_teamBox.SelectedItem, TeamInfo)
             Dim members = Await _auth.ListTeamMembersAsync(t.Id)
+            ' A later team change may have been answered first. This older answer is dropped.
+            If _teamBox.SelectedItem IsNot t Then Return
             _targets.Items.Clear()
             For Each m In members : _targets.Items.Add(m, False) : Next
             ' The new members are all unchecked, so this clears the wallpaper list and the
@@ -128,11 +130,15 @@ Public Class WallpaperTaskCreateForm
         ' list and the preview are emptied.
         Dim u = _targets.CheckedItems.Cast(Of UserInfo)().FirstOrDefault()
         If u Is Nothing Then
+            Dim old = _preview.Image
             _wallBox.DataSource = Nothing : _preview.Image = Nothing
+            old?.Dispose()
             Return
         End If
         Try
             Dim walls = Await WallpaperRepository.ListAsync(u.Id)
+            ' A later check may have been answered first. This older answer is dropped.
+            If _targets.CheckedItems.Cast(Of UserInfo)().FirstOrDefault() IsNot u Then Return
             _wallBox.DataSource = Nothing
             _wallBox.DataSource = walls
             ' DisplayMember is set again after the rebinding so that items still show by Name.
@@ -145,9 +151,11 @@ Public Class WallpaperTaskCreateForm
 
     Private Async Sub WallChanged(sender As Object, e As EventArgs)
         If _wallBox.SelectedItem Is Nothing Then Return
+        Dim wall = DirectCast(_wallBox.SelectedItem, WallpaperInfo)
         Try
-            Dim wall = DirectCast(_wallBox.SelectedItem, WallpaperInfo)
             Dim data = Await WallpaperRepository.GetDataAsync(wall.Id)
+            ' A later selection may have been loaded first. This older result is dropped.
+            If _wallBox.SelectedItem IsNot wall Then Return
             Using ms As New MemoryStream(data)
                 Using img As Image = Image.FromStream(ms)
                     Dim old = _preview.Image
@@ -158,6 +166,12 @@ Public Class WallpaperTaskCreateForm
                 End Using
             End Using
         Catch
+            ' A wallpaper that cannot be fetched or decoded empties the preview.
+            If _wallBox.SelectedItem Is wall Then
+                Dim old = _preview.Image
+                _preview.Image = Nothing
+                old?.Dispose()
+            End If
         End Try
     End Sub
 
@@ -187,6 +201,8 @@ Public Class WallpaperTaskCreateForm
             MessageBox.Show(Me, "请选择团队、目标用户和壁纸。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If
+        Dim okButton = DirectCast(sender, Button)
+        okButton.Enabled = False
         Try
             Dim team = DirectCast(_teamBox.SelectedItem, TeamInfo)
             Dim wall = DirectCast(_wallBox.SelectedItem, WallpaperInfo)
@@ -211,6 +227,8 @@ Public Class WallpaperTaskCreateForm
             Close()
         Catch ex As Exception
             MessageBox.Show(Me, "创建失败：" & ex.Message, "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Finally
+            okButton.Enabled = True
         End Try
     End Sub
 End Class

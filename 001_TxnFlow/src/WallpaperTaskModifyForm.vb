@@ -149,6 +149,8 @@ Public Class WallpaperTaskModifyForm
 
             Dim team = CType(_teamBox.SelectedItem, TeamInfo)
             Dim members As List(Of UserInfo) = Await _auth.ListTeamMembersAsync(team.Id)
+            ' A later team change may have been answered first. This older answer is dropped.
+            If _teamBox.SelectedItem IsNot team Then Return
             _targets.Items.Clear()
             For Each member In members
                 ' Only the task's current target user starts checked. Checked through
@@ -172,6 +174,8 @@ Public Class WallpaperTaskModifyForm
 
         Try
             Dim walls As List(Of WallpaperInfo) = Await WallpaperRepository.ListAsync(target.Id)
+            ' A later check may have been answered first. This older answer is dropped.
+            If _targets.CheckedItems.Cast(Of UserInfo)().FirstOrDefault() IsNot target Then Return
             _wallBox.DataSource = Nothing
             ' Binding can change the selection and raise WallChanged before the loop below picks
             ' the task's wallpaper.
@@ -193,7 +197,7 @@ Public Class WallpaperTaskModifyForm
     End Function
 
     ''' <summary>
-    ''' Any load or decode failure is swallowed, leaving the previous preview in place.
+    ''' Any load or decode failure is not reported; it empties the preview.
     ''' </summary>
     Private Async Sub WallChanged(sender As Object, e As EventArgs)
         ' Ignore selection change events raised without a valid selection
@@ -201,8 +205,11 @@ Public Class WallpaperTaskModifyForm
             Return
         End If
 
+        Dim wall = DirectCast(_wallBox.SelectedItem, WallpaperInfo)
         Try
-            Dim data As Byte() = Await WallpaperRepository.GetDataAsync(DirectCast(_wallBox.SelectedItem, WallpaperInfo).Id)
+            Dim data As Byte() = Await WallpaperRepository.GetDataAsync(wall.Id)
+            ' A later selection may have been loaded first. This older result is dropped.
+            If _wallBox.SelectedItem IsNot wall Then Return
             Using ms = New MemoryStream(data)
                 Using source = Image.FromStream(ms)
                     Dim old = _preview.Image
@@ -215,6 +222,11 @@ Public Class WallpaperTaskModifyForm
                 End Using
             End Using
         Catch
+            If _wallBox.SelectedItem Is wall Then
+                Dim old = _preview.Image
+                _preview.Image = Nothing
+                If old IsNot Nothing Then old.Dispose()
+            End If
         End Try
     End Sub
 End Class
