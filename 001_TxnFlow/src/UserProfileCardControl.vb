@@ -229,29 +229,29 @@ Public Class UserProfileCardControl
             Dim weightCenter = New PointF(rc.X + rc.Width * 0.53F, rc.Y + rc.Height * 0.485F)
             DrawWeightMark(g, weightCenter, CInt(rc.Width * 0.16F), cStrokeAccent, cStrokePrimary)
 
-            Using path As New GraphicsPath()
-                path.FillMode = Drawing2D.FillMode.Winding
+            Dim path As New GraphicsPath()
+            path.FillMode = Drawing2D.FillMode.Winding
 
-                ' Offsets are relative to rc and rounded by CInt. At 86x86 the circle is 10 pixels
-                ' wide at (47, 30) inside rc.
-                Dim circleSize = CInt(rc.Width * 0.12F)
-                Dim circleX = CInt(rc.Width * 0.55F)
-                Dim circleY = CInt(rc.Height * 0.35F)
-                path.AddEllipse(rc.X + circleX, rc.Y + circleY, circleSize, circleSize)
+            ' Offsets are relative to rc and rounded by CInt. At 86x86 the circle is 10 pixels
+            ' wide at (47, 30) inside rc.
+            Dim circleSize = CInt(rc.Width * 0.12F)
+            Dim circleX = CInt(rc.Width * 0.55F)
+            Dim circleY = CInt(rc.Height * 0.35F)
+            path.AddEllipse(rc.X + circleX, rc.Y + circleY, circleSize, circleSize)
 
-                Dim squareSize = CInt(rc.Width * 0.1F)
-                Dim squareX = CInt(rc.Width * 0.55F)
-                Dim squareY = CInt(rc.Height * 0.65F)
-                Dim squarePoints = {New Point(rc.X + squareX, rc.Y + squareY),
-                                    New Point(rc.X + squareX + squareSize, rc.Y + squareY),
-                                    New Point(rc.X + squareX + squareSize, rc.Y + squareY + squareSize),
-                                    New Point(rc.X + squareX, rc.Y + squareY + squareSize)}
-                path.AddPolygon(squarePoints)
+            Dim squareSize = CInt(rc.Width * 0.1F)
+            Dim squareX = CInt(rc.Width * 0.55F)
+            Dim squareY = CInt(rc.Height * 0.65F)
+            Dim squarePoints = {New Point(rc.X + squareX, rc.Y + squareY),
+                                New Point(rc.X + squareX + squareSize, rc.Y + squareY),
+                                New Point(rc.X + squareX + squareSize, rc.Y + squareY + squareSize),
+                                New Point(rc.X + squareX, rc.Y + squareY + squareSize)}
+            path.AddPolygon(squarePoints)
 
-                ' The circle and the square are only outlined, so the path's fill mode has no effect
-                ' on the result.
-                g.DrawPath(cStrokeInfo, path)
-            End Using
+            ' The circle and the square are only outlined, so the path's fill mode has no effect
+            ' on the result.
+            g.DrawPath(cStrokeInfo, path)
+            path.Dispose()
         End Using
     End Sub
 
