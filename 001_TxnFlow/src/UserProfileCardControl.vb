@@ -251,6 +251,7 @@ Public Class UserProfileCardControl
             ' The circle and the square are only outlined, so the path's fill mode has no effect
             ' on the result.
             g.DrawPath(cStrokeInfo, path)
+            path.Dispose()
         End Using
     End Sub
 
