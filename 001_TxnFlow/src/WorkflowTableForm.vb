@@ -189,6 +189,8 @@ Public Class WorkflowTableForm
             Dim pageIndex As Integer = 0
             ' pageIndex lives outside the handler so each PrintPage call resumes where the
             ' previous page stopped; every page repeats the title, subtitle and column header.
+            ' Each run (the preview, then the printout from it) starts again at the first row.
+            AddHandler pages.BeginPrint, Sub(s, e) pageIndex = 0
             AddHandler pages.PrintPage, Sub(s, e)
                                             Dim g = e.Graphics
                                             Dim y As Integer = e.MarginBounds.Top
@@ -197,21 +199,24 @@ Public Class WorkflowTableForm
                                                 g.DrawString(_titleLabel.Text, boldFont, Brushes.Black, e.MarginBounds.Left, y)
                                                 y += 34
                                                 If _template.ShowSubtitle AndAlso Not String.IsNullOrWhiteSpace(FormatInfo(_template.Subtitle, "表前")) Then
-                                                    g.DrawString(FormatInfo(_template.Subtitle, "表前"), New Font(printFont.FontFamily, Math.Max(6, _template.SubtitleFontSize)), Brushes.Black, e.MarginBounds.Left, y)
+                                                    Using subtitleFont As New Font(printFont.FontFamily, Math.Max(6, _template.SubtitleFontSize))
+                                                        g.DrawString(FormatInfo(_template.Subtitle, "表前"), subtitleFont, Brushes.Black, e.MarginBounds.Left, y)
+                                                    End Using
                                                     y += 24
                                                 End If
-                                                ' Print widths are template widths scaled to fill
-                                                ' the margin width, with 120 for columns beyond the
-                                                ' template. Template widths 100 and 300 plus one
-                                                ' extra column give a total of 520; on a 650 margin
-                                                ' width they become 125, 375 and 150.
+                                                ' Print widths are the widths of the template
+                                                ' columns of the same name scaled to fill the margin
+                                                ' width, with 120 for columns not in the template.
+                                                ' Template widths 100 and 300 plus one extra column
+                                                ' give a total of 520; on a 650 margin width they
+                                                ' become 125, 375 and 150.
                                                 Dim total As Double = 0
-                                                For i = 0 To _columns.Count - 1
-                                                    total += If(i < _template.Columns.Count, _template.Columns(i).Width, 120)
+                                                For Each column In _columns
+                                                    total += If(_template.Columns.FirstOrDefault(Function(c) c.Name = column)?.Width, 120)
                                                 Next
                                                 Dim widths As New List(Of Double)
-                                                For i = 0 To _columns.Count - 1
-                                                    Dim columnWidth = If(i < _template.Columns.Count, _template.Columns(i).Width, 120)
+                                                For Each column In _columns
+                                                    Dim columnWidth = If(_template.Columns.FirstOrDefault(Function(c) c.Name = column)?.Width, 120)
                                                     widths.Add(e.MarginBounds.Width * columnWidth / Math.Max(1, total))
                                                 Next
                                                 Dim x As Double = e.MarginBounds.Left
@@ -233,8 +238,8 @@ Public Class WorkflowTableForm
                                                     y += 24
                                                     ' The page ends once less than one 24-unit line
                                                     ' remains, and the next page starts with the
-                                                    ' following row.
-                                                    If y > e.MarginBounds.Bottom - 24 Then
+                                                    ' following row, if there is one.
+                                                    If y > e.MarginBounds.Bottom - 24 AndAlso index < rows.Count - 1 Then
                                                         pageIndex = index + 1
                                                         e.HasMorePages = True
                                                         Return
@@ -257,7 +262,7 @@ Public Class WorkflowTableForm
             _step = Await _repo.GetCurrentStepInfoAsync(_instance.Id)
             Dim columnsText = Await _repo.GetTableColumnsAsync(_instance.Id)
             _template = TableTemplateInfo.Parse(columnsText)
-            _columns = _template.ColumnNames()
+            _columns = _template.ColumnNames().Distinct().ToList()
             If _step IsNot Nothing AndAlso _step.AffectedVariables.Count > 0 Then
                 ' Affected variables without a header, outer or footer prefix are column
                 ' selectors; if there are none, all template columns are kept.
@@ -269,10 +274,10 @@ Public Class WorkflowTableForm
                         Dim currentIndex As Integer = 1
                         ' Repeated template column names are numbered by occurrence, so for
                         ' columns A, B, A the selector "A#2" matches the second A and "A" matches
-                        ' every A.
+                        ' every A. A row holds one value per name, so each name is shown once.
                         If counters.ContainsKey(column.Name) Then currentIndex = counters(column.Name) + 1
                         counters(column.Name) = currentIndex
-                        If templateColumns.Contains(column.Name) OrElse templateColumns.Contains(column.Name & "#" & currentIndex) Then
+                        If Not displayColumns.Contains(column.Name) AndAlso (templateColumns.Contains(column.Name) OrElse templateColumns.Contains(column.Name & "#" & currentIndex)) Then
                             displayColumns.Add(column.Name)
                         End If
                     Next
@@ -302,10 +307,11 @@ Public Class WorkflowTableForm
             Next
             _grid.DataSource = dt
             If _grid.Columns.Contains("Id") Then _grid.Columns("Id").Visible = False
-            ' Grid widths are matched to template columns by position, up to the shorter of the
-            ' two lists, with a minimum of 40; if either list is empty the loop does not run.
-            For i = 0 To CInt(Math.Min(_columns.Count - 1, _template.Columns.Count - 1))
-                If _grid.Columns.Contains(_columns(i)) Then _grid.Columns(_columns(i)).Width = Math.Max(40, _template.Columns(i).Width)
+            ' Grid widths are taken from the template column of the same name, with a minimum of
+            ' 40; columns not in the template keep the grid's width.
+            For Each column In _columns
+                Dim templateColumn = _template.Columns.FirstOrDefault(Function(c) c.Name = column)
+                If templateColumn IsNot Nothing AndAlso _grid.Columns.Contains(column) Then _grid.Columns(column).Width = Math.Max(40, templateColumn.Width)
             Next
             Dim displayTitle = If(String.IsNullOrWhiteSpace(_template.Name), _instance.Title, _template.Name)
             If Not String.IsNullOrWhiteSpace(_template.OrgName) Then displayTitle &= "（" & _template.OrgName & "）"
