@@ -99,8 +99,8 @@ Public Class WorkflowRowForm
             boxes(col) = box
             y += 52
         Next
-        Dim ok As New Button With {.Text = "确定", .DialogResult = DialogResult.OK, .Location = New Point(310, ClientSize.Height - 48), .Width = 80}
-        Dim cancel As New Button With {.Text = "取消", .DialogResult = DialogResult.Cancel, .Location = New Point(400, ClientSize.Height - 48), .Width = 80}
+        Dim ok As New Button With {.Text = "确定", .DialogResult = DialogResult.OK, .Location = New Point(310, Math.Max(ClientSize.Height - 48, y)), .Width = 80}
+        Dim cancel As New Button With {.Text = "取消", .DialogResult = DialogResult.Cancel, .Location = New Point(400, Math.Max(ClientSize.Height - 48, y)), .Width = 80}
         panel.Controls.Add(ok)
         panel.Controls.Add(cancel)
         AcceptButton = ok

@@ -155,7 +155,7 @@ Public Class TableTemplateForm : Inherits DpiForm
                                      Dim cn As String = Convert.ToString(r.Cells("colName").Value).Trim()
                                      If cn.Length = 0 Then Continue For
                                      Dim w As Integer = 120
-                                     Integer.TryParse(Convert.ToString(r.Cells("colWidth").Value), w)
+                                     If Not Integer.TryParse(Convert.ToString(r.Cells("colWidth").Value), w) Then w = 120
                                      t.Columns.Add(New TableTemplateColumn() With {.Name = cn, .Width = Math.Max(40, w)})
                                  Next
                                  If t.Columns.Count = 0 Then MessageBox.Show(Me, "至少保留一列。", "模板", MessageBoxButtons.OK, MessageBoxIcon.Warning) : Return
@@ -197,7 +197,7 @@ Public Class TableTemplateForm : Inherits DpiForm
             Dim cn As String = Convert.ToString(r.Cells(0).Value).Trim()
             If cn.Length = 0 Then Continue For
             Dim w As Integer = 120
-            Integer.TryParse(Convert.ToString(r.Cells(1).Value), w)
+            If Not Integer.TryParse(Convert.ToString(r.Cells(1).Value), w) Then w = 120
             t.Columns.Add(New TableTemplateColumn() With {.Name = cn, .Width = Math.Max(40, w)})
         Next
 
@@ -252,7 +252,10 @@ Public Class TableTemplateForm : Inherits DpiForm
             End Using
             ' The footer sits 12px below the sixth sample row.
             If t.Footer.Length > 0 Then g.DrawString(t.Footer, fFooter, Brushes.Black, New RectangleF(px + 16, topY + t.HeaderHeight + 6 * t.RowHeight + 12, pw - 32, 60))
-            g.DrawString("A4 打印区域", New Font(Font.FontFamily, 8), Brushes.Gray, px + 8, py + ph - 16)
+            Using fArea As New Font(Font.FontFamily, 8)
+                g.DrawString("A4 打印区域", fArea, Brushes.Gray, px + 8, py + ph - 16)
+            End Using
+            fTitle.Dispose() : fSub.Dispose() : fFooter.Dispose() : fName.Dispose()
         End Using
         ' Reports the unscaled template values, not the shrunken preview sizes.
         _infoLabel.Text = "A4 预览　列数：" & t.Columns.Count & "　行高：" & t.RowHeight & "px　表头：" & t.HeaderHeight & "px"

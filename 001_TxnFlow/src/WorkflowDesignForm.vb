@@ -250,7 +250,7 @@ Partial Public Class WorkflowDesignForm
                     .AffectedVariables = [step].AffectedVariables
                 }
                 _steps.Add(draft)
-                _stepList.Items.Add(draft.Name)
+                _stepList.Items.Add(_steps.Count.ToString() & ". " & draft.Name)
             Next
         Catch ex As Exception
             MessageBox.Show(Me, ex.Message, "流程", MessageBoxButtons.OK, MessageBoxIcon.Warning)

@@ -46,13 +46,15 @@ Partial Public NotInheritable Class WorkflowRepository
                         Dim rawVar = If(rd.IsDBNull(7), "", Convert.ToString(rd.GetValue(7)))
                         If Not String.IsNullOrWhiteSpace(rawVar) Then
                             ' The column holds either a JSON string array or a plain list split on
-                            ' CR, LF or commas. For example, "a, b\r\nc" gives a, b, c. Malformed
-                            ' JSON is swallowed and leaves the list empty.
+                            ' CR, LF or commas. For example, "a, b\r\nc" gives a, b, c. Text that
+                            ' starts with "[" but is not JSON is read as a plain list.
                             If rawVar.TrimStart().StartsWith("[") Then
                                 Try
                                     Dim arr = Text.Json.JsonSerializer.Deserialize(Of List(Of String))(rawVar)
                                     If arr IsNot Nothing Then [step].AffectedVariables.AddRange(arr)
                                 Catch
+                                    [step].AffectedVariables.AddRange(
+                                        rawVar.Split(New Char() {ChrW(13), ChrW(10), ","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(x) x.Trim()).Where(Function(x) x.Length > 0))
                                 End Try
                             Else
                                 [step].AffectedVariables.AddRange(

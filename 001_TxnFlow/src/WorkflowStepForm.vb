@@ -2,7 +2,8 @@ Imports TxnFlow.Resources
 
 ''' <summary>
 ''' Modal editor for one workflow step. Results are written to the public properties only when OK
-''' passes validation; after Cancel they keep their defaults.
+''' passes validation; after Cancel they keep their defaults. AffectedData has no control and keeps
+''' the value passed in.
 ''' </summary>
 Public Class WorkflowStepForm
     Inherits DpiForm
@@ -51,6 +52,7 @@ Public Class WorkflowStepForm
                    Optional selectedTeams As List(Of Long) = Nothing)
         Me.Text = title
         Me.Font = UiTheme.BaseFont
+        Me.AffectedData = affectedData
         StartPosition = FormStartPosition.CenterParent
         ClientSize = New Size(460, 760)
         FormBorderStyle = FormBorderStyle.FixedDialog
