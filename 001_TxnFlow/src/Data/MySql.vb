@@ -101,7 +101,7 @@ Public Class MySqlConnection
     Public Async Function OpenAsync() As Task
         ' Opening again keeps the existing id.
         If Not String.IsNullOrWhiteSpace(_connectionId) Then Return
-        _connectionId = Await WebSocketRpc.Instance.OpenConnectionAsync()
+        _connectionId = Await WebSocketRpc.Instance.OpenConnectionAsync().ConfigureAwait(False)
     End Function
 
 
