@@ -54,12 +54,11 @@ Public Module AdminApplicationRepository
     Public Function GetPendingAdminApplications() As List(Of AdminApplicationInfo)
         CheckDatabase(True)
         Dim list As New List(Of AdminApplicationInfo)
-        ' Only rejected rows are filtered out, so approved applications are listed as well.
         Dim cmd As New MySqlCommand(
             "SELECT A.id, A.user_id, U.username, U.display_name, A.reason, A.status, A.created_at
              FROM admin_applications A
              JOIN users U ON U.id = A.user_id
-             WHERE A.status <> 'rejected'
+             WHERE A.status = 'pending'
              ORDER BY A.created_at DESC")
         Dim result As DataTable = SqlOperate(cmd)
         For Each row As DataRow In result.Rows
@@ -106,6 +105,12 @@ Public Module AdminApplicationRepository
     Public Sub ApproveAdminApplication(appId As Long)
 
         CheckDatabase(True)
+
+        ' Only a pending application is approved; approving it again changes nothing.
+        Dim chkCmd As New MySqlCommand(
+            "SELECT COUNT(*) FROM admin_applications WHERE id=@id AND status='pending'")
+        AddParam(chkCmd, "@id", appId)
+        If CLng(SqlOperate(chkCmd).Rows(0).Item(0)) = 0 Then Return
 
         ' 将申请改为已通过
         Dim cmd As New MySqlCommand(

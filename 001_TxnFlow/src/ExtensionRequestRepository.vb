@@ -113,8 +113,6 @@ Public Module ExtensionRequestRepository
         CheckDatabase(True)
         Dim requests As New List(Of ExtensionRequestInfo)
 
-        ' Only rejected rows are filtered out, so approved requests come back along with pending
-        ' ones.
         Dim sql =
             "SELECT r.id, r.org_id, o.name, r.requested_by, u.display_name,
                     r.requested_days, r.reason,
@@ -126,11 +124,11 @@ Public Module ExtensionRequestRepository
              JOIN users u ON u.id = r.requested_by
              LEFT JOIN team_roles tr ON tr.id = r.assign_role_id
              LEFT JOIN users nu ON nu.id = r.notify_user_id
-             WHERE r.status <> 'rejected'"
+             WHERE r.status = 'pending'"
 
+        ' An empty list names no organization, so it returns none; only Nothing is unfiltered.
+        If orgIds IsNot Nothing AndAlso orgIds.Count = 0 Then Return requests
         Dim cmd As MySqlCommand
-        ' Nothing and an empty list both take the unfiltered branch, so an empty list returns
-        ' every organization's requests.
         If orgIds IsNot Nothing AndAlso orgIds.Count > 0 Then
             Dim placeholders = String.Join(",", orgIds.Select(Function(id, idx) "@oid" & idx))
             cmd = New MySqlCommand(sql & $" AND r.org_id IN ({placeholders}) ORDER BY r.created_at DESC")
@@ -202,10 +200,14 @@ Public Module ExtensionRequestRepository
 
     ''' <summary>审批通过后，更新申请记录的状态并为机构续期相应天数</summary>
     Public Sub ApproveExtensionRequest(requestId As Long, orgId As Long, requestedDays As Integer)
-        ' The two updates are separate statements. The extension runs even when the first update
-        ' matched no pending row, so every call adds the days again. orgId and requestedDays come
-        ' from the caller and are not read from the request row.
+        ' The two updates are separate statements, run only for a pending request. orgId and
+        ' requestedDays come from the caller and are not read from the request row.
         CheckDatabase(True)
+
+        Dim chkCmd As New MySqlCommand(
+            "SELECT COUNT(*) FROM org_extension_requests WHERE id=@id AND status='pending'")
+        AddParam(chkCmd, "@id", requestId)
+        If CLng(SqlOperate(chkCmd).Rows(0).Item(0)) = 0 Then Return
 
         ' 更新请求状态
         Dim cmd As New MySqlCommand(

@@ -92,19 +92,17 @@ Public Module TeamLimitRepository
         CheckDatabase(True)
         Dim requests As New List(Of TeamLimitRequestInfo)
 
-        ' Only rejected rows are filtered out, so approved requests come back along with pending
-        ' ones.
         Dim sql =
             "SELECT r.id, r.org_id, o.name, r.requested_by, u.display_name,
                     r.requested_max, r.reason, r.status, r.created_at
              FROM org_team_limit_requests r
              JOIN orgs o ON o.id = r.org_id
              JOIN users u ON u.id = r.requested_by
-             WHERE r.status <> 'rejected'"
+             WHERE r.status = 'pending'"
 
+        ' An empty list names no organization, so it returns none; only Nothing is unfiltered.
+        If orgIds IsNot Nothing AndAlso orgIds.Count = 0 Then Return requests
         Dim cmd As MySqlCommand
-        ' Nothing and an empty list both take the unfiltered branch, so an empty list returns
-        ' every organization's requests, not none.
         If orgIds IsNot Nothing AndAlso orgIds.Count > 0 Then
             ' Each id gets its own numbered parameter, so no id is written into the SQL text. For
             ' example, three ids give "@oid0,@oid1,@oid2".
