@@ -97,6 +97,9 @@ Public NotInheritable Class TransferService
             If Not String.IsNullOrWhiteSpace(targetRoleName) Then
                 Throw New InvalidOperationException("事务不能移交给角色。")
             End If
+            If Not teamId.HasValue Then
+                Throw New InvalidOperationException("事件不属于团队，不能移交。")
+            End If
             If Not targetUserId.HasValue Then
                 Throw New InvalidOperationException("请选择本团队内的接收人。")
             End If
