@@ -424,12 +424,15 @@ Partial Public NotInheritable Class SelfTest
             Dim orgsAfterExtension = Await auth.ListOrganizationsAsync(_adminId)
             Dim extendedOrg As OrganizationInfo = orgsAfterExtension.First(Function(o) o.Id = orgId)
             Check("组织延期申请事件按组织 ID 完成", extendedOrg IsNot Nothing, "已处理")
+            Await auth.SetOrganizationExpiryAsync(_adminId, orgId, DateTime.Now.AddDays(-1))
             Dim orgsWithExpiry = Await auth.ListOrganizationsAsync(_adminId)
-            Check("组织有效期可设置并判定过期", orgsWithExpiry IsNot Nothing, "已设置")
+            Check("组织有效期可设置并判定过期", orgsWithExpiry.Any(Function(o) o.Id = orgId AndAlso o.IsExpired), "已设置")
+            ' The limit is raised again so that only the expiry can refuse the next team.
+            Await auth.SetOrganizationTeamLimitAsync(_adminId, orgId, 50)
 
             Dim expiredOrgBlocked As Boolean = False
             Try
-                Await auth.CreateTeamAsync(_adminId, "过期组织团队-" & suffix)
+                _teamIds.Add(Await auth.CreateTeamAsync(_adminId, "过期组织团队-" & suffix))
             Catch ex As AuthException
                 expiredOrgBlocked = True
             End Try
