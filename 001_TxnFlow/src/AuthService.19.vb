@@ -15,9 +15,10 @@ Partial Public NotInheritable Class AuthService
                 Using tx = conn.BeginTransaction()
                     Dim orgId As Long? = Nothing
                     ' Matches an organization the user owns or is listed in org_admins for,
-                    ' skipping deleted ones. LIMIT 1 keeps one row if several match.
+                    ' skipping deleted ones. The lowest id is kept if several match. Its row stays
+                    ' locked until the commit, so concurrent creates count the teams one by one.
                     Using cmdOrg As New MySqlCommand(
-                        "SELECT id FROM organizations o WHERE (o.admin_user_id = @admin OR EXISTS (SELECT 1 FROM org_admins a WHERE a.org_id = o.id AND a.user_id = @admin)) AND o.deleted_at IS NULL LIMIT 1",
+                        "SELECT id FROM organizations o WHERE (o.admin_user_id = @admin OR EXISTS (SELECT 1 FROM org_admins a WHERE a.org_id = o.id AND a.user_id = @admin)) AND o.deleted_at IS NULL ORDER BY o.id LIMIT 1 FOR UPDATE",
                         conn, tx)
                         cmdOrg.Parameters.AddWithValue("@admin", adminUserId)
                         Dim orgObj = Await cmdOrg.ExecuteScalarAsync()

@@ -114,6 +114,6 @@ Partial Public NotInheritable Class AuthService
             addCmd.Parameters.AddWithValue("@user", userId)
             Await addCmd.ExecuteNonQueryAsync()
         End Using
-        Await WriteOrgLogAsync(conn, orgId, teamId, userId, "team_member_add", note, Nothing)
+        Await WriteOrgLogAsync(conn, orgId, teamId, actorId, "team_member_add", note, Nothing)
     End Function
 End Class

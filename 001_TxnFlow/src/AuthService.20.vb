@@ -16,7 +16,7 @@ Partial Public NotInheritable Class AuthService
         displayName = If(displayName, "").Trim()
         If username.Length < 3 Then Throw New AuthException("用户名至少 3 个字符。")
         If displayName.Length = 0 Then Throw New AuthException("请填写姓名。")
-        If password.Length < 6 Then Throw New AuthException("密码至少 6 位。")
+        If If(password, "").Length < 6 Then Throw New AuthException("密码至少 6 位。")
         Try
             Using conn = Await OpenAsync()
                 ' home_org_id：admin 创建者所在的组织（super_admin 跳过组织归属）

@@ -21,7 +21,7 @@ Partial Public NotInheritable Class AuthService
         displayName = If(displayName, "").Trim()
         If username.Length < 3 Then Throw New AuthException("用户名至少 3 个字符。")
         If displayName.Length = 0 Then Throw New AuthException("请填写姓名。")
-        If password.Length < 6 Then Throw New AuthException("密码至少 6 位。")
+        If If(password, "").Length < 6 Then Throw New AuthException("密码至少 6 位。")
         ' A null expiry means no expiry and is stored as NULL.
         If expiresAt.HasValue AndAlso expiresAt.Value <= Date.Now Then
             Throw New AuthException("有效期必须晚于当前时间。")

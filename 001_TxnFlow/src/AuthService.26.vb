@@ -27,7 +27,7 @@ Partial Public NotInheritable Class AuthService
         ' A missing session is refused the same way as a read-only account.
         If me0 Is Nothing OrElse me0.IsReadOnly Then Throw New AuthException("当前账号为只读状态，不能申请加入团队。")
         Using conn = Await OpenAsync()
-            Using teamCheck As New MySqlCommand("SELECT COUNT(*) FROM teams WHERE id = @team", conn, Nothing)
+            Using teamCheck As New MySqlCommand("SELECT COUNT(*) FROM teams WHERE id = @team AND deleted_at IS NULL", conn, Nothing)
                 teamCheck.Parameters.AddWithValue("@team", teamId)
                 If Convert.ToInt32(Await teamCheck.ExecuteScalarAsync()) = 0 Then Throw New AuthException("团队 ID 不存在。")
             End Using

@@ -52,9 +52,10 @@ Partial Public NotInheritable Class AuthService
                     orgId = Convert.ToInt64(r.GetValue(0)) : newMax = Convert.ToInt32(r.GetValue(1))
                 End Using
             End Using
-            Using cmd As New MySqlCommand("UPDATE org_team_limit_requests SET status = @status, reviewed_by = @user, reviewed_at = NOW() WHERE id = @id", conn, Nothing)
+            ' Only the reviewer whose update still finds the row pending goes on.
+            Using cmd As New MySqlCommand("UPDATE org_team_limit_requests SET status = @status, reviewed_by = @user, reviewed_at = NOW() WHERE id = @id AND status = 'pending'", conn, Nothing)
                 cmd.Parameters.AddWithValue("@status", If(approve, "approved", "rejected")) : cmd.Parameters.AddWithValue("@user", userId) : cmd.Parameters.AddWithValue("@id", requestId)
-                Await cmd.ExecuteNonQueryAsync()
+                If Await cmd.ExecuteNonQueryAsync() = 0 Then Throw New AuthException("申请不存在或已处理。")
             End Using
             If approve Then
                 ' The requested value replaces max_teams outright rather than adding to it, so a
