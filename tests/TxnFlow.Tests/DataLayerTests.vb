@@ -77,4 +77,45 @@ Public Class DataLayerTests
             End Using
         End Using
     End Function
+
+    ''' <summary>A UI thread's context: what is posted runs only when the thread pumps it.</summary>
+    Private NotInheritable Class UiContext
+        Inherits Threading.SynchronizationContext
+        Public ReadOnly Queue As New Collections.Concurrent.BlockingCollection(Of Action)()
+
+        Public Overrides Sub Post(d As Threading.SendOrPostCallback, state As Object)
+            Queue.Add(Sub() d(state))
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub CommandOpensItsConnectionOnAUiThread()
+        Dim ui As New UiContext()
+        Dim run = Task.Run(Function()
+                               Threading.SynchronizationContext.SetSynchronizationContext(ui)
+                               Using conn As New MySqlConnection(TestData.Config.BuildConnectionString()), cmd As New MySqlCommand("SELECT 7", conn)
+                                   Dim pending = cmd.ExecuteScalarAsync()
+                                   Dim work As Action = Nothing
+                                   While Not pending.IsCompleted
+                                       If ui.Queue.TryTake(work, 100) Then work()
+                                   End While
+                                   Return pending.Result
+                               End Using
+                           End Function)
+        Assert.True(run.Wait(TimeSpan.FromSeconds(20)), "the command never returned")
+        Assert.Equal(7L, Convert.ToInt64(run.Result))
+    End Sub
+
+    ' The older repositories, over the synchronous helpers.
+    <Fact>
+    Public Async Function ApprovedAdminApplicationLeavesThePendingListAndStaysApprovedOnce() As Task
+        Dim user = Await TestData.NewUserAsync()
+        Dim id = AdminApplicationRepository.CreateAdminApplication(user.UserId, "申请")
+        Assert.Contains(AdminApplicationRepository.GetPendingAdminApplications(), Function(a) a.Id = id)
+        AdminApplicationRepository.ApproveAdminApplication(id)
+        Assert.DoesNotContain(AdminApplicationRepository.GetPendingAdminApplications(), Function(a) a.Id = id)
+        Await TestData.ScalarAsync("UPDATE users SET admin_expires_at = '2030-01-01' WHERE id = @p0", user.UserId)
+        AdminApplicationRepository.ApproveAdminApplication(id)
+        Assert.Equal(New DateTime(2030, 1, 1), Convert.ToDateTime(Await TestData.ScalarAsync("SELECT admin_expires_at FROM users WHERE id = @p0", user.UserId)))
+    End Function
 End Class

@@ -92,6 +92,19 @@ Public Class TaskTests
     End Function
 
     <Fact>
+    Public Async Function RoleTaskWithoutATeamIsRefusedWithAMessage() As Task
+        Dim org = Await TestData.NewOrganizationAsync()
+        Dim member = Await TestData.NewUserAsync()
+        Dim roleId = Await TestData.Auth.CreateOrgRoleAsync(org.Admin.UserId, org.OrgId, TestData.Unique("角色"))
+        Await TestData.Auth.AddOrgRoleMemberAsync(org.Admin.UserId, roleId, member.UserId)
+        Dim id = Await TestData.RepoFor(member).CreateTaskAsync(New TaskItem With {.Title = "角色事务"})
+        Await TestData.ScalarAsync("UPDATE tasks SET scope = 'role', role_id = @p0 WHERE id = @p1", roleId, id)
+        Dim ex = Await Assert.ThrowsAsync(Of InvalidOperationException)(
+            Function() New TransferService().TransferTaskAsync(member.UserId, id, org.Admin.UserId, "", "", ""))
+        Assert.Equal("事件不属于团队，不能移交。", ex.Message)
+    End Function
+
+    <Fact>
     Public Async Function DeletedTasksAreRestoredByTheOwnerAndPurgedBySuperAdmins() As Task
         Dim t = Await TeamOfTwoAsync()
         Dim aliceRepo = TestData.RepoFor(t.Alice)
