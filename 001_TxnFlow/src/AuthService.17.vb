@@ -68,7 +68,7 @@ Partial Public NotInheritable Class AuthService
                     Using c4 As New MySqlCommand(
                         "INSERT INTO users (username, email, display_name, password_hash, created_by, is_admin, is_super_admin, is_test_account, is_active, is_self_registered) VALUES ('TestSuper', 'test_super@txnflow.local', '测试超级管理员', @hash, @user, 1, 1, 1, 1, 0)",
                         conn, trx)
-                        c4.Parameters.AddWithValue("@hash", PasswordHasher.Hash("123456"))
+                        c4.Parameters.AddWithValue("@hash", PasswordHasher.Hash(Guid.NewGuid().ToString("N")))
                         c4.Parameters.AddWithValue("@user", newId)
                         Await c4.ExecuteNonQueryAsync()
                         testUserId = c4.LastInsertedId
