@@ -69,18 +69,20 @@ Partial Public NotInheritable Class AuthService
                  "DELETE FROM users WHERE id = @id"
              }
 
-            For Each sql As String In delStmts
-                Using cmd As New MySqlCommand(sql, conn, Nothing)
-                    cmd.Parameters.AddWithValue("@id", targetUserId)
-                    Await cmd.ExecuteNonQueryAsync()
-                End Using
-            Next
+            Using trx = conn.BeginTransaction()
+                For Each sql As String In delStmts
+                    Using cmd As New MySqlCommand(sql, conn, trx)
+                        cmd.Parameters.AddWithValue("@id", targetUserId)
+                        Await cmd.ExecuteNonQueryAsync()
+                    End Using
+                Next
 
-            ' The log entry is written only after every delete statement has run without throwing.
-            ' It records the target id, since the users row is already gone.
-            Await WriteOrgLogAsync(conn, Nothing, Nothing, adminUserId, "user_delete",
-                    $"删除用户：{targetUserId}", Nothing)
-
+                ' The log entry is written only after every delete statement has run without throwing.
+                ' It records the target id, since the users row is already gone.
+                Await WriteOrgLogAsync(conn, Nothing, Nothing, adminUserId, "user_delete",
+                        $"删除用户：{targetUserId}", Nothing)
+                trx.Commit()
+            End Using
 
         End Using
     End Function
