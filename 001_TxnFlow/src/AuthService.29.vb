@@ -89,6 +89,17 @@ Partial Public NotInheritable Class AuthService
                 ' The affected row count is not checked.
                 Await removeMemberCmd.ExecuteNonQueryAsync()
             End Using
+            Using removeManagerCmd As New MySqlCommand("DELETE FROM team_managers WHERE team_id = @team AND user_id = @user", conn, Nothing)
+                removeManagerCmd.Parameters.AddWithValue("@team", teamId)
+                removeManagerCmd.Parameters.AddWithValue("@user", userId)
+                Await removeManagerCmd.ExecuteNonQueryAsync()
+            End Using
+            ' As when leaving: admin right in the organisation goes once no team of it lists the user.
+            Using removeAdminCmd As New MySqlCommand("DELETE FROM org_admins WHERE user_id = @user AND org_id = (SELECT org_id FROM teams WHERE id = @team) AND NOT EXISTS (SELECT 1 FROM team_members m JOIN teams t ON t.id = m.team_id WHERE m.user_id = @user AND t.org_id = org_admins.org_id)", conn, Nothing)
+                removeAdminCmd.Parameters.AddWithValue("@team", teamId)
+                removeAdminCmd.Parameters.AddWithValue("@user", userId)
+                Await removeAdminCmd.ExecuteNonQueryAsync()
+            End Using
         End Using
     End Function
 
