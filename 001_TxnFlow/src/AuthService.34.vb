@@ -66,13 +66,14 @@ Partial Public NotInheritable Class AuthService
     Public Async Function GetMyOrganizationAsync(adminUserId As Long) As Task(Of OrganizationInfo)
         Await EnsureAdminAsync(adminUserId)
         Using conn = Await OpenAsync()
-        ' Deleted organizations are not filtered out; callers can tell them apart by DeletedAt.
+        ' Deleted organizations are not filtered out, but a live one comes first; callers can tell
+        ' them apart by DeletedAt.
         Using cmd As New MySqlCommand(
             "SELECT o.id, o.name, o.admin_user_id, u.display_name AS admin_name, " &
             "o.created_by, o.created_at, o.expires_at, o.max_teams, o.deleted_at, " &
             "(SELECT COUNT(*) FROM teams t WHERE t.org_id = o.id AND t.deleted_at IS NULL) AS team_count, o.is_system " &
             "FROM organizations o JOIN users u ON u.id = o.admin_user_id " &
-            "WHERE o.admin_user_id = @admin", conn, Nothing)
+            "WHERE o.admin_user_id = @admin ORDER BY o.deleted_at IS NOT NULL, o.id DESC", conn, Nothing)
             cmd.Parameters.AddWithValue("@admin", adminUserId)
             Using rd = Await cmd.ExecuteReaderAsync()
                 ' Only the first matching row is read.
