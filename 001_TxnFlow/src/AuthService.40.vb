@@ -13,13 +13,15 @@ Partial Public NotInheritable Class AuthService
         name = (If(name, "")).Trim()
         If name.Length = 0 Then Throw New AuthException("组织名称不能为空。")
         Dim cn = Await OpenAsync()
+        Dim tx As MySqlTransaction = Nothing
         Try
-            Dim quotaCmd As New MySqlCommand("SELECT org_create_quota FROM users WHERE id = @id", cn)
+            tx = cn.BeginTransaction()
+            Dim quotaCmd As New MySqlCommand("SELECT org_create_quota FROM users WHERE id = @id FOR UPDATE", cn, tx)
             Try
                 quotaCmd.Parameters.AddWithValue("@id", adminUserId)
                 ' The quota is read again from the database because the session value checked
-                ' above may be stale. A missing user row yields Nothing, which converts to 0 and
-                ' is rejected.
+                ' above may be stale, and the row stays locked until the transaction ends. A
+                ' missing user row yields Nothing, which converts to 0 and is rejected.
                 Dim quota = Convert.ToInt32(Await quotaCmd.ExecuteScalarAsync())
                 If quota <= 0 Then Throw New AuthException("没有可创建组织数量，请先申请。")
             Finally
@@ -51,6 +53,7 @@ Partial Public NotInheritable Class AuthService
                     Finally
                         If setAdmin IsNot Nothing Then setAdmin.Dispose()
                     End Try
+                    tx.Commit()
                     Return orgId
                 Finally
                     If cmd IsNot Nothing Then cmd.Dispose()
@@ -59,6 +62,7 @@ Partial Public NotInheritable Class AuthService
                 Throw New AuthException("组织名称已存在，或你已经是组织管理员。")
             End Try
         Finally
+            If tx IsNot Nothing Then tx.Dispose()
             If cn IsNot Nothing Then cn.Dispose()
         End Try
     End Function
