@@ -27,7 +27,7 @@ Partial Public NotInheritable Class AuthService
         ' the team or the target user.
         Await EnsureTeamManagerOrOrgAdminAsync(adminUserId, teamId)
 
-        Using conn = Await OpenAsync()
+        Using conn = Await OpenAsync(), trx = conn.BeginTransaction()
             Dim orgId As Long?
             Using cmdOrg As New MySqlCommand("SELECT org_id FROM teams WHERE id = @id", conn, Nothing)
                 cmdOrg.Parameters.AddWithValue("@id", teamId)
@@ -109,6 +109,7 @@ Partial Public NotInheritable Class AuthService
                 Await cmd.ExecuteNonQueryAsync()
             End Using
             Await WriteOrgLogAsync(conn, orgId, teamId, adminUserId, "team_manager_grant", $"授予团队管理权：{managerUserId}", Nothing)
+            trx.Commit()
         End Using
     End Function
 
