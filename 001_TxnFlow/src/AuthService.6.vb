@@ -55,11 +55,11 @@ Partial Public NotInheritable Class AuthService
             End Using
             ' This runs only after the pending check above, so an application that is already
             ' reviewed or missing throws before any row is changed.
-            Using cmd As New MySqlCommand("UPDATE admin_applications SET status = @status, reviewed_by = @super, reviewed_at = NOW() WHERE id = @id", conn, Nothing)
+            Using cmd As New MySqlCommand("UPDATE admin_applications SET status = @status, reviewed_by = @super, reviewed_at = NOW() WHERE id = @id AND status = 'pending'", conn, Nothing)
                 cmd.Parameters.AddWithValue("@status", If(approve, "approved", "rejected"))
                 cmd.Parameters.AddWithValue("@super", superUserId)
                 cmd.Parameters.AddWithValue("@id", applicationId)
-                Await cmd.ExecuteNonQueryAsync()
+                If Await cmd.ExecuteNonQueryAsync() = 0 Then Throw New AuthException("申请不存在或已处理。")
             End Using
             If approve Then
                 ' Only approval changes the quota: it adds one organisation-creation allowance. A
