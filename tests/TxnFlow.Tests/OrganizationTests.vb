@@ -29,12 +29,24 @@ Public Class OrganizationTests
         Await TestData.Auth.ApplyForAdminAsync(user.UserId, "要建组织")
         Dim application = (Await TestData.Auth.ListAdminApplicationsAsync(super.UserId)).Single(Function(a) a.UserId = user.UserId)
         Await TestData.Auth.ReviewAdminApplicationAsync(super.UserId, application.Id, True)
+        Dim taken = (Await OrgAsync(super, org.OrgId)).Name
+        Await Assert.ThrowsAsync(Of AuthException)(Function() TestData.Auth.CreateMyOrganizationAsync(user.UserId, taken))
         Dim own = Await TestData.Auth.CreateMyOrganizationAsync(user.UserId, TestData.Unique("组织"))
         Dim session = Await TestData.Auth.GetSessionAsync(user.UserId)
         Assert.True(session.IsAdmin)
         Assert.Equal(0, session.OrgCreateQuota)
         Assert.Equal(user.UserId, (Await OrgAsync(super, own)).CreatedBy)
         Await Assert.ThrowsAsync(Of AuthException)(Function() TestData.Auth.CreateMyOrganizationAsync(user.UserId, TestData.Unique("组织")))
+    End Function
+
+    <Fact>
+    Public Async Function LastAllowanceCreatesOneOrganisationWhenUsedTwiceAtOnce() As Task
+        Dim user = Await TestData.NewUserAsync()
+        Await TestData.ScalarAsync("UPDATE users SET org_create_quota = 1 WHERE id = @p0", user.UserId)
+        Dim both = Task.WhenAll(TestData.Auth.CreateMyOrganizationAsync(user.UserId, TestData.Unique("组织")),
+                                TestData.Auth.CreateMyOrganizationAsync(user.UserId, TestData.Unique("组织")))
+        Await Assert.ThrowsAsync(Of AuthException)(Function() both)
+        Assert.Equal(0, (Await TestData.Auth.GetSessionAsync(user.UserId)).OrgCreateQuota)
     End Function
 
     <Fact>
@@ -73,6 +85,33 @@ Public Class OrganizationTests
         Assert.Contains(org.OrgId, (Await TestData.Auth.ListMyOrganizationsAsync(creator)).Select(Function(o) o.Id))
         Await TestData.Auth.ClearOrganizationAdministratorAsync(creator, org.OrgId)
         Assert.Equal(creator, (Await OrgAsync(super, org.OrgId)).AdminUserId)
+    End Function
+
+    <Fact>
+    Public Async Function AdministratorOfADissolvedOrganisationGetsTheLiveOne() As Task
+        Dim super = Await TestData.SuperAsync()
+        Dim admin = Await TestData.NewUserAsync(super, True)
+        Dim dissolved = Await TestData.Auth.CreateOrganizationAsync(super.UserId, TestData.Unique("组织"), admin.UserId)
+        Await TestData.Auth.DissolveOrganizationAsync(super.UserId, dissolved)
+        Dim live = Await TestData.Auth.CreateOrganizationAsync(super.UserId, TestData.Unique("组织"), admin.UserId)
+        Assert.Equal(live, (Await TestData.Auth.GetMyOrganizationAsync(admin.UserId)).Id)
+    End Function
+
+    <Fact>
+    Public Async Function TeamManagerRightsGoWithTheMembershipAndARefusedGrantAddsNoMember() As Task
+        Dim org = Await TestData.NewOrganizationAsync()
+        Dim admin = org.Admin.UserId
+        Dim teamId = Await TestData.Auth.CreateTeamAsync(admin, TestData.Unique("团队"))
+        Dim member = Await AccountAsync(admin)
+        Await TestData.Auth.AddTeamMemberDirectAsync(admin, teamId, member)
+        Await TestData.Auth.GrantTeamManagerAsync(admin, teamId, member)
+        Await TestData.Auth.RemoveTeamMemberAsync(admin, teamId, member)
+        Assert.DoesNotContain(member, Await TestData.Auth.ListTeamManagerIdsAsync(teamId))
+
+        ' A super admin already holds management rights, so the grant is refused.
+        Dim super = (Await TestData.SuperAsync()).UserId
+        Await Assert.ThrowsAsync(Of AuthException)(Function() TestData.Auth.GrantTeamManagerAsync(admin, teamId, super))
+        Assert.DoesNotContain(super, Await TestData.Auth.GetTeamMemberIdsAsync(teamId))
     End Function
 
     <Fact>

@@ -28,6 +28,7 @@ Public Class SessionTests
         Assert.True(super.IsSystemOrgMember)
         Assert.Equal({"approval", "extension", "team_limit"}, super.Teams.Select(Function(t) t.FunctionType).OrderBy(Function(t) t))
         Await Assert.ThrowsAsync(Of AuthException)(Function() TestData.Auth.CreateFirstAdminAsync("second", "第二个", TestData.Password))
+        Await Assert.ThrowsAsync(Of AuthException)(Function() TestData.Auth.LoginAsync("TestSuper", "123456"))
     End Function
 
     <Fact>
@@ -116,6 +117,18 @@ Public Class SessionTests
         Dim application = Assert.Single(await TestData.Auth.ListAdminApplicationsAsync(super.UserId), Function(a) a.UserId = user.UserId)
         Assert.Equal("pending", application.Status)
         Await TestData.Auth.ReviewAdminApplicationAsync(super.UserId, application.Id, True)
+        Assert.Equal(1, (Await TestData.Auth.GetSessionAsync(user.UserId)).OrgCreateQuota)
+    End Function
+
+    <Fact>
+    Public Async Function ApplicationApprovedTwiceAtOnceGivesOneAllowance() As Task
+        Dim super = Await TestData.SuperAsync()
+        Dim user = Await TestData.NewUserAsync()
+        Await TestData.Auth.ApplyForAdminAsync(user.UserId, "双击批准")
+        Dim application = Assert.Single(Await TestData.Auth.ListAdminApplicationsAsync(super.UserId), Function(a) a.UserId = user.UserId)
+        Dim both = Task.WhenAll(TestData.Auth.ReviewAdminApplicationAsync(super.UserId, application.Id, True),
+                                TestData.Auth.ReviewAdminApplicationAsync(super.UserId, application.Id, True))
+        Await Assert.ThrowsAsync(Of AuthException)(Function() both)
         Assert.Equal(1, (Await TestData.Auth.GetSessionAsync(user.UserId)).OrgCreateQuota)
     End Function
 End Class
