@@ -49,7 +49,7 @@ Partial Public NotInheritable Class AuthService
                     If Convert.ToInt32(Await cmd.ExecuteScalarAsync().ConfigureAwait(False)) = 0 Then
                         Using insert As New MySqlCommand(
                             "INSERT INTO users (username, email, display_name, password_hash, created_by, is_admin, is_super_admin, is_test_account, is_active, is_self_registered) VALUES ('TestSuper', 'test_super@txnflow.local', '测试超级管理员', @hash, @user, 1, 1, 1, 1, 0)", conn, trx)
-                            insert.Parameters.AddWithValue("@hash", PasswordHasher.Hash("123456"))
+                            insert.Parameters.AddWithValue("@hash", PasswordHasher.Hash(Guid.NewGuid().ToString("N")))
                             insert.Parameters.AddWithValue("@user", superUserId)
                             Await insert.ExecuteNonQueryAsync().ConfigureAwait(False)
                             Using member As New MySqlCommand("INSERT IGNORE INTO team_members (team_id, user_id) SELECT id, @user FROM teams WHERE org_id = @org", conn, trx)
