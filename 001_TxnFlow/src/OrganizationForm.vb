@@ -223,8 +223,8 @@ Public Class OrganizationForm
         If Not _isSuper AndAlso Not _canOrgCreate Then
             ' Users without super or org_create rights take the self-create path. It creates an
             ' organization for themselves, and does nothing without a message if they already have
-            ' one.
-            If _orgs.Count > 0 Then Return
+            ' one and no create quota left.
+            If _orgs.Count > 0 AndAlso _session.OrgCreateQuota <= 0 Then Return
             Using namePrompt As New PromptForm("新建组织", "组织名称", False, False)
                 If namePrompt.ShowDialog(Me) <> DialogResult.OK Then Return
                 Try
@@ -302,7 +302,13 @@ Public Class OrganizationForm
             MessageBox.Show(Me, "TnxFlow系统管理组织不能移交创建者。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If
-        Dim members = Await _auth.ListOrganizationMembersAsync(org.Id)
+        Dim members As List(Of UserInfo)
+        Try
+            members = Await _auth.ListOrganizationMembersAsync(org.Id)
+        Catch ex As Exception
+            MessageBox.Show(Me, "移交创建者失败：" & ex.Message, "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End Try
         Using picker As New UserPickerForm("移交创建者", $"从「{org.Name}」成员选择，或输入用户名/ID", members)
             If picker.ShowDialog(Me) <> DialogResult.OK Then Return
             Try

@@ -225,26 +225,31 @@ Partial Public Class SystemEventsForm
     End Sub
 
     Private Async Function RefreshAllAsync() As Task
-        If _canApproval Then
-            _orgItems = Await _auth.ListAdminApplicationsAsync(_session.UserId)
-            ' Clearing DataSource first makes the grid drop its old rows and rebind even if the
-            ' same list instance comes back, since a List(Of T) raises no change notifications.
-            _orgGrid.DataSource = Nothing
-            _orgGrid.DataSource = _orgItems
-        End If
-        If _canExtension Then
-            _extItems = Await _auth.ListExtensionRequestsAsync(_session.UserId)
-            _extGrid.DataSource = Nothing
-            _extGrid.DataSource = _extItems
-        End If
-        If _canTeamLimit Then
-            _limitItems = Await _auth.ListTeamLimitRequestsAsync(_session.UserId)
-            _limitGrid.DataSource = Nothing
-            _limitGrid.DataSource = _limitItems
-        End If
-        ' The three lists start as empty lists, so a tab the user has no permission for is counted
-        ' as 0 rather than hitting Nothing.
-        Me._status.Text = $"创建组织 {_orgItems.Count} 条 · 延期 {_extItems.Count} 条 · 团队数量 {_limitItems.Count} 条"
+        Try
+            If _canApproval Then
+                _orgItems = Await _auth.ListAdminApplicationsAsync(_session.UserId)
+                ' Clearing DataSource first makes the grid drop its old rows and rebind even if the
+                ' same list instance comes back, since a List(Of T) raises no change notifications.
+                _orgGrid.DataSource = Nothing
+                _orgGrid.DataSource = _orgItems
+            End If
+            If _canExtension Then
+                _extItems = Await _auth.ListExtensionRequestsAsync(_session.UserId)
+                _extGrid.DataSource = Nothing
+                _extGrid.DataSource = _extItems
+            End If
+            If _canTeamLimit Then
+                _limitItems = Await _auth.ListTeamLimitRequestsAsync(_session.UserId)
+                _limitGrid.DataSource = Nothing
+                _limitGrid.DataSource = _limitItems
+            End If
+            ' The three lists start as empty lists, so a tab the user has no permission for is
+            ' counted as 0 rather than hitting Nothing.
+            Me._status.Text = $"创建组织 {_orgItems.Count} 条 · 延期 {_extItems.Count} 条 · 团队数量 {_limitItems.Count} 条"
+        Catch ex As Exception
+            ' On failure the grids keep the rows they had; only the status line changes.
+            Me._status.Text = "加载失败：" & ex.Message
+        End Try
     End Function
 
     ''' <summary>
@@ -277,8 +282,8 @@ Partial Public Class SystemEventsForm
         Dim item = TryCast(_limitGrid.CurrentRow?.DataBoundItem, TeamLimitRequestInfo)
         If item Is Nothing Then Return
         Try
-            ' The lists are reloaded only after the review call succeeds. Failures from the review
-            ' or the reload are shown as a warning, and the grid keeps its current rows.
+            ' The lists are reloaded only after the review call succeeds. A failed review is shown
+            ' as a warning, a failed reload in the status line, and the grid keeps its current rows.
             Await _auth.ReviewTeamLimitRequestAsync(_session.UserId, item.Id, approve)
             Await RefreshAllAsync()
         Catch ex As Exception

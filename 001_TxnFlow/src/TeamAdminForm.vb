@@ -171,7 +171,13 @@ Public Class TeamAdminForm
 
     Private Async Sub NewTeamClicked(sender As Object, e As EventArgs)
         ' 团队配额已满时提示并返回
-        Dim quotaMsg = Await _auth.GetTeamQuotaMessageAsync(_session.UserId)
+        Dim quotaMsg As String
+        Try
+            quotaMsg = Await _auth.GetTeamQuotaMessageAsync(_session.UserId)
+        Catch ex As Exception
+            MessageBox.Show(Me, "新建团队失败：" & ex.Message, "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Exit Sub
+        End Try
         ' A blank or whitespace-only message means there is quota left.
         If Not String.IsNullOrWhiteSpace(quotaMsg) Then
             MessageBox.Show(Me, quotaMsg, "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Information)
