@@ -118,6 +118,8 @@ Public Class TeamMembersForm
             ' Members are fetched again here rather than taken from load time, so the diff is
             ' against the team as it stands when saving.
             Dim currentIds = New HashSet(Of Long)(Await _auth.GetTeamMemberIdsAsync(_team.Id))
+            ' Only listed users can be unticked, so members missing from the list stay in the team.
+            currentIds.IntersectWith(_list.Items.Cast(Of UserInfo)().Select(Function(u) u.Id))
             Dim targetIds = New HashSet(Of Long)()
             ' The HashSet keeps each user id once, even if it appears in more than one ticked
             ' item.
@@ -138,8 +140,9 @@ Public Class TeamMembersForm
             Next
 
             Dim removed = 0
-            ' A failed removal is skipped without stopping the loop or showing an error, so
-            ' removed counts only the removals that succeeded.
+            Dim failure As String = Nothing
+            ' A failed removal doesn't stop the loop, so removed counts only the removals that
+            ' succeeded. The last failure goes to the label and the dialog stays open.
             For Each userId In currentIds
                 If targetIds.Contains(userId) Then
                     Continue For
@@ -147,12 +150,17 @@ Public Class TeamMembersForm
                 Try
                     Await _auth.RemoveTeamMemberAsync(_session.UserId, _team.Id, userId)
                     removed += 1
-                Catch
+                Catch ex As Exception
+                    failure = ex.Message
                 End Try
             Next
+            If failure IsNot Nothing Then
+                _errorLabel.Text = $"保存失败：{failure}"
+                Return
+            End If
 
             MessageBox.Show(Me, $"已加入 {added} 个成员；移除 {removed} 个成员。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Information)
-            ' The dialog is marked OK only after every add has gone through.
+            ' The dialog is marked OK only after every add and removal has gone through.
             DialogResult = DialogResult.OK
             Close()
         Catch ex As Exception
@@ -165,8 +173,8 @@ Public Class TeamMembersForm
 
     Private Async Sub FormShown(sender As Object, e As EventArgs)
         Try
-            ' Save stays off while the list fills, because saving against a partly filled list
-            ' would treat unlisted members as unticked.
+            ' Save stays off while the list fills and after a failed load, so no save runs
+            ' against a partly filled list.
             _saveButton.Enabled = False
             Dim users = Await _auth.ListAssignableUsersAsync(_session.UserId)
             Dim checkedIds = New HashSet(Of Long)(Await _auth.GetTeamMemberIdsAsync(_team.Id))
@@ -179,10 +187,9 @@ Public Class TeamMembersForm
             If _list.Items.Count = 0 Then
                 _errorLabel.Text = "暂无可分配的用户，请先新增用户。"
             End If
+            _saveButton.Enabled = True
         Catch ex As Exception
             _errorLabel.Text = $"加载失败：{ex.Message}"
-        Finally
-            _saveButton.Enabled = True
         End Try
     End Sub
 End Class

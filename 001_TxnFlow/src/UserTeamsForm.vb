@@ -125,15 +125,17 @@ Public Class UserTeamsForm
             ' Example: member of {1,2} with {2,3} checked invites team 3 and removes team 1,
             ' reporting 1 and 1.
             Dim currentIds = New HashSet(Of Long)(teams.Select(Function(t) t.Id))
+            ' Only listed teams can be unticked, so a membership in a team missing from the list is
+            ' left as it is.
+            currentIds.IntersectWith(_list.Items.Cast(Of TeamInfo)().Select(Function(t) t.Id))
             Dim desiredIds = New HashSet(Of Long)()
-            ' Only listed teams can end up here, so any membership in a team missing from the list
-            ' is always queued for removal.
             For Each item In _list.CheckedItems
                 desiredIds.Add(CType(item, TeamInfo).Id)
             Next
 
             Dim invited = 0
             Dim removed = 0
+            Dim failure As String = Nothing
             ' 勾选但还不是成员 -> 发送邀请
             For Each id In desiredIds
                 If currentIds.Contains(id) Then Continue For
@@ -145,15 +147,19 @@ Public Class UserTeamsForm
             ' 不再勾选的成员 -> 移除
             For Each id In currentIds
                 If desiredIds.Contains(id) Then Continue For
-                ' A failed removal is skipped and not counted, so the reported figure covers
-                ' successful removals only.
+                ' A failed removal is not counted, so the reported figure covers successful
+                ' removals only. The last failure goes to the label and the dialog stays open.
                 Try
                     Await _auth.RemoveTeamMemberAsync(_session.UserId, id, _user.Id)
                     removed += 1
-                Catch
-                    ' 忽略单个失败
+                Catch ex As Exception
+                    failure = ex.Message
                 End Try
             Next
+            If failure IsNot Nothing Then
+                _errorLabel.Text = "保存失败：" & failure
+                Return
+            End If
 
             MessageBox.Show(Me, $"已发送 {invited} 个邀请，等待对方同意；移除 {removed} 个团队。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Information)
             ' The caller sees OK only after the whole diff has been applied.
@@ -185,12 +191,10 @@ Public Class UserTeamsForm
             If _list.Items.Count = 0 Then
                 _errorLabel.Text = "您还没有创建团队，请先在「团队管理」中新建团队。"
             End If
+            ' Save stays off after a failed load, when the list may hold only part of the teams.
+            _saveButton.Enabled = True
         Catch ex As Exception
             _errorLabel.Text = "加载失败：" & ex.Message
-        Finally
-            ' Save is re-enabled even after a failed load, and the list then holds only the teams
-            ' added before the failure.
-            _saveButton.Enabled = True
         End Try
     End Sub
 End Class
