@@ -156,7 +156,7 @@ Public Class RecurringForm
                         If timeForm.ShowDialog(Me) <> DialogResult.OK Then Return
                         Dim tod As TimeSpan
                         ' For example, "18:30" parses to 18 hours 30 minutes.
-                        If Not TimeSpan.TryParse(PromptForm.LastValue.Trim(), tod) Then
+                        If Not TimeSpan.TryParse(PromptForm.LastValue.Trim(), tod) OrElse tod < TimeSpan.Zero OrElse tod >= TimeSpan.FromDays(1) Then
                             MessageBox.Show(Me, "时间格式不正确。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                             Return
                         End If
@@ -175,7 +175,10 @@ Public Class RecurringForm
                                 wf.SetValue("1")
                                 If wf.ShowDialog(Me) <> DialogResult.OK Then Return
                                 Dim wd As Integer
-                                Call Integer.TryParse(PromptForm.LastValue, wd)
+                                If Not Integer.TryParse(PromptForm.LastValue, wd) OrElse wd < 1 OrElse wd > 7 Then
+                                    MessageBox.Show(Me, "星期几必须是 1 到 7。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                                    Return
+                                End If
                                 item.Weekday = wd
                             End Using
                         ElseIf frequency = "monthly" OrElse frequency = "yearly" Then
@@ -183,7 +186,10 @@ Public Class RecurringForm
                                 df.SetValue("1")
                                 If df.ShowDialog(Me) <> DialogResult.OK Then Return
                                 Dim dom As Integer
-                                Call Integer.TryParse(PromptForm.LastValue, dom)
+                                If Not Integer.TryParse(PromptForm.LastValue, dom) OrElse dom < 1 OrElse dom > 31 Then
+                                    MessageBox.Show(Me, "每月几号必须是 1 到 31。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                                    Return
+                                End If
                                 item.DayOfMonth = dom
                             End Using
                             If frequency = "yearly" Then
@@ -191,7 +197,10 @@ Public Class RecurringForm
                                     mf.SetValue("1")
                                     If mf.ShowDialog(Me) <> DialogResult.OK Then Return
                                     Dim moy As Integer
-                                    Call Integer.TryParse(PromptForm.LastValue, moy)
+                                    If Not Integer.TryParse(PromptForm.LastValue, moy) OrElse moy < 1 OrElse moy > 12 Then
+                                        MessageBox.Show(Me, "月份必须是 1 到 12。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                                        Return
+                                    End If
                                     item.MonthOfYear = moy
                                 End Using
                             End If

@@ -211,6 +211,7 @@ Public Class ReminderForm
         Using dlg As New ProcessForm(_repo, task, _session)
             If dlg.ShowDialog(Me) = DialogResult.OK Then
                 _tasks.RemoveAll(Function(x) x.Id = task.Id)
+                RaiseEvent Changed(Me, EventArgs.Empty)
                 RefreshList()
                 If _tasks.Count = 0 Then Close()
             End If
@@ -237,7 +238,7 @@ Public Class ReminderForm
         _busy = True
         Try
             ' Steps are recorded one at a time; a failure stops the loop, and tasks recorded
-            ' before it are already removed from _tasks.
+            ' before it are already removed from _tasks, so the failure path rebuilds the list too.
             For Each task As TaskItem In pending
                 Await _repo.AddStepAsync(task.Id, "从提醒窗口标记完成", "done")
                 _tasks.RemoveAll(Function(t) t.Id = task.Id)
@@ -246,6 +247,8 @@ Public Class ReminderForm
             RefreshList()
             If _tasks.Count = 0 Then Close()
         Catch ex As Exception
+            RaiseEvent Changed(Me, EventArgs.Empty)
+            RefreshList()
             MessageBox.Show(Me, "完成任务失败：" + ex.Message, "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         Finally
             _busy = False
