@@ -297,8 +297,8 @@ Public Class TaskEditForm
         Dim referenceId As Long = If(task.Scope = "team", task.TeamId.GetValueOrDefault(), If(task.Scope = "organization", task.OrgId.GetValueOrDefault(), 0))
         Dim scopeIndex = _scopeOptions.FindIndex(Function(x) x.Kind = scope AndAlso (x.Kind = "personal" OrElse x.Id = referenceId))
         ' If the item's organization or team is not in this session, the first option is shown
-        ' instead, and saving then stores that scope.
-        _scopeCombo.SelectedIndex = If(scopeIndex >= 0, scopeIndex, 0)
+        ' instead, and saving then stores that scope. An empty list is left with nothing selected.
+        If _scopeCombo.Items.Count > 0 Then _scopeCombo.SelectedIndex = If(scopeIndex >= 0, scopeIndex, 0)
         _statusLabel.Text = $"当前状态：{task.StatusText}（通过「处理」变更）"
         _repeat.Value = If(task.RepeatRemindMinutes.HasValue, task.RepeatRemindMinutes.Value, 0)
 
