@@ -231,7 +231,7 @@ Public Class DeferForm
         Controls.Add(actionBar)
         Controls.Add(header)
         AcceptButton = _saveButton
-        cancelButton = cancelButton
+        Me.CancelButton = cancelButton
 
         AddHandler _days.ValueChanged, AddressOf DurationChanged
         AddHandler _hours.ValueChanged, AddressOf DurationChanged
