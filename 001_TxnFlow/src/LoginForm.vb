@@ -132,7 +132,7 @@ Public Class LoginForm
         Controls.Add(banner)
         AcceptButton = _loginButton
         CancelButton = exitButton
-        AddHandler Me.Shown, Sub() _usernameBox.Focus()
+        AddHandler Me.Shown, Sub() If _usernameBox.TextLength > 0 Then _passwordBox.Focus() Else _usernameBox.Focus()
         ResumeLayout(True)
     End Sub
 

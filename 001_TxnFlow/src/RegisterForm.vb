@@ -114,6 +114,7 @@ Public Class RegisterForm
     Private Async Sub RegisterClicked(sender As Object, e As EventArgs)
         If _busy Then Return
         _errorLabel.Text = ""
+        _errorLabel.ForeColor = UiTheme.Danger
         ' The mismatch is caught before the busy state is set, so the button is never disabled for
         ' this case.
         If _passwordBox.Text <> _confirmBox.Text Then
