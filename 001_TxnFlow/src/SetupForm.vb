@@ -108,12 +108,16 @@ Public Class SetupForm
         _busy = True
         _createButton.Enabled = False
         Try
-            ' The account already exists once this returns, so a failure in the token step still
-            ' reaches the general catch.
+            ' The account already exists once this returns, so a failure in the token step is
+            ' only reported and the new session is still handed back.
             Dim session = Await _auth.CreateFirstAdminAsync(_usernameBox.Text, _displayBox.Text, _passwordBox.Text)
             If _rememberCheck.Checked Then
-                Dim token = Await _auth.CreateAutoLoginTokenAsync(session.UserId, False)
-                LocalLoginStore.Save(session.Username, token)
+                Try
+                    Dim token = Await _auth.CreateAutoLoginTokenAsync(session.UserId, False)
+                    LocalLoginStore.Save(session.Username, token)
+                Catch ex As Exception
+                    MessageBox.Show(Me, "管理员已创建，但记住登录失败：" & ex.Message, "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                End Try
             Else
                 ' Unchecking drops any stored login so an earlier one cannot auto sign in.
                 LocalLoginStore.Clear()
