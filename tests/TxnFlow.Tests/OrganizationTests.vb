@@ -98,23 +98,6 @@ Public Class OrganizationTests
     End Function
 
     <Fact>
-    Public Async Function TeamManagerRightsGoWithTheMembershipAndARefusedGrantAddsNoMember() As Task
-        Dim org = Await TestData.NewOrganizationAsync()
-        Dim admin = org.Admin.UserId
-        Dim teamId = Await TestData.Auth.CreateTeamAsync(admin, TestData.Unique("团队"))
-        Dim member = Await AccountAsync(admin)
-        Await TestData.Auth.AddTeamMemberDirectAsync(admin, teamId, member)
-        Await TestData.Auth.GrantTeamManagerAsync(admin, teamId, member)
-        Await TestData.Auth.RemoveTeamMemberAsync(admin, teamId, member)
-        Assert.DoesNotContain(member, Await TestData.Auth.ListTeamManagerIdsAsync(teamId))
-
-        ' A super admin already holds management rights, so the grant is refused.
-        Dim super = (Await TestData.SuperAsync()).UserId
-        Await Assert.ThrowsAsync(Of AuthException)(Function() TestData.Auth.GrantTeamManagerAsync(admin, teamId, super))
-        Assert.DoesNotContain(super, Await TestData.Auth.GetTeamMemberIdsAsync(teamId))
-    End Function
-
-    <Fact>
     Public Async Function ExpiredOrganisationStopsNewTeamsAndDissolvingIsUndone() As Task
         Dim super = Await TestData.SuperAsync()
         Dim org = Await TestData.NewOrganizationAsync()

@@ -54,6 +54,10 @@ Public Class TeamTests
         Assert.Contains(member.UserId, Await TestData.Auth.ListTeamManagerIdsAsync(team.TeamId))
         Await TestData.Auth.RenameTeamAsync(member.UserId, team.TeamId, TestData.Unique("经理改名"))
         Await Assert.ThrowsAsync(Of AuthException)(Function() TestData.Auth.GrantTeamManagerAsync(team.Admin.UserId, team.TeamId, team.Admin.UserId))
+        ' A super admin already holds management rights: the grant is refused and adds no member.
+        Dim super = (Await TestData.SuperAsync()).UserId
+        Await Assert.ThrowsAsync(Of AuthException)(Function() TestData.Auth.GrantTeamManagerAsync(team.Admin.UserId, team.TeamId, super))
+        Assert.False(Await IsMemberAsync(team.TeamId, super))
     End Function
 
     <Fact>
@@ -64,8 +68,10 @@ Public Class TeamTests
         Dim inOrg = Await AccountAsync(admin)
         Await TestData.Auth.AddTeamMemberDirectAsync(admin, teamId, inOrg.Id)
         Assert.True(Await IsMemberAsync(teamId, inOrg.Id))
+        Await TestData.Auth.GrantTeamManagerAsync(admin, teamId, inOrg.Id)
         Await TestData.Auth.RemoveTeamMemberAsync(admin, teamId, inOrg.Id)
         Assert.False(Await IsMemberAsync(teamId, inOrg.Id))
+        Assert.DoesNotContain(inOrg.Id, Await TestData.Auth.ListTeamManagerIdsAsync(teamId))
         Await Assert.ThrowsAsync(Of AuthException)(Function() TestData.Auth.RemoveTeamMemberAsync(admin, teamId, admin))
         Dim outsider = Await AccountAsync((Await TestData.SuperAsync()).UserId)
         Await Assert.ThrowsAsync(Of AuthException)(Function() TestData.Auth.AddTeamMemberDirectAsync(admin, teamId, outsider.Id))
