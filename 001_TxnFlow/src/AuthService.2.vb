@@ -21,11 +21,10 @@ Partial Public NotInheritable Class AuthService
 
         Dim isSuperAdmin = False
         Dim creatorId As Long? = Nothing
-        Using creaderCmd As New MySqlCommand("SELECT created_by, is_super_admin FROM users WHERE id = @user", conn, Nothing)
-            creaderCmd.Parameters.AddWithValue("@user", userId)
-            Using reader = Await creaderCmd.ExecuteReaderAsync()
-                Dim hasRow = Await reader.ReadAsync()
-                If Not hasRow Then Exit Function
+        Using userCmd As New MySqlCommand("SELECT created_by, is_super_admin FROM users WHERE id = @user", conn, Nothing)
+            userCmd.Parameters.AddWithValue("@user", userId)
+            Using reader = Await userCmd.ExecuteReaderAsync()
+                If Not Await reader.ReadAsync() Then Exit Function
                 creatorId = If(reader.IsDBNull(0), CType(Nothing, Long?), Convert.ToInt64(reader.GetValue(0)))
                 isSuperAdmin = (Convert.ToInt32(reader.GetValue(1)) = 1)
             End Using
@@ -63,8 +62,7 @@ Partial Public NotInheritable Class AuthService
         Using restrictCmd As New MySqlCommand("SELECT COUNT(DISTINCT t.org_id) FROM team_members m JOIN teams t ON t.id = m.team_id WHERE m.user_id = @user AND t.org_id <> @org", conn, Nothing)
             restrictCmd.Parameters.AddWithValue("@user", userId)
             restrictCmd.Parameters.AddWithValue("@org", teamOrgId)
-            Dim restrictObj = Await restrictCmd.ExecuteScalarAsync()
-            If Convert.ToInt32(restrictObj) > 0 Then
+            If Convert.ToInt32(Await restrictCmd.ExecuteScalarAsync()) > 0 Then
                 Throw New AuthException("管理员新建的用户不能加入其他组织。")
             End If
         End Using
@@ -84,8 +82,7 @@ Partial Public NotInheritable Class AuthService
         Using orgCountCmd As New MySqlCommand("SELECT COUNT(*) FROM team_members m JOIN teams t ON t.id = m.team_id WHERE m.user_id = @user AND t.org_id = @org", conn, Nothing)
             orgCountCmd.Parameters.AddWithValue("@user", userId)
             orgCountCmd.Parameters.AddWithValue("@org", orgId)
-            Dim orgCountObj = Await orgCountCmd.ExecuteScalarAsync()
-            If Convert.ToInt32(orgCountObj) > 0 Then Exit Function
+            If Convert.ToInt32(Await orgCountCmd.ExecuteScalarAsync()) > 0 Then Exit Function
         End Using
 
         Dim teamId As Long
