@@ -67,8 +67,8 @@ Partial Public NotInheritable Class AuthService
             Using cmd As New MySqlCommand("SELECT COUNT(*) FROM users WHERE email = @email AND is_active = 1", conn)
                 cmd.Parameters.AddWithValue("@email", email)
                 ' COUNT(*) always returns a row, so the conversion never sees Nothing.
-                Dim exists = Convert.ToInt32(Await cmd.ExecuteScalarAsync())
-                If exists = 0 Then Throw New AuthException("该邮箱未绑定账号。")
+                Dim count = Convert.ToInt32(Await cmd.ExecuteScalarAsync())
+                If count = 0 Then Throw New AuthException("该邮箱未绑定账号。")
             End Using
         End Using
         ' This runs after the connection is disposed, and only once an active account has been
