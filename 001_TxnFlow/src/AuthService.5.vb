@@ -79,15 +79,15 @@ Partial Public NotInheritable Class AuthService
     End Function
 
     Public Async Function ApplyForAdminAsync(userId As Long, reason As String) As Task
-        Dim s = Await GetSessionAsync(userId)
-        If s Is Nothing OrElse s.IsReadOnly Then Throw New AuthException("当前账号不能申请。")
-        If s.IsAdmin Then Throw New AuthException("你已经是管理员。")
+        Dim session = Await GetSessionAsync(userId)
+        If session Is Nothing OrElse session.IsReadOnly Then Throw New AuthException("当前账号不能申请。")
+        If session.IsAdmin Then Throw New AuthException("你已经是管理员。")
         Using cn = Await OpenAsync()
             ' Only one pending application per user is allowed.
             Using dup = New MySqlCommand("SELECT COUNT(*) FROM admin_applications WHERE user_id = @id AND status = 'pending'", cn)
                 dup.Parameters.AddWithValue("@id", userId)
-                Dim c = Convert.ToInt32(Await dup.ExecuteScalarAsync())
-                If c > 0 Then Throw New AuthException("已有待审批的管理员申请。")
+                Dim pendingCount = Convert.ToInt32(Await dup.ExecuteScalarAsync())
+                If pendingCount > 0 Then Throw New AuthException("已有待审批的管理员申请。")
             End Using
             Using ins = New MySqlCommand("INSERT INTO admin_applications (user_id, reason) VALUES (@id, @reason)", cn)
                 ins.Parameters.AddWithValue("@id", userId)
