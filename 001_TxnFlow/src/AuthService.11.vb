@@ -3,7 +3,7 @@ Imports TxnFlow.Data
 Partial Public NotInheritable Class AuthService
 
     '======================================================================
-    ' 功能团队管理（Phase B）
+    ' 功能团队管理
     '  - createFunctionalTeam(superUserId, name, functionType)
     '  默认写入系统管理组织 (org_id = 系统管理组织, 不写 parent_team_id)。
     '======================================================================
