@@ -22,11 +22,11 @@ Partial Public NotInheritable Class AuthService
             ' Requires the is_test_account flag too, so an ordinary user named TestSuper is never
             ' toggled.
             Using cmd As New MySqlCommand("SELECT id FROM users WHERE username = 'TestSuper' AND is_test_account = 1", conn)
-                Dim r = Await cmd.ExecuteScalarAsync()
-                If r Is Nothing OrElse r Is DBNull.Value Then
+                Dim testIdObj = Await cmd.ExecuteScalarAsync()
+                If testIdObj Is Nothing OrElse testIdObj Is DBNull.Value Then
                     Throw New AuthException("测试超级管理员不存在。")
                 End If
-                testId = Convert.ToInt64(r)
+                testId = Convert.ToInt64(testIdObj)
             End Using
 
             ' Runs even when the account is already in the requested state, and that call is still
