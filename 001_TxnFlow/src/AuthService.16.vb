@@ -24,11 +24,11 @@ Partial Public NotInheritable Class AuthService
         Using conn = Await OpenAsync()
             Using cmd As New MySqlCommand("SELECT created_by FROM teams WHERE id = @id", conn)
                 cmd.Parameters.AddWithValue("@id", teamId)
-                Dim obj = Await cmd.ExecuteScalarAsync()
+                Dim creatorObj = Await cmd.ExecuteScalarAsync()
                 ' Nothing means no team row, and DBNull means a team with no creator. Both are
                 ' reported as a missing team.
-                If obj Is Nothing OrElse obj Is DBNull.Value Then Throw New AuthException("团队不存在。")
-                If Convert.ToInt64(obj) <> adminUserId Then Throw New AuthException("只能管理自己创建的团队。")
+                If creatorObj Is Nothing OrElse creatorObj Is DBNull.Value Then Throw New AuthException("团队不存在。")
+                If Convert.ToInt64(creatorObj) <> adminUserId Then Throw New AuthException("只能管理自己创建的团队。")
             End Using
         End Using
     End Function
@@ -40,9 +40,8 @@ Partial Public NotInheritable Class AuthService
             Using cmd As New MySqlCommand("SELECT COUNT(*) FROM users WHERE id = @id AND (created_by = @admin OR id = @admin)", conn)
                 cmd.Parameters.AddWithValue("@id", targetUserId)
                 cmd.Parameters.AddWithValue("@admin", adminUserId)
-                Dim obj = Await cmd.ExecuteScalarAsync()
                 ' An unknown target user yields False rather than an exception.
-                Return Convert.ToInt32(obj) > 0
+                Return Convert.ToInt32(Await cmd.ExecuteScalarAsync()) > 0
             End Using
         End Using
     End Function
