@@ -19,66 +19,66 @@ Partial Public NotInheritable Class AuthService
         Using conn = Await OpenAsync()
             Using trx = conn.BeginTransaction()
                 Try
-                    Using c1 As New MySqlCommand(
+                    Using adminCmd As New MySqlCommand(
                         "INSERT INTO users (username, email, display_name, password_hash, created_by, is_admin, is_super_admin, is_active, is_self_registered) VALUES (@username, 'admin@mail.example', @display_name, @hash, NULL, 1, 1, 1, 0)",
                         conn, trx)
-                        c1.Parameters.AddWithValue("@username", username)
-                        c1.Parameters.AddWithValue("@display_name", displayName)
-                        c1.Parameters.AddWithValue("@hash", PasswordHasher.Hash(password))
-                        Await c1.ExecuteNonQueryAsync()
-                        newId = c1.LastInsertedId
+                        adminCmd.Parameters.AddWithValue("@username", username)
+                        adminCmd.Parameters.AddWithValue("@display_name", displayName)
+                        adminCmd.Parameters.AddWithValue("@hash", PasswordHasher.Hash(password))
+                        Await adminCmd.ExecuteNonQueryAsync()
+                        newId = adminCmd.LastInsertedId
                     End Using
                     Dim orgId As Long
-                    Using c2 As New MySqlCommand(
+                    Using orgCmd As New MySqlCommand(
                         "INSERT INTO organizations (name, admin_user_id, created_by, max_teams, is_system, expires_at) VALUES ('TnxFlow系统管理组织', @user, @user, 0, 1, NULL)",
                         conn, trx)
-                        c2.Parameters.AddWithValue("@user", newId)
-                        Await c2.ExecuteNonQueryAsync()
-                        orgId = c2.LastInsertedId
+                        orgCmd.Parameters.AddWithValue("@user", newId)
+                        Await orgCmd.ExecuteNonQueryAsync()
+                        orgId = orgCmd.LastInsertedId
                     End Using
-                    Using c3_1 As New MySqlCommand(
+                    Using extensionTeamCmd As New MySqlCommand(
                         "INSERT INTO teams (name, created_by, org_id, function_type) VALUES ('组织延期团队', @user, @org, 'extension')",
                         conn, trx)
-                        c3_1.Parameters.AddWithValue("@user", newId)
-                        c3_1.Parameters.AddWithValue("@org", orgId)
-                        Await c3_1.ExecuteNonQueryAsync()
+                        extensionTeamCmd.Parameters.AddWithValue("@user", newId)
+                        extensionTeamCmd.Parameters.AddWithValue("@org", orgId)
+                        Await extensionTeamCmd.ExecuteNonQueryAsync()
                     End Using
-                    Using c3_2 As New MySqlCommand(
+                    Using approvalTeamCmd As New MySqlCommand(
                         "INSERT INTO teams (name, created_by, org_id, function_type) VALUES ('创建组织审批团队', @user, @org, 'approval')",
                         conn, trx)
-                        c3_2.Parameters.AddWithValue("@user", newId)
-                        c3_2.Parameters.AddWithValue("@org", orgId)
-                        Await c3_2.ExecuteNonQueryAsync()
+                        approvalTeamCmd.Parameters.AddWithValue("@user", newId)
+                        approvalTeamCmd.Parameters.AddWithValue("@org", orgId)
+                        Await approvalTeamCmd.ExecuteNonQueryAsync()
                     End Using
-                    Using c3_3 As New MySqlCommand(
+                    Using teamLimitTeamCmd As New MySqlCommand(
                         "INSERT INTO teams (name, created_by, org_id, function_type) VALUES ('团队数量管理团队', @user, @org, 'team_limit')",
                         conn, trx)
-                        c3_3.Parameters.AddWithValue("@user", newId)
-                        c3_3.Parameters.AddWithValue("@org", orgId)
-                        Await c3_3.ExecuteNonQueryAsync()
+                        teamLimitTeamCmd.Parameters.AddWithValue("@user", newId)
+                        teamLimitTeamCmd.Parameters.AddWithValue("@org", orgId)
+                        Await teamLimitTeamCmd.ExecuteNonQueryAsync()
                     End Using
-                    Using c3 As New MySqlCommand(
+                    Using adminJoinCmd As New MySqlCommand(
                         "INSERT IGNORE INTO team_members (team_id, user_id) SELECT id, @user FROM teams WHERE org_id = @org",
                         conn, trx)
-                        c3.Parameters.AddWithValue("@user", newId)
-                        c3.Parameters.AddWithValue("@org", orgId)
-                        Await c3.ExecuteNonQueryAsync()
+                        adminJoinCmd.Parameters.AddWithValue("@user", newId)
+                        adminJoinCmd.Parameters.AddWithValue("@org", orgId)
+                        Await adminJoinCmd.ExecuteNonQueryAsync()
                     End Using
                     Dim testUserId As Long
-                    Using c4 As New MySqlCommand(
+                    Using testUserCmd As New MySqlCommand(
                         "INSERT INTO users (username, email, display_name, password_hash, created_by, is_admin, is_super_admin, is_test_account, is_active, is_self_registered) VALUES ('TestSuper', 'test_super@txnflow.local', '测试超级管理员', @hash, @user, 1, 1, 1, 1, 0)",
                         conn, trx)
-                        c4.Parameters.AddWithValue("@hash", PasswordHasher.Hash(Guid.NewGuid().ToString("N")))
-                        c4.Parameters.AddWithValue("@user", newId)
-                        Await c4.ExecuteNonQueryAsync()
-                        testUserId = c4.LastInsertedId
+                        testUserCmd.Parameters.AddWithValue("@hash", PasswordHasher.Hash(Guid.NewGuid().ToString("N")))
+                        testUserCmd.Parameters.AddWithValue("@user", newId)
+                        Await testUserCmd.ExecuteNonQueryAsync()
+                        testUserId = testUserCmd.LastInsertedId
                     End Using
-                    Using c5 As New MySqlCommand(
+                    Using testJoinCmd As New MySqlCommand(
                         "INSERT IGNORE INTO team_members (team_id, user_id) SELECT id, @user FROM teams WHERE org_id = @org",
                         conn, trx)
-                        c5.Parameters.AddWithValue("@user", testUserId)
-                        c5.Parameters.AddWithValue("@org", orgId)
-                        Await c5.ExecuteNonQueryAsync()
+                        testJoinCmd.Parameters.AddWithValue("@user", testUserId)
+                        testJoinCmd.Parameters.AddWithValue("@org", orgId)
+                        Await testJoinCmd.ExecuteNonQueryAsync()
                     End Using
                     trx.Commit()
                 Catch ex As MySqlException When ex.Number = 1062
@@ -90,8 +90,7 @@ Partial Public NotInheritable Class AuthService
                 End Try
             End Using
         End Using
-        Dim u = Await GetUserInfoByIdAsync(newId)
-        Return Await BuildSessionAsync(u)
+        Return Await BuildSessionAsync(Await GetUserInfoByIdAsync(newId))
     End Function
 
 #End Region
