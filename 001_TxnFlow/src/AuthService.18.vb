@@ -93,13 +93,13 @@ Partial Public NotInheritable Class AuthService
                 cmd.Parameters.AddWithValue("@user", userId)
                 Using r = Await cmd.ExecuteReaderAsync()
                     If Not Await r.ReadAsync() Then Return "只能在组织下建立团队。"
-                    Dim maxT = Convert.ToInt32(r.GetValue(1))
-                    Dim isSys = Convert.ToInt32(r.GetValue(2)) = 1
+                    Dim maxTeams = Convert.ToInt32(r.GetValue(1))
+                    Dim isSystem = Convert.ToInt32(r.GetValue(2)) = 1
                     Dim teamCount = Convert.ToInt32(r.GetValue(3))
                     ' System organizations and max_teams of 0 or less have no limit. Example: with
                     ' max_teams 5, 5 live teams return the message and 4 return Nothing.
-                    If Not isSys AndAlso maxT > 0 AndAlso teamCount >= maxT Then
-                        Return $"「{Convert.ToString(r.GetValue(0))}」团队数量已达上限（{maxT} 个），请先申请调整。"
+                    If Not isSystem AndAlso maxTeams > 0 AndAlso teamCount >= maxTeams Then
+                        Return $"「{Convert.ToString(r.GetValue(0))}」团队数量已达上限（{maxTeams} 个），请先申请调整。"
                     End If
                     Return Nothing
                 End Using
