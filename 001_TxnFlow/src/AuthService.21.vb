@@ -18,10 +18,10 @@ Partial Public NotInheritable Class AuthService
         Using conn = Await OpenAsync()
             Using chk As New MySqlCommand("SELECT is_self_registered FROM users WHERE id = @id", conn)
                 chk.Parameters.AddWithValue("@id", targetUserId)
-                Dim sr = Await chk.ExecuteScalarAsync()
+                Dim selfRegObj = Await chk.ExecuteScalarAsync()
                 ' A missing user or a NULL flag skips the super-admin check; the UPDATE and DELETE
                 ' below then match no rows, and no error is raised.
-                If sr IsNot Nothing AndAlso sr IsNot DBNull.Value AndAlso Convert.ToInt32(sr) = 1 Then
+                If selfRegObj IsNot Nothing AndAlso selfRegObj IsNot DBNull.Value AndAlso Convert.ToInt32(selfRegObj) = 1 Then
                     If Not Await IsSuperAdminAsync(adminUserId) Then
                         Throw New AuthException("不能重置自助注册账号的密码。")
                     End If
