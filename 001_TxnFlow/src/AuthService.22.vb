@@ -16,11 +16,11 @@ Partial Public NotInheritable Class AuthService
             ' Both are rejected before anything is written.
             Using teamCmd As New MySqlCommand("SELECT org_id FROM teams WHERE id = @team AND deleted_at IS NULL", conn)
                 teamCmd.Parameters.AddWithValue("@team", teamId)
-                Dim obj As [Object] = Await teamCmd.ExecuteScalarAsync()
-                If obj Is Nothing OrElse obj Is DBNull.Value Then
+                Dim orgObj As Object = Await teamCmd.ExecuteScalarAsync()
+                If orgObj Is Nothing OrElse orgObj Is DBNull.Value Then
                     Throw New AuthException("团队不属于组织，不能直接加入。")
                 End If
-                teamOrgId = Convert.ToInt64(obj)
+                teamOrgId = Convert.ToInt64(orgObj)
             End Using
 
             ' The user counts as an org member if their home org is the team's org, or if they
@@ -57,8 +57,7 @@ Partial Public NotInheritable Class AuthService
         Dim list = userIds.Distinct().ToList()
 
         For Each uid In list
-            Dim ok = Await IsAssignableUserAsync(adminUserId, uid)
-            If Not ok Then
+            If Not Await IsAssignableUserAsync(adminUserId, uid) Then
                 Throw New AuthException("只能分配自己创建的用户（或本人）到团队。")
             End If
         Next
