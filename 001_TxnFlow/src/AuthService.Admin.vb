@@ -29,9 +29,9 @@ Partial Public NotInheritable Class AuthService
                             .Id = Convert.ToInt64(r.GetValue(0)), .Name = Convert.ToString(r.GetValue(1)),
                             .CreatedBy = Convert.ToInt64(r.GetValue(2)),
                             .CreatedAt = Convert.ToDateTime(r.GetValue(3)),
-                            .OrgId = If(r.IsDBNull(4), CType(Nothing, Long?), CType(Convert.ToInt64(r.GetValue(4)), Long?)),
+                            .OrgId = If(r.IsDBNull(4), CType(Nothing, Long?), Convert.ToInt64(r.GetValue(4))),
                             .OrgName = Convert.ToString(r.GetValue(5)),
-                            .DeletedAt = If(r.IsDBNull(6), CType(Nothing, DateTime?), CType(Convert.ToDateTime(r.GetValue(6)), DateTime?)),
+                            .DeletedAt = If(r.IsDBNull(6), CType(Nothing, DateTime?), Convert.ToDateTime(r.GetValue(6))),
                             .FunctionType = If(r.IsDBNull(7), "", Convert.ToString(r.GetValue(7))),
                             .MemberCount = Convert.ToInt32(r.GetValue(8))})
                     End While
