@@ -26,10 +26,10 @@ Partial Public NotInheritable Class AuthService
     ''' Возвращает события, срок которых наступил и требуется уведомление.
     ''' </summary>
     Public Async Function GetDueRecurringEventsAsync(userId As Long) As Task(Of List(Of RecurringEventInfo))
-        Dim l = Await ListRecurringEventsAsync(userId)
+        Dim events = Await ListRecurringEventsAsync(userId)
         ' Inactive events and those without a next date are never due; NextAt is compared with the
         ' local clock, inclusive.
-        Return l.Where(Function(x) x.IsActive AndAlso x.NextAt.HasValue AndAlso x.NextAt.Value <= DateTime.Now).ToList()
+        Return events.Where(Function(x) x.IsActive AndAlso x.NextAt.HasValue AndAlso x.NextAt.Value <= DateTime.Now).ToList()
     End Function
 
     ''' <summary>
