@@ -44,10 +44,10 @@ Public NotInheritable Class UserSession
     Public ReadOnly Property TeamDisplay As String
         Get
             If Teams Is Nothing OrElse Teams.Count = 0 Then Return "个人用户"
-            Dim teamName = Teams.Select(Function(t) t.Name).ToArray
-            If teamName.Length <= 3 Then Return String.Join("、", teamName)
+            Dim teamNames = Teams.Select(Function(t) t.Name).ToArray
+            If teamNames.Length <= 3 Then Return String.Join("、", teamNames)
             ' For example, five teams show the first three names followed by " 等5个团队".
-            Return String.Join("、", teamName.Take(3)) & " 等" & teamName.Length & "个团队"
+            Return String.Join("、", teamNames.Take(3)) & " 等" & teamNames.Length & "个团队"
         End Get
     End Property
 
