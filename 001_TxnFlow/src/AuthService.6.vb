@@ -11,8 +11,8 @@ Partial Public NotInheritable Class AuthService
     ''' <summary>
     ''' 超管查看待审批的管理员申请列表。
     ''' </summary>
-    Public Async Function ListAdminApplicationsAsync(superUserId As Long) As Task(Of List(Of AdminApplicationInfo))
-        Await EnsureApprovalProcessorAsync(superUserId)
+    Public Async Function ListAdminApplicationsAsync(reviewerUserId As Long) As Task(Of List(Of AdminApplicationInfo))
+        Await EnsureApprovalProcessorAsync(reviewerUserId)
         Dim list As New List(Of AdminApplicationInfo)
         Using conn = Await OpenAsync()
             ' Only pending applications are listed, oldest first.
@@ -39,8 +39,8 @@ Partial Public NotInheritable Class AuthService
     ''' <summary>
     ''' 超管审批管理员申请。
     ''' </summary>
-    Public Async Function ReviewAdminApplicationAsync(superUserId As Long, applicationId As Long, approve As Boolean) As Task
-        Await EnsureApprovalProcessorAsync(superUserId)
+    Public Async Function ReviewAdminApplicationAsync(reviewerUserId As Long, applicationId As Long, approve As Boolean) As Task
+        Await EnsureApprovalProcessorAsync(reviewerUserId)
         Using conn = Await OpenAsync()
             Dim userId As Long
             Using cmd As New MySqlCommand("SELECT user_id FROM admin_applications WHERE id = @id AND status = 'pending'", conn, Nothing)
@@ -57,7 +57,7 @@ Partial Public NotInheritable Class AuthService
             ' reviewed or missing throws before any row is changed.
             Using cmd As New MySqlCommand("UPDATE admin_applications SET status = @status, reviewed_by = @super, reviewed_at = NOW() WHERE id = @id AND status = 'pending'", conn, Nothing)
                 cmd.Parameters.AddWithValue("@status", If(approve, "approved", "rejected"))
-                cmd.Parameters.AddWithValue("@super", superUserId)
+                cmd.Parameters.AddWithValue("@super", reviewerUserId)
                 cmd.Parameters.AddWithValue("@id", applicationId)
                 If Await cmd.ExecuteNonQueryAsync() = 0 Then Throw New AuthException("申请不存在或已处理。")
             End Using
@@ -71,7 +71,7 @@ Partial Public NotInheritable Class AuthService
             End If
             ' The log entry records only who decided and the outcome, not the application id or
             ' the applicant.
-            Await WriteOrgLogAsync(conn, Nothing, Nothing, superUserId, "system_event",
+            Await WriteOrgLogAsync(conn, Nothing, Nothing, reviewerUserId, "system_event",
                                    If(approve, "创建组织申请审批：批准", "创建组织申请审批：拒绝"), Nothing)
         End Using
     End Function
