@@ -23,9 +23,9 @@ Partial Public NotInheritable Class AuthService
     End Function
 
     Public Async Function RequestJoinTeamAsync(userId As Long, teamId As Long) As Task(Of Long)
-        Dim me0 = Await GetSessionAsync(userId)
+        Dim session = Await GetSessionAsync(userId)
         ' A missing session is refused the same way as a read-only account.
-        If me0 Is Nothing OrElse me0.IsReadOnly Then Throw New AuthException("当前账号为只读状态，不能申请加入团队。")
+        If session Is Nothing OrElse session.IsReadOnly Then Throw New AuthException("当前账号为只读状态，不能申请加入团队。")
         Using conn = Await OpenAsync()
             Using teamCheck As New MySqlCommand("SELECT COUNT(*) FROM teams WHERE id = @team AND deleted_at IS NULL", conn, Nothing)
                 teamCheck.Parameters.AddWithValue("@team", teamId)

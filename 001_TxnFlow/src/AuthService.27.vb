@@ -32,9 +32,9 @@ Partial Public NotInheritable Class AuthService
             ' Only active users resolve, so an inactive account is reported as not existing.
             Using cmd As New MySqlCommand("SELECT id FROM users WHERE username = @name AND is_active = 1", c, Nothing)
                 cmd.Parameters.AddWithValue("@name", username)
-                Dim r As Object = Await cmd.ExecuteScalarAsync()
-                If r Is Nothing OrElse r Is DBNull.Value Then Throw New AuthException("用户不存在。")
-                Return Convert.ToInt64(r)
+                Dim userIdValue As Object = Await cmd.ExecuteScalarAsync()
+                If userIdValue Is Nothing OrElse userIdValue Is DBNull.Value Then Throw New AuthException("用户不存在。")
+                Return Convert.ToInt64(userIdValue)
             End Using
         End Using
     End Function
@@ -71,8 +71,8 @@ Partial Public NotInheritable Class AuthService
             ' membership message even if an invitation is still pending.
             Dim isMember = Await IsMemberAsync(c, teamId, userId)
             If isMember Then Throw New AuthException("该用户已在团队中。")
-            Dim pendingCount As Boolean = Await HasPendingRequestAsync(c, teamId, userId, "admin_invite")
-            If pendingCount Then Throw New AuthException("已经邀请过该用户，请等待对方同意。")
+            Dim hasPendingInvite As Boolean = Await HasPendingRequestAsync(c, teamId, userId, "admin_invite")
+            If hasPendingInvite Then Throw New AuthException("已经邀请过该用户，请等待对方同意。")
             Using cmd As New MySqlCommand("INSERT INTO team_requests (team_id, user_id, direction, status, created_by) VALUES (@team, @user, 'admin_invite', 'pending', @admin)", c, Nothing)
                 cmd.Parameters.AddWithValue("@team", teamId)
                 cmd.Parameters.AddWithValue("@user", userId)

@@ -7,8 +7,8 @@ Partial Public NotInheritable Class AuthService
 
 #Region "Organization Admin"
     Public Async Function SetOrganizationAdministratorAsync(callerUserId As Long, orgId As Long, newAdminUserId As Long) As Task
-        Dim s = Await GetSessionAsync(callerUserId)
-        If s Is Nothing OrElse s.IsReadOnly Then Throw New AuthException("当前账号为只读状态。")
+        Dim session = Await GetSessionAsync(callerUserId)
+        If session Is Nothing OrElse session.IsReadOnly Then Throw New AuthException("当前账号为只读状态。")
         Using conn = Await OpenAsync()
             Dim creatorId As Long
             Dim isSystem As Boolean
@@ -25,7 +25,7 @@ Partial Public NotInheritable Class AuthService
             If isSystem Then Throw New AuthException("系统管理组织不能任命管理员。")
             ' Only a super admin or the organisation's creator may appoint; other members are
             ' rejected even if they are administrators.
-            If Not s.IsSuperAdmin AndAlso callerUserId <> creatorId Then Throw New AuthException("只有组织创建者可以任命管理员。")
+            If Not session.IsSuperAdmin AndAlso callerUserId <> creatorId Then Throw New AuthException("只有组织创建者可以任命管理员。")
             ' The creator is turned away because clearing already makes the creator the
             ' administrator, so appointing them would change nothing.
             If newAdminUserId = creatorId Then Throw New AuthException("创建者不能重复任命为管理员。")
@@ -60,8 +60,8 @@ Partial Public NotInheritable Class AuthService
     ''' admin_user_id, instead of leaving the administrator empty.
     ''' </summary>
     Public Async Function ClearOrganizationAdministratorAsync(callerUserId As Long, orgId As Long) As Task
-        Dim s = Await GetSessionAsync(callerUserId)
-        If s Is Nothing OrElse s.IsReadOnly Then Throw New AuthException("当前账号为只读状态。")
+        Dim session = Await GetSessionAsync(callerUserId)
+        If session Is Nothing OrElse session.IsReadOnly Then Throw New AuthException("当前账号为只读状态。")
         Using conn = Await OpenAsync()
             Dim creatorId As Long
             Dim isSystem As Boolean
@@ -74,7 +74,7 @@ Partial Public NotInheritable Class AuthService
                 End Using
             End Using
             If isSystem Then Throw New AuthException("系统管理组织不能撤销管理员。")
-            If Not s.IsSuperAdmin AndAlso callerUserId <> creatorId Then Throw New AuthException("只有组织创建者可以撤销管理员。")
+            If Not session.IsSuperAdmin AndAlso callerUserId <> creatorId Then Throw New AuthException("只有组织创建者可以撤销管理员。")
             Using cmd As New MySqlCommand("UPDATE organizations SET admin_user_id = @admin WHERE id = @id", conn, Nothing)
                 cmd.Parameters.AddWithValue("@admin", creatorId)
                 cmd.Parameters.AddWithValue("@id", orgId)

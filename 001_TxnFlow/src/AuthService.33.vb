@@ -10,10 +10,10 @@ Partial Public NotInheritable Class AuthService
             Dim creatorId As Long
             Using cmd As New MySqlCommand("SELECT created_by FROM organizations WHERE id = @org AND deleted_at IS NULL", conn)
                 cmd.Parameters.AddWithValue("@org", orgId)
-                Dim r = Await cmd.ExecuteScalarAsync()
+                Dim creatorValue = Await cmd.ExecuteScalarAsync()
                 ' A soft-deleted organization is treated the same as a missing one.
-                If r Is Nothing OrElse r Is DBNull.Value Then Throw New AuthException("组织不存在或已解散。")
-                creatorId = Convert.ToInt64(r)
+                If creatorValue Is Nothing OrElse creatorValue Is DBNull.Value Then Throw New AuthException("组织不存在或已解散。")
+                creatorId = Convert.ToInt64(creatorValue)
             End Using
             ' Only a super admin or the organization's creator may appoint; the creator check uses
             ' the stored created_by, not the caller's session.
@@ -56,9 +56,9 @@ Partial Public NotInheritable Class AuthService
             Dim creatorId As Long
             Using cmd As New MySqlCommand("SELECT created_by FROM organizations WHERE id = @org AND deleted_at IS NULL", conn)
                 cmd.Parameters.AddWithValue("@org", orgId)
-                Dim r = Await cmd.ExecuteScalarAsync()
-                If r Is Nothing OrElse r Is DBNull.Value Then Throw New AuthException("组织不存在。")
-                creatorId = Convert.ToInt64(r)
+                Dim creatorValue = Await cmd.ExecuteScalarAsync()
+                If creatorValue Is Nothing OrElse creatorValue Is DBNull.Value Then Throw New AuthException("组织不存在。")
+                creatorId = Convert.ToInt64(creatorValue)
             End Using
             If Not caller.IsSuperAdmin AndAlso callerUserId <> creatorId Then Throw New AuthException("只有创建者可以移除组织管理员。")
             ' Deleting a user who is not an admin affects no rows and still writes the log.
