@@ -77,10 +77,10 @@ Partial Public NotInheritable Class AuthService
         Dim orgId As Long? = Nothing
         Using cmdOrg As New Data.MySqlCommand("SELECT org_id FROM teams WHERE id = @team", conn, tx)
             cmdOrg.Parameters.AddWithValue("@team", teamId)
-            Dim o As Object = Await cmdOrg.ExecuteScalarAsync()
+            Dim orgValue As Object = Await cmdOrg.ExecuteScalarAsync()
             ' Both a missing team row and a NULL org_id leave orgId empty.
-            If o IsNot Nothing AndAlso o IsNot DBNull.Value Then
-                orgId = Convert.ToInt64(o)
+            If orgValue IsNot Nothing AndAlso orgValue IsNot DBNull.Value Then
+                orgId = Convert.ToInt64(orgValue)
             End If
         End Using
 

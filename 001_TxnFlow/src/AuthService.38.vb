@@ -34,9 +34,9 @@ Partial Public NotInheritable Class AuthService
                 ' the request is approved but the user joins no team.
                 Using tc As New MySqlCommand("SELECT id FROM teams WHERE org_id = @org AND deleted_at IS NULL ORDER BY id LIMIT 1", cn, Nothing)
                     tc.Parameters.AddWithValue("@org", orgId)
-                    Dim v = Await tc.ExecuteScalarAsync()
+                    Dim teamIdValue = Await tc.ExecuteScalarAsync()
                     ' ExecuteScalar gives Nothing when no row matches.
-                    If v IsNot Nothing AndAlso v IsNot DBNull.Value Then defaultTeamId = Convert.ToInt64(v)
+                    If teamIdValue IsNot Nothing AndAlso teamIdValue IsNot DBNull.Value Then defaultTeamId = Convert.ToInt64(teamIdValue)
                 End Using
                 If defaultTeamId.HasValue Then
                     ' INSERT IGNORE skips a row that collides with a unique key instead of

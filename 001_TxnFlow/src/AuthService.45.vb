@@ -31,11 +31,11 @@ Partial Public NotInheritable Class AuthService
             Dim orgId As Long?
             Using cmdOrg As New MySqlCommand("SELECT org_id FROM teams WHERE id = @id", conn, Nothing)
                 cmdOrg.Parameters.AddWithValue("@id", teamId)
-                Dim o = Await cmdOrg.ExecuteScalarAsync()
+                Dim orgValue = Await cmdOrg.ExecuteScalarAsync()
                 ' A team without an organisation is rejected because orgId is needed for the audit
                 ' entries and the cross-organisation limit.
-                If o Is Nothing OrElse o Is DBNull.Value Then Throw New AuthException("团队未归属组织。")
-                orgId = Convert.ToInt64(o)
+                If orgValue Is Nothing OrElse orgValue Is DBNull.Value Then Throw New AuthException("团队未归属组织。")
+                orgId = Convert.ToInt64(orgValue)
             End Using
 
             Dim hasExistingManager As Boolean
@@ -78,11 +78,11 @@ Partial Public NotInheritable Class AuthService
 
             ' Rejects users who already hold management rights as super admin, team creator,
             ' organisation owner or listed org admin.
-            Using cmdIsOrgAdmin As New MySqlCommand("SELECT COUNT(*) FROM users u LEFT JOIN teams t ON t.id = @team LEFT JOIN organizations o ON o.id = t.org_id WHERE u.id = @user AND (u.is_super_admin = 1 OR t.created_by = @user OR o.admin_user_id = @user OR EXISTS (SELECT 1 FROM org_admins a WHERE a.org_id = o.id AND a.user_id = @user))", conn, Nothing)
-                cmdIsOrgAdmin.Parameters.AddWithValue("@user", managerUserId)
-                cmdIsOrgAdmin.Parameters.AddWithValue("@team", teamId)
-                Dim orgScopedAdmin = Convert.ToInt32(Await cmdIsOrgAdmin.ExecuteScalarAsync()) > 0
-                If orgScopedAdmin Then Throw New AuthException("该账号本身已有团队管理权，不能重复设置。")
+            Using cmdHasManageRight As New MySqlCommand("SELECT COUNT(*) FROM users u LEFT JOIN teams t ON t.id = @team LEFT JOIN organizations o ON o.id = t.org_id WHERE u.id = @user AND (u.is_super_admin = 1 OR t.created_by = @user OR o.admin_user_id = @user OR EXISTS (SELECT 1 FROM org_admins a WHERE a.org_id = o.id AND a.user_id = @user))", conn, Nothing)
+                cmdHasManageRight.Parameters.AddWithValue("@user", managerUserId)
+                cmdHasManageRight.Parameters.AddWithValue("@team", teamId)
+                Dim hasManageRight = Convert.ToInt32(Await cmdHasManageRight.ExecuteScalarAsync()) > 0
+                If hasManageRight Then Throw New AuthException("该账号本身已有团队管理权，不能重复设置。")
             End Using
 
             Using cmdCrossCount As New MySqlCommand("SELECT COUNT(DISTINCT t.org_id) FROM team_managers m JOIN teams t ON t.id = m.team_id WHERE m.user_id = @user AND t.org_id <> @org", conn, Nothing)
