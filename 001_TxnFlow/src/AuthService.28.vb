@@ -53,8 +53,7 @@ Partial Public NotInheritable Class AuthService
     End Function
 
     Public Async Function HasUsersAsync() As Task(Of Boolean)
-        Dim c = Await GetUserCountAsync()
-        Return c > 0
+        Return Await GetUserCountAsync() > 0
     End Function
 
     Public Async Function ApproveJoinRequestAsync(adminUserId As Long, requestId As Long) As Task

@@ -22,16 +22,15 @@ Partial Public NotInheritable Class AuthService
             ' Short-circuits: the super-admin lookup runs only for non-creators, and the
             ' permission lookup only if that also fails. Any one of the three roles grants the
             ' restore.
-            Dim callerNotSuperAdmin = callerNotCreator AndAlso Not Await IsSuperAdminAsync(callerUserId)
-            If callerNotSuperAdmin AndAlso Not Await HasFunctionalPermissionAsync(callerUserId, "org_lifecycle") Then
+            Dim notCreatorOrSuperAdmin = callerNotCreator AndAlso Not Await IsSuperAdminAsync(callerUserId)
+            If notCreatorOrSuperAdmin AndAlso Not Await HasFunctionalPermissionAsync(callerUserId, "org_lifecycle") Then
                 Throw New AuthException("只有组织创建者或组织删除恢复团队可以恢复组织。")
             End If
             ' The cutoff uses the database clock. An org dissolved 366 days ago gives a count of 1
             ' and is rejected.
             Using cmd As New MySqlCommand("SELECT COUNT(*) FROM organizations WHERE id = @id AND deleted_at < DATE_SUB(NOW(), INTERVAL 1 YEAR)", db, Nothing)
                 cmd.Parameters.AddWithValue("@id", orgId)
-                Dim expired = Await cmd.ExecuteScalarAsync()
-                If Convert.ToInt32(expired) > 0 Then Throw New AuthException("组织解散超过一年，数据已清除，不能恢复。")
+                If Convert.ToInt32(Await cmd.ExecuteScalarAsync()) > 0 Then Throw New AuthException("组织解散超过一年，数据已清除，不能恢复。")
             End Using
             ' These writes run as separate statements with no shared transaction. A failure
             ' part-way leaves the earlier ones applied.
@@ -71,8 +70,7 @@ Partial Public NotInheritable Class AuthService
             ' An unknown id returns false.
             Using cmd As New MySqlCommand("SELECT COUNT(*) FROM organizations WHERE id = @id AND is_system = 1", db, Nothing)
                 cmd.Parameters.AddWithValue("@id", orgId)
-                Dim result = Await cmd.ExecuteScalarAsync()
-                Return Convert.ToInt32(result) > 0
+                Return Convert.ToInt32(Await cmd.ExecuteScalarAsync()) > 0
             End Using
         End Using
     End Function
