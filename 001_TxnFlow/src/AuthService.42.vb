@@ -9,19 +9,19 @@ Partial Public NotInheritable Class AuthService
     ''' rows.
     ''' </summary>
     Public Async Function SetOrganizationTeamLimitAsync(superUserId As Long, orgId As Long, maxTeams As Integer) As Task
-        Using cn1 = Await OpenAsync()
-            Using cmd As New MySqlCommand("SELECT COUNT(*) FROM organizations WHERE id = @id AND is_system = 1", cn1, Nothing)
+        Using cn = Await OpenAsync()
+            Using cmd As New MySqlCommand("SELECT COUNT(*) FROM organizations WHERE id = @id AND is_system = 1", cn, Nothing)
                 cmd.Parameters.AddWithValue("@id", orgId)
                 If Convert.ToInt32(Await cmd.ExecuteScalarAsync()) > 0 Then Throw New AuthException("系统管理组织不能调整团队上限。")
             End Using
         End Using
         If Not Await IsSuperAdminAsync(superUserId) Then
-            Using cn2 = Await OpenAsync()
+            Using gate = Await OpenAsync()
                 ' Non-super-admins need membership in a live team whose function_type is
                 ' 'team_limit'.
-                Using cmd2 As New MySqlCommand("SELECT COUNT(*) FROM team_members m JOIN teams t ON t.id = m.team_id WHERE m.user_id = @user AND t.function_type = 'team_limit' AND t.deleted_at IS NULL", cn2, Nothing)
-                    cmd2.Parameters.AddWithValue("@user", superUserId)
-                    If Convert.ToInt32(Await cmd2.ExecuteScalarAsync()) = 0 Then Throw New AuthException("只有团队数量管理团队可以调整上限。")
+                Using cmd As New MySqlCommand("SELECT COUNT(*) FROM team_members m JOIN teams t ON t.id = m.team_id WHERE m.user_id = @user AND t.function_type = 'team_limit' AND t.deleted_at IS NULL", gate, Nothing)
+                    cmd.Parameters.AddWithValue("@user", superUserId)
+                    If Convert.ToInt32(Await cmd.ExecuteScalarAsync()) = 0 Then Throw New AuthException("只有团队数量管理团队可以调整上限。")
                 End Using
             End Using
         End If
