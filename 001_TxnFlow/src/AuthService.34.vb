@@ -17,18 +17,18 @@ Partial Public NotInheritable Class AuthService
             cmd.Parameters.AddWithValue("@user", userId)
             Using rd = Await cmd.ExecuteReaderAsync()
                 While Await rd.ReadAsync()
-                    Dim o As New OrganizationInfo With {
+                    Dim org As New OrganizationInfo With {
                         .Id = Convert.ToInt64(rd.GetValue(0)), .Name = Convert.ToString(rd.GetValue(1)),
                         .AdminUserId = Convert.ToInt64(rd.GetValue(2)), .AdminName = Convert.ToString(rd.GetValue(3)),
                         .CreatedBy = Convert.ToInt64(rd.GetValue(4)), .CreatedAt = Convert.ToDateTime(rd.GetValue(5))}
-                    o.ExpiresAt = If(rd.IsDBNull(6), CType(Nothing, DateTime?), Convert.ToDateTime(rd.GetValue(6)))
-                    o.MaxTeams = Convert.ToInt32(rd.GetValue(7))
-                    o.DeletedAt = If(rd.IsDBNull(8), CType(Nothing, DateTime?), Convert.ToDateTime(rd.GetValue(8)))
+                    org.ExpiresAt = If(rd.IsDBNull(6), CType(Nothing, DateTime?), Convert.ToDateTime(rd.GetValue(6)))
+                    org.MaxTeams = Convert.ToInt32(rd.GetValue(7))
+                    org.DeletedAt = If(rd.IsDBNull(8), CType(Nothing, DateTime?), Convert.ToDateTime(rd.GetValue(8)))
                     ' Counts only teams whose deleted_at is NULL.
-                    o.TeamCount = Convert.ToInt32(rd.GetValue(9))
+                    org.TeamCount = Convert.ToInt32(rd.GetValue(9))
                     ' Only a stored 1 sets IsSystem; any other number leaves it False.
-                    o.IsSystem = Convert.ToInt32(rd.GetValue(rd.GetOrdinal("is_system"))) = 1
-                    list.Add(o)
+                    org.IsSystem = Convert.ToInt32(rd.GetValue(rd.GetOrdinal("is_system"))) = 1
+                    list.Add(org)
                 End While
             End Using
         End Using
@@ -78,16 +78,16 @@ Partial Public NotInheritable Class AuthService
             Using rd = Await cmd.ExecuteReaderAsync()
                 ' Only the first matching row is read.
                 If Await rd.ReadAsync() Then
-                    Dim o As New OrganizationInfo With {
+                    Dim org As New OrganizationInfo With {
                         .Id = Convert.ToInt64(rd.GetValue(0)), .Name = Convert.ToString(rd.GetValue(1)),
                         .AdminUserId = Convert.ToInt64(rd.GetValue(2)), .AdminName = Convert.ToString(rd.GetValue(3)),
                         .CreatedBy = Convert.ToInt64(rd.GetValue(4)), .CreatedAt = Convert.ToDateTime(rd.GetValue(5))}
-                    o.ExpiresAt = If(rd.IsDBNull(6), CType(Nothing, DateTime?), Convert.ToDateTime(rd.GetValue(6)))
-                    o.MaxTeams = Convert.ToInt32(rd.GetValue(7))
-                    o.DeletedAt = If(rd.IsDBNull(8), CType(Nothing, DateTime?), Convert.ToDateTime(rd.GetValue(8)))
-                    o.TeamCount = Convert.ToInt32(rd.GetValue(9))
-                    o.IsSystem = Convert.ToInt32(rd.GetValue(rd.GetOrdinal("is_system"))) = 1
-                    Return o
+                    org.ExpiresAt = If(rd.IsDBNull(6), CType(Nothing, DateTime?), Convert.ToDateTime(rd.GetValue(6)))
+                    org.MaxTeams = Convert.ToInt32(rd.GetValue(7))
+                    org.DeletedAt = If(rd.IsDBNull(8), CType(Nothing, DateTime?), Convert.ToDateTime(rd.GetValue(8)))
+                    org.TeamCount = Convert.ToInt32(rd.GetValue(9))
+                    org.IsSystem = Convert.ToInt32(rd.GetValue(rd.GetOrdinal("is_system"))) = 1
+                    Return org
                 End If
             End Using
         End Using

@@ -25,17 +25,17 @@ Partial Public NotInheritable Class AuthService
                     End Using
                 End If
 
-                For Each fn In {("组织延期团队", "extension"), ("创建组织审批团队", "approval"), ("团队数量管理团队", "team_limit")}
+                For Each functionTeam In {("组织延期团队", "extension"), ("创建组织审批团队", "approval"), ("团队数量管理团队", "team_limit")}
                     Using cmd As New MySqlCommand("SELECT COUNT(*) FROM teams WHERE org_id = @org AND function_type = @type AND deleted_at IS NULL", conn, trx)
                         cmd.Parameters.AddWithValue("@org", orgId)
-                        cmd.Parameters.AddWithValue("@type", fn.Item2)
+                        cmd.Parameters.AddWithValue("@type", functionTeam.Item2)
                         If Convert.ToInt32(Await cmd.ExecuteScalarAsync().ConfigureAwait(False)) > 0 Then Continue For
                     End Using
                     Using cmd As New MySqlCommand("INSERT INTO teams (name, created_by, org_id, function_type) VALUES (@name, @user, @org, @type)", conn, trx)
-                        cmd.Parameters.AddWithValue("@name", fn.Item1)
+                        cmd.Parameters.AddWithValue("@name", functionTeam.Item1)
                         cmd.Parameters.AddWithValue("@user", superUserId)
                         cmd.Parameters.AddWithValue("@org", orgId)
-                        cmd.Parameters.AddWithValue("@type", fn.Item2)
+                        cmd.Parameters.AddWithValue("@type", functionTeam.Item2)
                         Await cmd.ExecuteNonQueryAsync().ConfigureAwait(False)
                         Using member As New MySqlCommand("INSERT IGNORE INTO team_members (team_id, user_id) VALUES (@team, @user)", conn, trx)
                             member.Parameters.AddWithValue("@team", cmd.LastInsertedId)
