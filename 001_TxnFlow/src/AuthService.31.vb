@@ -61,9 +61,9 @@ Partial Public NotInheritable Class AuthService
                     .AdminName = Convert.ToString(reader.GetValue(3)),
                     .CreatedBy = Convert.ToInt64(reader.GetValue(4)),
                     .CreatedAt = Convert.ToDateTime(reader.GetValue(5)),
-                    .ExpiresAt = If(reader.IsDBNull(6), CType(Nothing, Date?), CType(Convert.ToDateTime(reader.GetValue(6)), Date?)),
+                    .ExpiresAt = If(reader.IsDBNull(6), CType(Nothing, Date?), Convert.ToDateTime(reader.GetValue(6))),
                     .MaxTeams = Convert.ToInt32(reader.GetValue(7)),
-                    .DeletedAt = If(reader.IsDBNull(8), CType(Nothing, Date?), CType(Convert.ToDateTime(reader.GetValue(8)), Date?)),
+                    .DeletedAt = If(reader.IsDBNull(8), CType(Nothing, Date?), Convert.ToDateTime(reader.GetValue(8))),
                     .TeamCount = Convert.ToInt32(reader.GetValue(9)),
                     .IsSystem = Convert.ToInt32(reader.GetValue(reader.GetOrdinal("is_system"))) = 1
                 })

@@ -55,10 +55,10 @@ Public Module ExtensionRequestRepository
         AddParam(cmd, "@days", requestedDays)
         ' A Nothing reason is stored as an empty string.
         AddParam(cmd, "@reason", If(reason, ""))
-        ' Passes the boxed id when a value is present and Nothing otherwise. The casts give both
+        ' Passes the boxed id when a value is present and Nothing otherwise. The cast gives both
         ' branches the type Object.
-        AddParam(cmd, "@roleId", CType(If(assignRoleId, CType(Nothing, Object)), Object))
-        AddParam(cmd, "@userId", CType(If(notifyUserId, CType(Nothing, Object)), Object))
+        AddParam(cmd, "@roleId", If(assignRoleId, CType(Nothing, Object)))
+        AddParam(cmd, "@userId", If(notifyUserId, CType(Nothing, Object)))
         SqlExecute(cmd)
         ' Read straight after the insert so the id returned belongs to the row just written.
         Return GetLastInsertId()

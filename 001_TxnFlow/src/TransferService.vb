@@ -30,12 +30,12 @@ Public NotInheritable Class TransferService
                     ' A missing task and a soft-deleted one (deleted_at set) give the same error.
                     If Not Await dr.ReadAsync() Then Throw New InvalidOperationException("事务不存在。")
                     Convert.ToInt64(dr.GetValue(0))
-                    teamId = If(dr.IsDBNull(1), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(1)), Long?))
-                    roleId = If(dr.IsDBNull(2), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(2)), Long?))
+                    teamId = If(dr.IsDBNull(1), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(1)))
+                    roleId = If(dr.IsDBNull(2), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(2)))
                     ' The organisation comes from the task's team if it has one, otherwise from
                     ' its role. A task with neither has no organisation and is rejected below.
-                    orgId = If(dr.IsDBNull(3), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(3)), Long?))
-                    handlerId = If(dr.IsDBNull(4), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(4)), Long?))
+                    orgId = If(dr.IsDBNull(3), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(3)))
+                    handlerId = If(dr.IsDBNull(4), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(4)))
                     scope = Convert.ToString(dr.GetValue(5))
                 End Using
             End Using
@@ -175,9 +175,9 @@ Public NotInheritable Class TransferService
                 cmd.Parameters.AddWithValue("@id", taskId)
                 Using dr = Await cmd.ExecuteReaderAsync()
                     If Not Await dr.ReadAsync() Then Throw New InvalidOperationException("事务不存在。")
-                    teamId = If(dr.IsDBNull(0), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(0)), Long?))
-                    roleId = If(dr.IsDBNull(1), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(1)), Long?))
-                    orgId = If(dr.IsDBNull(2), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(2)), Long?))
+                    teamId = If(dr.IsDBNull(0), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(0)))
+                    roleId = If(dr.IsDBNull(1), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(1)))
+                    orgId = If(dr.IsDBNull(2), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(2)))
                     status = Convert.ToString(dr.GetValue(3))
                     scope = Convert.ToString(dr.GetValue(4))
                 End Using
@@ -256,7 +256,7 @@ Public NotInheritable Class TransferService
                     ' A missing event is reported before any rights lookup.
                     If Not Await dr.ReadAsync() Then Throw New InvalidOperationException("事件不存在。")
                     orgId = Convert.ToInt64(dr.GetValue(0))
-                    teamId = If(dr.IsDBNull(1), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(1)), Long?))
+                    teamId = If(dr.IsDBNull(1), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(1)))
                 End Using
             End Using
 
