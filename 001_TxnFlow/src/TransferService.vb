@@ -48,10 +48,10 @@ Public NotInheritable Class TransferService
             Dim isSystemAdmin = False, isOrgAdmin = False, isTeamManager = False, isRoleMember = False
             Using cmd As New MySqlCommand("SELECT is_super_admin FROM users WHERE id = @id", conn)
                 cmd.Parameters.AddWithValue("@id", callerUserId)
-                Dim v = Await cmd.ExecuteScalarAsync()
+                Dim superAdminValue = Await cmd.ExecuteScalarAsync()
                 ' A missing user row or a NULL flag counts as not a system admin. Only the exact
                 ' value 1 grants the right.
-                isSystemAdmin = v IsNot Nothing AndAlso v IsNot DBNull.Value AndAlso Convert.ToInt32(v) = 1
+                isSystemAdmin = superAdminValue IsNot Nothing AndAlso superAdminValue IsNot DBNull.Value AndAlso Convert.ToInt32(superAdminValue) = 1
             End Using
             Using cmd As New MySqlCommand(
                 "SELECT COUNT(*) FROM organizations o " &
@@ -264,8 +264,8 @@ Public NotInheritable Class TransferService
             Dim canEdit = False
             Using cmd As New MySqlCommand("SELECT is_super_admin FROM users WHERE id = @id", conn)
                 cmd.Parameters.AddWithValue("@id", callerUserId)
-                Dim v = Await cmd.ExecuteScalarAsync()
-                canEdit = v IsNot Nothing AndAlso v IsNot DBNull.Value AndAlso Convert.ToInt32(v) = 1
+                Dim superAdminValue = Await cmd.ExecuteScalarAsync()
+                canEdit = superAdminValue IsNot Nothing AndAlso superAdminValue IsNot DBNull.Value AndAlso Convert.ToInt32(superAdminValue) = 1
             End Using
             ' Each check runs only if the previous one failed. The order is system admin, then org
             ' admin, then manager of the event's team.
