@@ -30,12 +30,12 @@ Public NotInheritable Class TransferService
                     ' A missing task and a soft-deleted one (deleted_at set) give the same error.
                     If Not Await dr.ReadAsync() Then Throw New InvalidOperationException("事务不存在。")
                     Convert.ToInt64(dr.GetValue(0))
-                    teamId = If(dr.IsDBNull(1), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(1)), Long?))
-                    roleId = If(dr.IsDBNull(2), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(2)), Long?))
+                    teamId = If(dr.IsDBNull(1), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(1)))
+                    roleId = If(dr.IsDBNull(2), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(2)))
                     ' The organisation comes from the task's team if it has one, otherwise from
                     ' its role. A task with neither has no organisation and is rejected below.
-                    orgId = If(dr.IsDBNull(3), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(3)), Long?))
-                    handlerId = If(dr.IsDBNull(4), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(4)), Long?))
+                    orgId = If(dr.IsDBNull(3), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(3)))
+                    handlerId = If(dr.IsDBNull(4), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(4)))
                     scope = Convert.ToString(dr.GetValue(5))
                 End Using
             End Using
@@ -48,10 +48,10 @@ Public NotInheritable Class TransferService
             Dim isSystemAdmin = False, isOrgAdmin = False, isTeamManager = False, isRoleMember = False
             Using cmd As New MySqlCommand("SELECT is_super_admin FROM users WHERE id = @id", conn)
                 cmd.Parameters.AddWithValue("@id", callerUserId)
-                Dim v = Await cmd.ExecuteScalarAsync()
+                Dim superAdminValue = Await cmd.ExecuteScalarAsync()
                 ' A missing user row or a NULL flag counts as not a system admin. Only the exact
                 ' value 1 grants the right.
-                isSystemAdmin = v IsNot Nothing AndAlso v IsNot DBNull.Value AndAlso Convert.ToInt32(v) = 1
+                isSystemAdmin = superAdminValue IsNot Nothing AndAlso superAdminValue IsNot DBNull.Value AndAlso Convert.ToInt32(superAdminValue) = 1
             End Using
             Using cmd As New MySqlCommand(
                 "SELECT COUNT(*) FROM organizations o " &
@@ -175,9 +175,9 @@ Public NotInheritable Class TransferService
                 cmd.Parameters.AddWithValue("@id", taskId)
                 Using dr = Await cmd.ExecuteReaderAsync()
                     If Not Await dr.ReadAsync() Then Throw New InvalidOperationException("事务不存在。")
-                    teamId = If(dr.IsDBNull(0), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(0)), Long?))
-                    roleId = If(dr.IsDBNull(1), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(1)), Long?))
-                    orgId = If(dr.IsDBNull(2), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(2)), Long?))
+                    teamId = If(dr.IsDBNull(0), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(0)))
+                    roleId = If(dr.IsDBNull(1), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(1)))
+                    orgId = If(dr.IsDBNull(2), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(2)))
                     status = Convert.ToString(dr.GetValue(3))
                     scope = Convert.ToString(dr.GetValue(4))
                 End Using
@@ -256,7 +256,7 @@ Public NotInheritable Class TransferService
                     ' A missing event is reported before any rights lookup.
                     If Not Await dr.ReadAsync() Then Throw New InvalidOperationException("事件不存在。")
                     orgId = Convert.ToInt64(dr.GetValue(0))
-                    teamId = If(dr.IsDBNull(1), CType(Nothing, Long?), CType(Convert.ToInt64(dr.GetValue(1)), Long?))
+                    teamId = If(dr.IsDBNull(1), CType(Nothing, Long?), Convert.ToInt64(dr.GetValue(1)))
                 End Using
             End Using
 
@@ -264,8 +264,8 @@ Public NotInheritable Class TransferService
             Dim canEdit = False
             Using cmd As New MySqlCommand("SELECT is_super_admin FROM users WHERE id = @id", conn)
                 cmd.Parameters.AddWithValue("@id", callerUserId)
-                Dim v = Await cmd.ExecuteScalarAsync()
-                canEdit = v IsNot Nothing AndAlso v IsNot DBNull.Value AndAlso Convert.ToInt32(v) = 1
+                Dim superAdminValue = Await cmd.ExecuteScalarAsync()
+                canEdit = superAdminValue IsNot Nothing AndAlso superAdminValue IsNot DBNull.Value AndAlso Convert.ToInt32(superAdminValue) = 1
             End Using
             ' Each check runs only if the previous one failed. The order is system admin, then org
             ' admin, then manager of the event's team.
