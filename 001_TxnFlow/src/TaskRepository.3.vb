@@ -24,9 +24,9 @@ Partial Public NotInheritable Class TaskRepository
                 EnsureWritableTask(t)
                 ' 状态变更校验：超级管理员及所属团队的组织/团队负责人不受顺序限制
                 If newStatus <> t.Status Then
-                    Dim ok = _session.IsSuperAdmin
+                    Dim exemptFromOrder = _session.IsSuperAdmin
                     ' A task with no team can change stage out of order only for a super admin.
-                    If Not ok AndAlso t.TeamId IsNot Nothing Then
+                    If Not exemptFromOrder AndAlso t.TeamId IsNot Nothing Then
                         Using ck As New MySqlCommand(
                             "SELECT COUNT(*) FROM teams t JOIN organizations o ON o.id = t.org_id " &
                             "WHERE t.id = @team AND (o.admin_user_id = @me " &
@@ -35,11 +35,11 @@ Partial Public NotInheritable Class TaskRepository
                             con, tx)
                             ck.Parameters.AddWithValue("@team", t.TeamId.Value)
                             ck.Parameters.AddWithValue("@me", _me)
-                            ok = Convert.ToInt32(Await ck.ExecuteScalarAsync()) > 0
+                            exemptFromOrder = Convert.ToInt32(Await ck.ExecuteScalarAsync()) > 0
                         End Using
                     End If
                     ' 其他人禁止“回退”，也不可跳过中间阶段
-                    If Not ok Then
+                    If Not exemptFromOrder Then
                         ' Reached only when the status changes, so a note that keeps the stage is
                         ' always allowed.
                         If StatusRank(newStatus) <> StatusRank(t.Status) + 1 Then

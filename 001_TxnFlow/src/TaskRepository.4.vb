@@ -7,13 +7,13 @@ Partial Public NotInheritable Class TaskRepository
     ''' <param name="extendDue">True = 同时把原截止时间顺延到 until；False = 只暂缓、保留原截止时间。</param>
     Public Async Function DeferTaskAsync(taskId As Long, until As Date, extendDue As Boolean, reason As String) As Task(Of TaskItem)
         If until <= Date.Now Then Throw New ArgumentException("延后时间必须晚于当前时间。")
-        Dim r = If(reason, "").Trim()
+        Dim trimmedReason = If(reason, "").Trim()
         ' The reason is trimmed and capped at 500 characters, and an empty reason is stored as
         ' NULL.
-        If r.Length > 500 Then r = r.Substring(0, 500)
+        If trimmedReason.Length > 500 Then trimmedReason = trimmedReason.Substring(0, 500)
         Dim how = If(extendDue, "顺延截止时间", "仅暂缓处理")
         Dim content = $"延后至 {until:yyyy-MM-dd HH:mm}（{how}）" &
-                      If(r.Length > 0, "；原因：" & r, "")
+                      If(trimmedReason.Length > 0, "；原因：" & trimmedReason, "")
         Using conn = Await OpenAsync()
             Using tx = conn.BeginTransaction()
                 Dim t = Await GetTaskForUpdateAsync(conn, tx, taskId)
@@ -29,7 +29,7 @@ Partial Public NotInheritable Class TaskRepository
                     "last_processed_at = NOW(), due_at = @due, next_remind_at = @until, updated_at = NOW() WHERE id = @id", conn, tx)
                     cmd.Parameters.AddWithValue("@id", taskId)
                     cmd.Parameters.AddWithValue("@until", until)
-                    cmd.Parameters.AddWithValue("@reason", If(r.Length = 0, DirectCast(DBNull.Value, Object), r))
+                    cmd.Parameters.AddWithValue("@reason", If(trimmedReason.Length = 0, DirectCast(DBNull.Value, Object), trimmedReason))
                     cmd.Parameters.AddWithValue("@handler", _me)
                     cmd.Parameters.AddWithValue("@due", ToDbValue(newDue))
                     Await cmd.ExecuteNonQueryAsync()

@@ -105,9 +105,9 @@ Partial Public NotInheritable Class TaskRepository
         If Not due.HasValue Then Return Nothing
         ' A negative lead time counts as zero. Example: due 10:00 with 30 minutes gives 09:30. If
         ' that time has already passed, it becomes now, so the reminder is due at once.
-        Dim r = due.Value.AddMinutes(-Math.Max(0, beforeMinutes))
-        If r < Date.Now Then r = Date.Now
-        Return r
+        Dim remindAt = due.Value.AddMinutes(-Math.Max(0, beforeMinutes))
+        If remindAt < Date.Now Then remindAt = Date.Now
+        Return remindAt
     End Function
 
     Private Shared Function MapTask(rd As MySqlDataReader) As TaskItem
