@@ -71,18 +71,18 @@ Partial Public NotInheritable Class WorkflowRepository
     Private Async Function GetInstanceTaskIdAsync(conn As MySqlConnection, instanceId As Long) As Task(Of Long?)
         Using cmd As New MySqlCommand("SELECT task_id FROM workflow_instances WHERE id=@id", conn, Nothing)
             cmd.Parameters.AddWithValue("@id", instanceId)
-            Dim obj = Await cmd.ExecuteScalarAsync()
-            If obj Is Nothing OrElse obj Is DBNull.Value Then Return Nothing
-            Return Convert.ToInt64(obj)
+            Dim taskIdValue = Await cmd.ExecuteScalarAsync()
+            If taskIdValue Is Nothing OrElse taskIdValue Is DBNull.Value Then Return Nothing
+            Return Convert.ToInt64(taskIdValue)
         End Using
     End Function
 
     Private Async Function LogToTaskAsync(conn As MySqlConnection, instanceId As Long, note As String) As Task
-        Dim tid = Await GetInstanceTaskIdAsync(conn, instanceId)
+        Dim taskId = Await GetInstanceTaskIdAsync(conn, instanceId)
         ' A run without a task, or an unknown run, writes no progress entry.
-        If tid Is Nothing Then Return
+        If taskId Is Nothing Then Return
         Using cmd As New MySqlCommand("INSERT INTO task_progress (task_id,user_id,action,note) VALUES (@task,@user,'workflow',@note)", conn, Nothing)
-            cmd.Parameters.AddWithValue("@task", tid.Value)
+            cmd.Parameters.AddWithValue("@task", taskId.Value)
             cmd.Parameters.AddWithValue("@user", _me)
             cmd.Parameters.AddWithValue("@note", note)
             Await cmd.ExecuteNonQueryAsync()

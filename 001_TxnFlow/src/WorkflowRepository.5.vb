@@ -7,19 +7,19 @@ Partial Public NotInheritable Class WorkflowRepository
     Public Async Function CreateInstanceAsync(workflowId As Long, title As String) As Task(Of Long)
         If String.IsNullOrWhiteSpace(title) Then Throw New InvalidOperationException("请填写流程事务标题。")
         Using conn = Await OpenAsync()
-            Dim tid As Object
+            Dim teamObj As Object
             ' Access check: the workflow must be active and belong to an org of one of the
             ' user's teams. The case's team comes from the workflow row, not from the caller.
             Using chk As New MySqlCommand("SELECT team_id FROM workflows WHERE id=@id AND is_active=1 AND org_id IN (SELECT org_id FROM teams WHERE id IN (" & TeamIdsSql() & "))", conn, Nothing)
                 chk.Parameters.AddWithValue("@id", workflowId)
-                tid = Await chk.ExecuteScalarAsync()
+                teamObj = Await chk.ExecuteScalarAsync()
                 ' Missing and forbidden workflows give the same message, so the error does not
                 ' reveal whether the id exists.
-                If tid Is Nothing OrElse tid Is DBNull.Value Then Throw New InvalidOperationException("流程不存在或无权使用。")
+                If teamObj Is Nothing OrElse teamObj Is DBNull.Value Then Throw New InvalidOperationException("流程不存在或无权使用。")
                 ' Every new case starts at step order 1.
                 Using cmd As New MySqlCommand("INSERT INTO workflow_instances (workflow_id,team_id,org_id,title,created_by,current_step_order) VALUES (@wf,@team,(SELECT org_id FROM workflows WHERE id=@wf),@title,@user,1)", conn, Nothing)
                     cmd.Parameters.AddWithValue("@wf", workflowId)
-                    cmd.Parameters.AddWithValue("@team", Convert.ToInt64(tid))
+                    cmd.Parameters.AddWithValue("@team", Convert.ToInt64(teamObj))
                     cmd.Parameters.AddWithValue("@title", title.Trim())
                     cmd.Parameters.AddWithValue("@user", _me)
                     Await cmd.ExecuteNonQueryAsync()

@@ -66,11 +66,11 @@ Partial Public NotInheritable Class WorkflowRepository
                     Await command.ExecuteNonQueryAsync()
                 End Using
                 If completes Then
-                    Dim rootTaskId = Await GetInstanceTaskIdAsync(connection, instanceId)
+                    Dim linkedTaskId = Await GetInstanceTaskIdAsync(connection, instanceId)
                     ' An instance with no linked task is closed without touching tasks.
-                    If rootTaskId.HasValue Then
+                    If linkedTaskId.HasValue Then
                         Using command As New MySqlCommand("UPDATE tasks SET status='done',completed_at=NOW(),last_processed_at=NOW() WHERE id=@task", connection, transaction)
-                            command.Parameters.AddWithValue("@task", rootTaskId.Value)
+                            command.Parameters.AddWithValue("@task", linkedTaskId.Value)
                             Await command.ExecuteNonQueryAsync()
                         End Using
                     End If
