@@ -50,8 +50,8 @@ Partial Public NotInheritable Class WorkflowRepository
                             ' starts with "[" but is not JSON is read as a plain list.
                             If rawVar.TrimStart().StartsWith("[") Then
                                 Try
-                                    Dim arr = Text.Json.JsonSerializer.Deserialize(Of List(Of String))(rawVar)
-                                    If arr IsNot Nothing Then [step].AffectedVariables.AddRange(arr)
+                                    Dim variables = Text.Json.JsonSerializer.Deserialize(Of List(Of String))(rawVar)
+                                    If variables IsNot Nothing Then [step].AffectedVariables.AddRange(variables)
                                 Catch
                                     [step].AffectedVariables.AddRange(
                                         rawVar.Split(New Char() {ChrW(13), ChrW(10), ","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(x) x.Trim()).Where(Function(x) x.Length > 0))

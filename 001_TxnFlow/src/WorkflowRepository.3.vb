@@ -13,11 +13,11 @@ Partial Public NotInheritable Class WorkflowRepository
                 cmd.Parameters.AddWithValue("@name", name.Trim())
                 cmd.Parameters.AddWithValue("@cols", If(tableColumns, "").Trim())
                 cmd.Parameters.AddWithValue("@id", workflowId)
-                Dim ts = Await cmd.ExecuteNonQueryAsync()
+                Dim affected = Await cmd.ExecuteNonQueryAsync()
                 ' Zero rows means the workflow is missing or outside the administrator's
                 ' organisations. Throwing here happens before any delete, so steps are never
                 ' touched on a failed check.
-                If ts = 0 Then Throw New InvalidOperationException("流程不存在或无权修改。")
+                If affected = 0 Then Throw New InvalidOperationException("流程不存在或无权修改。")
             End Using
             ' Child rows go first because their subquery finds step ids through workflow_steps.
             ' Deleting the steps first would leave these rows unmatched.

@@ -34,8 +34,8 @@ Partial Public NotInheritable Class WorkflowRepository
                         Try
                             ' A row whose data_json fails to parse, or parses to null, is still
                             ' listed and keeps its initial Data.
-                            Dim d = System.Text.Json.JsonSerializer.Deserialize(Of Dictionary(Of String, String))(Convert.ToString(reader.GetValue(1)))
-                            If d IsNot Nothing Then row.Data = d
+                            Dim parsed = System.Text.Json.JsonSerializer.Deserialize(Of Dictionary(Of String, String))(Convert.ToString(reader.GetValue(1)))
+                            If parsed IsNot Nothing Then row.Data = parsed
                         Catch
                         End Try
                         rows.Add(row)

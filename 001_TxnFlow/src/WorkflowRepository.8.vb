@@ -4,8 +4,8 @@ Partial Public NotInheritable Class WorkflowRepository
 
     Public Async Function GetTableColumnsAsync(instanceId As Long) As Task(Of String)
         Using conn = Await OpenAsync()
-            Dim si = Await GetCurrentStepAsync(conn, instanceId)
-            Return si.TableColumns
+            Dim currentStep = Await GetCurrentStepAsync(conn, instanceId)
+            Return currentStep.TableColumns
         End Using
     End Function
 
