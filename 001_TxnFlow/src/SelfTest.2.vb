@@ -19,13 +19,13 @@ Partial Public NotInheritable Class SelfTest
         Say("")
 
         Try
-            Dim s As New UserSession() With {
+            Dim probeSession As New UserSession() With {
                 .UserId = 0,
                 .DisplayName = "自检"
             }
             ' UserId 0 is enough here because the session is used only to read server
             ' information before any test user exists.
-            Dim serverInfo As String = Await New TaskRepository(_config, s).GetServerInfoAsync()
+            Dim serverInfo As String = Await New TaskRepository(_config, probeSession).GetServerInfoAsync()
             ' The check passes only if the server info text contains the configured database
             ' name.
             Check("连接数据库", serverInfo.Contains(_config.Database.Name), serverInfo)
@@ -196,8 +196,8 @@ Partial Public NotInheritable Class SelfTest
             Check("当前处理人收到团队提醒", bobDue.Any(Function(t) t.Id = teamTaskId), $"命中 {bobDue.Count} 条")
             Dim aliceDue = Await aliceRepo.GetDueRemindersAsync(50)
             Check("非处理人不重复提醒", Not aliceDue.Any(Function(t) t.Id = teamTaskId), $"命中 {aliceDue.Count} 条")
-            Dim cmd = bobDue.First(Function(t) t.Id = teamTaskId)
-            Await bobRepo.MarkRemindedAsync(cmd, "自检提醒")
+            Dim bobDueTask = bobDue.First(Function(t) t.Id = teamTaskId)
+            Await bobRepo.MarkRemindedAsync(bobDueTask, "自检提醒")
             Dim due As TaskItem = Await bobRepo.GetTaskAsync(teamTaskId)
             ' With a 3-minute repeat interval, the next reminder must land after now + 2
             ' minutes. The one-minute slack absorbs the time spent between MarkRemindedAsync

@@ -20,8 +20,7 @@ Partial Public NotInheritable Class SelfTest
                 cmd.Parameters.AddWithValue("@creator", If(createdBy.HasValue, CType(createdBy.Value, Object), DBNull.Value))
                 cmd.Parameters.AddWithValue("@admin", If(isAdmin, 1, 0))
                 cmd.Parameters.AddWithValue("@super", If(isSuper, 1, 0))
-                Dim r = Await cmd.ExecuteScalarAsync()
-                Dim uid = Convert.ToInt64(r)
+                Dim uid = Convert.ToInt64(Await cmd.ExecuteScalarAsync())
                 ' Recorded so CleanupAsync deletes this user afterwards.
                 _userIds.Add(uid)
                 Return uid

@@ -31,8 +31,8 @@ Partial Public NotInheritable Class SelfTest
     Private Function Check(name As String, ok As Boolean, detail As String) As Boolean
         ' Each check counts exactly once, toward either pass or fail.
         If ok Then _pass += 1 Else _fail += 1
-        Dim d As String = If(String.IsNullOrWhiteSpace(detail), "", "  ->  " & detail)
-        Say($"[{If(ok, "PASS", "FAIL")}] {name}{d}")
+        Dim detailSuffix As String = If(String.IsNullOrWhiteSpace(detail), "", "  ->  " & detail)
+        Say($"[{If(ok, "PASS", "FAIL")}] {name}{detailSuffix}")
         Return ok
     End Function
 
