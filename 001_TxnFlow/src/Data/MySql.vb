@@ -194,15 +194,14 @@ Public Class MySqlCommand
         Dim fields As New List(Of String)()
         Dim rows As New List(Of JsonElement)()
 
-        Dim r = result
         ' If fields or rows are missing, the reader is empty instead of throwing.
-        If r.TryGetProperty("fields", Nothing) Then
-            For Each f In r.GetProperty("fields").EnumerateArray()
+        If result.TryGetProperty("fields", Nothing) Then
+            For Each f In result.GetProperty("fields").EnumerateArray()
                 fields.Add(f.GetString())
             Next
         End If
-        If r.TryGetProperty("rows", Nothing) Then
-            For Each row In r.GetProperty("rows").EnumerateArray()
+        If result.TryGetProperty("rows", Nothing) Then
+            For Each row In result.GetProperty("rows").EnumerateArray()
                 ' Clone makes each row independent of the lifetime of the document holding the
                 ' result.
                 rows.Add(row.Clone())
@@ -215,15 +214,14 @@ Public Class MySqlCommand
     Public Async Function ExecuteNonQueryAsync() As Task(Of Integer)
         Dim connId = EnsureOpen()
         Dim result = Await WebSocketRpc.Instance.ExecuteAsync(connId, _sql, Parameters.ToDictionary(), "nonquery")
-        Dim r = result
         Dim affected As Integer = 0
         ' A missing or non-numeric count gives 0. A count beyond Int32 throws.
-        If r.TryGetProperty("affectedRows", Nothing) AndAlso r.GetProperty("affectedRows").ValueKind = JsonValueKind.Number Then
-            affected = r.GetProperty("affectedRows").GetInt32()
+        If result.TryGetProperty("affectedRows", Nothing) AndAlso result.GetProperty("affectedRows").ValueKind = JsonValueKind.Number Then
+            affected = result.GetProperty("affectedRows").GetInt32()
         End If
-        If r.TryGetProperty("insertId", Nothing) AndAlso r.GetProperty("insertId").ValueKind = JsonValueKind.Number Then
+        If result.TryGetProperty("insertId", Nothing) AndAlso result.GetProperty("insertId").ValueKind = JsonValueKind.Number Then
             ' If there is no insertId, the previous LastInsertedId stays.
-            LastInsertedId = r.GetProperty("insertId").GetInt64()
+            LastInsertedId = result.GetProperty("insertId").GetInt64()
         End If
         Return affected
     End Function
@@ -232,12 +230,11 @@ Public Class MySqlCommand
     Public Async Function ExecuteScalarAsync() As Task(Of Object)
         Dim connId = EnsureOpen()
         Dim result = Await WebSocketRpc.Instance.ExecuteAsync(connId, _sql, Parameters.ToDictionary(), "scalar")
-        Dim r = result
-        If r.TryGetProperty("insertId", Nothing) AndAlso r.GetProperty("insertId").ValueKind = JsonValueKind.Number Then
-            LastInsertedId = r.GetProperty("insertId").GetInt64()
+        If result.TryGetProperty("insertId", Nothing) AndAlso result.GetProperty("insertId").ValueKind = JsonValueKind.Number Then
+            LastInsertedId = result.GetProperty("insertId").GetInt64()
         End If
-        If r.TryGetProperty("scalar", Nothing) Then
-            Return MySqlDataReader.ConvertElement(r.GetProperty("scalar"))
+        If result.TryGetProperty("scalar", Nothing) Then
+            Return MySqlDataReader.ConvertElement(result.GetProperty("scalar"))
         Else
             Return Nothing
         End If
@@ -338,10 +335,10 @@ Public Class MySqlDataReader
             Case JsonValueKind.False
                 Return False
             Case JsonValueKind.Number
-                Dim l As Long
-                If element.TryGetInt64(l) Then Return l
-                Dim d As Decimal
-                If element.TryGetDecimal(d) Then Return d
+                Dim longValue As Long
+                If element.TryGetInt64(longValue) Then Return longValue
+                Dim decimalValue As Decimal
+                If element.TryGetDecimal(decimalValue) Then Return decimalValue
                 Return element.GetDouble()
             Case JsonValueKind.String
                 Return element.GetString()

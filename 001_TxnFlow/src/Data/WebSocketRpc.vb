@@ -153,10 +153,10 @@ Namespace Data
                 ' However the loop ends, every pending request fails with IOException instead of
                 ' waiting for the timeout.
                 _closed = True
-                Dim error_ = New IOException("与服务器的 WebSocket 连接已断开。")
+                Dim disconnectError = New IOException("与服务器的 WebSocket 连接已断开。")
                 For Each item In _pending.Keys
                     Dim source As TaskCompletionSource(Of JsonElement) = Nothing
-                    If _pending.TryRemove(item, source) Then source.TrySetException(error_)
+                    If _pending.TryRemove(item, source) Then source.TrySetException(disconnectError)
                 Next
             End Try
         End Function
