@@ -148,7 +148,7 @@ Partial Public Class MainForm
         }
 
         ' ── 第二行：系统功能 ──
-        Dim statusBar As New StatusStrip With {
+        Dim row2 As New StatusStrip With {
             .Dock = DockStyle.Fill,
             .BackColor = Color.White,
             .SizingGrip = False,
@@ -166,22 +166,22 @@ Partial Public Class MainForm
             AddToolButton(row1, "回收站", AddressOf RecycleBinClicked)
             AddToolButton(row1, "组织事件", AddressOf OrgEventsClicked)
             AddToolButton(row1, "流程定义", AddressOf WorkflowClicked)
-            If _session.IsAdmin Then AddToolButton(statusBar, "操作日志", AddressOf LogsClicked)
+            If _session.IsAdmin Then AddToolButton(row2, "操作日志", AddressOf LogsClicked)
 
-            AddToolButton(statusBar, "历史完成", AddressOf OldCompletedClicked)
-            AddToolButton(statusBar, "当前账号", AddressOf SelfAccountClicked)
-            AddToolButton(statusBar, "更换壁纸", AddressOf WallpaperClicked)
-            AddToolButton(statusBar, "检查更新", AddressOf CheckUpdateClicked)
-            AddToolButton(statusBar, "刷新", AddressOf RefreshClicked)
+            AddToolButton(row2, "历史完成", AddressOf OldCompletedClicked)
+            AddToolButton(row2, "当前账号", AddressOf SelfAccountClicked)
+            AddToolButton(row2, "更换壁纸", AddressOf WallpaperClicked)
+            AddToolButton(row2, "检查更新", AddressOf CheckUpdateClicked)
+            AddToolButton(row2, "刷新", AddressOf RefreshClicked)
             ' A Spring label takes all spare width, which pushes "切换用户" and "关于" to the right edge
             ' of the strip.
-            statusBar.Items.Add(New ToolStripStatusLabel() With {.Spring = True})
-            AddToolButton(statusBar, "切换用户", AddressOf SwitchUserClicked)
-            statusBar.Items.Add(New ToolStripSeparator())
-            AddToolButton(statusBar, "关于", AddressOf AboutClicked)
+            row2.Items.Add(New ToolStripStatusLabel() With {.Spring = True})
+            AddToolButton(row2, "切换用户", AddressOf SwitchUserClicked)
+            row2.Items.Add(New ToolStripSeparator())
+            AddToolButton(row2, "关于", AddressOf AboutClicked)
 
             container.Controls.Add(row1, 0, 0)
-            container.Controls.Add(statusBar, 0, 1)
+            container.Controls.Add(row2, 0, 1)
             Return container
         End If
 
@@ -228,33 +228,33 @@ Partial Public Class MainForm
             ' conditions exclude each other, so at most one button with this label is added.
             AddToolButton(row1, "系统事件", AddressOf ExtensionEventsClicked)
         End If
-        AddToolButton(statusBar, "团队申请", AddressOf TeamRequestClicked)
-        If Not _session.IsTeamOnly Then AddToolButton(statusBar, "周期通知", AddressOf RecurringClicked)
-        If Not _session.IsTeamOnly Then AddToolButton(statusBar, "提醒设置", AddressOf SettingsClicked)
+        AddToolButton(row2, "团队申请", AddressOf TeamRequestClicked)
+        If Not _session.IsTeamOnly Then AddToolButton(row2, "周期通知", AddressOf RecurringClicked)
+        If Not _session.IsTeamOnly Then AddToolButton(row2, "提醒设置", AddressOf SettingsClicked)
 
-        If _session.IsAdmin Then AddToolButton(statusBar, "操作日志", AddressOf LogsClicked)
-        AddToolButton(statusBar, "历史完成", AddressOf OldCompletedClicked)
-        AddToolButton(statusBar, "当前账号", AddressOf SelfAccountClicked)
-        AddToolButton(statusBar, "更换壁纸", AddressOf WallpaperClicked)
-        AddToolButton(statusBar, "检查更新", AddressOf CheckUpdateClicked)
-        AddToolButton(statusBar, "刷新", AddressOf RefreshClicked)
+        If _session.IsAdmin Then AddToolButton(row2, "操作日志", AddressOf LogsClicked)
+        AddToolButton(row2, "历史完成", AddressOf OldCompletedClicked)
+        AddToolButton(row2, "当前账号", AddressOf SelfAccountClicked)
+        AddToolButton(row2, "更换壁纸", AddressOf WallpaperClicked)
+        AddToolButton(row2, "检查更新", AddressOf CheckUpdateClicked)
+        AddToolButton(row2, "刷新", AddressOf RefreshClicked)
 
-        statusBar.Items.Add(New ToolStripSeparator())
+        row2.Items.Add(New ToolStripSeparator())
         ' The apply button shows only for non-admins whose quota is exactly zero, so a negative
         ' quota hides it too.
         If (Not _session.IsAdmin) AndAlso _session.OrgCreateQuota = 0 Then
-            AddToolButton(statusBar, "申请创建组织权限", AddressOf ApplyAdminClicked)
+            AddToolButton(row2, "申请创建组织权限", AddressOf ApplyAdminClicked)
         End If
 
         ' A Spring label takes all spare width, which keeps the trailing items right-aligned at
         ' any window width.
-        statusBar.Items.Add(New ToolStripStatusLabel() With {.Spring = True})
-        AddToolButton(statusBar, "切换用户", AddressOf SwitchUserClicked)
-        statusBar.Items.Add(New ToolStripSeparator())
-        AddToolButton(statusBar, "关于", AddressOf AboutClicked)
+        row2.Items.Add(New ToolStripStatusLabel() With {.Spring = True})
+        AddToolButton(row2, "切换用户", AddressOf SwitchUserClicked)
+        row2.Items.Add(New ToolStripSeparator())
+        AddToolButton(row2, "关于", AddressOf AboutClicked)
 
         container.Controls.Add(row1, 0, 0)
-        container.Controls.Add(statusBar, 0, 1)
+        container.Controls.Add(row2, 0, 1)
         Return container
     End Function
 
