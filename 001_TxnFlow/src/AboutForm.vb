@@ -14,7 +14,7 @@ Public Class AboutForm
         Dim header As New Panel With {
             .Dock = DockStyle.Top,
             .Height = 96,
-            .BackColor = Color.FromArgb(31, 111, 235)
+            .BackColor = UiTheme.Accent
         }
         header.Controls.Add(New Label With {.Text = "TxnFlow 事务进度管理",
                                               .ForeColor = Color.White,
