@@ -30,9 +30,9 @@ Public Class AdminApplicationsForm
                                             .ForeColor = UiTheme.TextMuted, .AutoSize = True, .Location = New Point(22, 42)})
 
         Dim actions As New FlowLayoutPanel With {.Dock = DockStyle.Top, .Height = 46, .Padding = New Padding(16, 6, 16, 4)}
-        AddButton(actions, "批准", New EventHandler(AddressOf ApproveClicked), True)
-        AddButton(actions, "拒绝", New EventHandler(AddressOf RejectClicked))
-        AddButton(actions, "刷新", New EventHandler(AddressOf RefreshClicked))
+        AddButton(actions, "批准", AddressOf ApproveClicked, True)
+        AddButton(actions, "拒绝", AddressOf RejectClicked)
+        AddButton(actions, "刷新", AddressOf RefreshClicked)
 
         _grid = New DataGridView With {
             .Dock = DockStyle.Fill,
@@ -77,7 +77,7 @@ Public Class AdminApplicationsForm
         Dim closeBtn As New Button With {.Text = "关闭", .Width = 88, .Height = 34, .FlatStyle = FlatStyle.System,
                                          .DialogResult = DialogResult.Cancel}
         AddHandler closeBtn.Click, Sub()
-                                       Me.Close()
+                                       Close()
                                    End Sub
         bottom.Controls.Add(closeBtn)
 
