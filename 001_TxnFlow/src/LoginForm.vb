@@ -67,7 +67,7 @@ Public Class LoginForm
             .Location = New Point(29, 58)
         })
 
-        Dim form As New Panel With {.Dock = DockStyle.Fill, .Padding = New Padding(30, 20, 30, 14), .BackColor = Color.White}
+        Dim body As New Panel With {.Dock = DockStyle.Fill, .Padding = New Padding(30, 20, 30, 14), .BackColor = Color.White}
         Dim grid As New TableLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True, .ColumnCount = 2, .RowCount = 3}
         grid.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 74))
         grid.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
@@ -111,7 +111,7 @@ Public Class LoginForm
         ' and register is leftmost.
         Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .FlowDirection = FlowDirection.RightToLeft, .Height = 50, .Padding = New Padding(0, 8, 0, 0)}
         Dim exitButton As New Button With {.Text = "退出", .Width = 84, .Height = 34, .FlatStyle = FlatStyle.System, .Margin = New Padding(10, 0, 0, 0)}
-        AddHandler exitButton.Click, Sub() Me.Close()
+        AddHandler exitButton.Click, Sub() Close()
         _loginButton = New Button With {.Text = "登 录", .Width = 110, .Height = 34, .BackColor = UiTheme.Accent, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Margin = New Padding(0)}
         _loginButton.FlatAppearance.BorderSize = 0
         AddHandler _loginButton.Click, AddressOf LoginClicked
@@ -123,16 +123,16 @@ Public Class LoginForm
 
         ' Docking follows reverse add order: grid takes the top first, buttons the bottom, then
         ' the error label sits below the grid.
-        form.Controls.Add(_errorLabel)
-        form.Controls.Add(buttons)
-        form.Controls.Add(grid)
+        body.Controls.Add(_errorLabel)
+        body.Controls.Add(buttons)
+        body.Controls.Add(grid)
         ' Added before the banner so the banner docks first and the Fill panel takes only the
         ' space left.
-        Controls.Add(form)
+        Controls.Add(body)
         Controls.Add(banner)
         AcceptButton = _loginButton
         CancelButton = exitButton
-        AddHandler Me.Shown, Sub() If _usernameBox.TextLength > 0 Then _passwordBox.Focus() Else _usernameBox.Focus()
+        AddHandler Shown, Sub() If _usernameBox.TextLength > 0 Then _passwordBox.Focus() Else _usernameBox.Focus()
         ResumeLayout(True)
     End Sub
 
