@@ -89,7 +89,7 @@ Public Class OrganizationForm
 
         Dim footer As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .FlowDirection = System.Windows.Forms.FlowDirection.RightToLeft, .Height = 56, .Padding = New Padding(16, 10, 16, 10)}
         Dim closeBtn = New Button With {.Text = "关闭", .Width = 88, .Height = 34, .FlatStyle = FlatStyle.System, .DialogResult = DialogResult.Cancel}
-        AddHandler closeBtn.Click, Sub() Me.Close()
+        AddHandler closeBtn.Click, Sub() Close()
         footer.Controls.Add(closeBtn)
 
         ' WinForms docks controls in reverse order of adding. The header, added last, takes the
