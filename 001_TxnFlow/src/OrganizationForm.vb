@@ -146,12 +146,9 @@ Public Class OrganizationForm
     End Function
 
     Private Sub OrgTeamsClicked(sender As Object, e As EventArgs)
-        Dim form = New TeamAdminForm(_auth, _session, Nothing)
-        Try
+        Using form As New TeamAdminForm(_auth, _session, Nothing)
             form.ShowDialog(Me)
-        Finally
-            form?.Dispose()
-        End Try
+        End Using
         Call RefreshOrgsAsync()
     End Sub
 
@@ -445,12 +442,10 @@ Public Class OrganizationForm
                             ' name aborts the whole request. The role is looked up within this
                             ' organization; either one stays Nothing when left empty.
                             If roleName.Length > 0 Then
-                                Dim roleId As Long = Await _auth.ResolveOrgRoleIdAsync(org.Id, roleName)
-                                assignedRoleId = roleId
+                                assignedRoleId = Await _auth.ResolveOrgRoleIdAsync(org.Id, roleName)
                             End If
                             If userName.Length > 0 Then
-                                Dim uid As Long = Await _auth.ResolveUsernameAsync(userName)
-                                assignedUserId = uid
+                                assignedUserId = Await _auth.ResolveUsernameAsync(userName)
                             End If
                             Await _auth.ApplyOrganizationExtensionAsync(_session.UserId, org.Id, days, reason, assignedRoleId, assignedUserId)
                             MessageBox.Show(Me, "延期申请已提交。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Information)
