@@ -20,30 +20,30 @@ Public Class FunctionSelectForm
         BackColor = Color.White
         Icon = UiTheme.LoadAppIcon()
 
-        Dim label1 = New Label With {
+        Dim teamNameLabel = New Label With {
             .Text = "团队名称：",
             .AutoSize = True,
             .Location = New Point(20, 18)
         }
 
-        Dim textBox1 = New TextBox With {
+        Dim teamNameBox = New TextBox With {
             .Location = New Point(20, 42),
             .Width = 380
         }
 
-        Dim label2 = New Label With {
+        Dim functionLabel = New Label With {
             .Text = "选择对应功能：",
             .AutoSize = True,
             .Location = New Point(20, 80)
         }
 
         ' DropDownList allows no free text, so the result is always one of the listed strings.
-        Dim comboBox1 = New ComboBox With {
+        Dim functionCombo = New ComboBox With {
             .DropDownStyle = ComboBoxStyle.DropDownList,
             .Location = New Point(20, 104),
             .Width = 380
         }
-        comboBox1.Items.AddRange(New Object() {
+        functionCombo.Items.AddRange(New Object() {
             "组织延期",
             "创建组织审批",
             "团队数量管理",
@@ -52,7 +52,7 @@ Public Class FunctionSelectForm
             "组织创建"
         })
         ' Preselecting the first entry means SelectedItem is never empty when OK is pressed.
-        comboBox1.SelectedIndex = 0
+        functionCombo.SelectedIndex = 0
 
         Dim okButton = New Button With {
             .Text = "确定",
@@ -71,18 +71,18 @@ Public Class FunctionSelectForm
         ' Values are captured only on OK, including Enter through AcceptButton. An empty team
         ' name is accepted.
         AddHandler okButton.Click, Sub(s, e)
-                                       _TeamName = textBox1.Text.Trim()
+                                       _TeamName = teamNameBox.Text.Trim()
                                        ' Convert.ToString turns Nothing into an empty string.
-                                       _SelectedFunction = Convert.ToString(comboBox1.SelectedItem)
+                                       _SelectedFunction = Convert.ToString(functionCombo.SelectedItem)
                                    End Sub
 
         AcceptButton = okButton
         CancelButton = cancelBtn
 
-        Controls.Add(label1)
-        Controls.Add(textBox1)
-        Controls.Add(label2)
-        Controls.Add(comboBox1)
+        Controls.Add(teamNameLabel)
+        Controls.Add(teamNameBox)
+        Controls.Add(functionLabel)
+        Controls.Add(functionCombo)
         Controls.Add(okButton)
         Controls.Add(cancelBtn)
 
