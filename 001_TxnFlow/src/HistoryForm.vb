@@ -62,12 +62,12 @@ Public Class HistoryForm
                                                  ' Header cells arrive with row index -1 and have no
                                                  ' bound item.
                                                  If e.RowIndex < 0 Then Return
-                                                 Dim step1 As TaskStep = TryCast(stepsGrid.Rows(e.RowIndex).DataBoundItem, TaskStep)
-                                                 If step1 Is Nothing Then Return
+                                                 Dim stepItem As TaskStep = TryCast(stepsGrid.Rows(e.RowIndex).DataBoundItem, TaskStep)
+                                                 If stepItem Is Nothing Then Return
                                                  ' The exact, case-sensitive value "done" colours
                                                  ' every cell of the row, because this event fires
                                                  ' once per cell.
-                                                 If step1.StatusAfter = "done" Then
+                                                 If stepItem.StatusAfter = "done" Then
                                                      e.CellStyle.ForeColor = UiTheme.Success
                                                  End If
                                              End Sub
