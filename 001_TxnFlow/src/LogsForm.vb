@@ -282,12 +282,12 @@ Partial Public Class LogsForm
             Dim teamId = SelectedId(_teamCombo)
             ' Organization id 0 is the "all visible organizations" item, so it becomes Nothing
             ' rather than a filter on id 0.
-            Dim orgTeamId As Long? = If(orgId > 0, orgId, DirectCast(Nothing, Long?))
+            Dim orgFilterId As Long? = If(orgId > 0, orgId, DirectCast(Nothing, Long?))
 
             ' The server is always asked for at least 30 days, so a short range still fetches 30
             ' days and the exact range is cut locally below.
-            Dim orgLogs = Await _auth.ListOrgTeamLogsForUserAsync(_session.UserId, Math.Max(userDays, 30), orgTeamId)
-            Dim taskLogs = Await _auth.ListTaskLogsForUserAsync(_session.UserId, Math.Max(userDays, 30), orgTeamId)
+            Dim orgLogs = Await _auth.ListOrgTeamLogsForUserAsync(_session.UserId, Math.Max(userDays, 30), orgFilterId)
+            Dim taskLogs = Await _auth.ListTaskLogsForUserAsync(_session.UserId, Math.Max(userDays, 30), orgFilterId)
             ' Events are fetched without a day limit or organization filter; below they are
             ' narrowed only by date range and team.
             Dim eventsFromDb = Await _auth.ListVisibleOrgEventsAsync(_session.UserId)
