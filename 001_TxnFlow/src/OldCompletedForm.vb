@@ -70,13 +70,12 @@ Public Class OldCompletedForm
     ''' blank.
     ''' </summary>
     Private Sub AddColumn(header As String, prop As String, width As Integer)
-        Dim columns = _grid.Columns
         Dim column As New DataGridViewTextBoxColumn() With {
             .HeaderText = header,
             .DataPropertyName = prop,
             .Width = width
         }
-        columns.Add(column)
+        _grid.Columns.Add(column)
     End Sub
 
     Private Async Sub LoadData()
@@ -84,9 +83,8 @@ Public Class OldCompletedForm
             ' The grid is cleared before the await, so stale rows are not shown during loading,
             ' and it stays empty if the load fails.
             _grid.DataSource = Nothing
-            Dim grid = _grid
             Dim tasks = Await _repo.ListTasksAsync("done", "", "", False, Nothing, False, True)
-            grid.DataSource = tasks
+            _grid.DataSource = tasks
         Catch ex As Exception
             MessageBox.Show(Me, ex.Message, "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
