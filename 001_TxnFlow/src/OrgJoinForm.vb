@@ -61,10 +61,10 @@ Public Class OrgJoinForm
         If _grid.CurrentRow Is Nothing Then Return
         Dim org = TryCast(_grid.CurrentRow.DataBoundItem, OrganizationInfo)
         If org Is Nothing Then Return
-        Using f As New PromptForm("申请加入组织", "申请理由", False, False)
-            If f.ShowDialog(Me) <> DialogResult.OK Then Return
+        Using prompt As New PromptForm("申请加入组织", "申请理由", False, False)
+            If prompt.ShowDialog(Me) <> DialogResult.OK Then Return
             Try
-                ' LastValue is read from PromptForm itself, not from f, so it must be taken right
+                ' LastValue is read from PromptForm itself, not from prompt, so it must be taken right
                 ' after this dialog returns OK.
                 Await _auth.ApplyJoinOrganizationAsync(_session.UserId, org.Id, PromptForm.LastValue)
                 MessageBox.Show(Me, "申请已提交，等待组织管理员审批。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Information)
