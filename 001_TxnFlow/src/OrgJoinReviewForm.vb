@@ -66,10 +66,10 @@ Public Class OrgJoinReviewForm
     Private Async Sub Review(approve As Boolean)
         ' An empty grid, or a row not bound to a request, is ignored without a message.
         If _grid.CurrentRow Is Nothing Then Return
-        Dim row = TryCast(_grid.CurrentRow.DataBoundItem, OrgJoinRequestInfo)
-        If row Is Nothing Then Return
+        Dim request = TryCast(_grid.CurrentRow.DataBoundItem, OrgJoinRequestInfo)
+        If request Is Nothing Then Return
         Try
-            Await _auth.ReviewOrgJoinRequestAsync(_session.UserId, row.Id, approve)
+            Await _auth.ReviewOrgJoinRequestAsync(_session.UserId, request.Id, approve)
             ' Reload only after the call succeeds, so the grid shows the requests as they now
             ' stand; on failure the rows stay unchanged.
             RefreshList()
