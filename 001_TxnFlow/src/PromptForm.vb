@@ -38,7 +38,7 @@ Partial Public Class PromptForm
         ClientSize = New Size(440, If(_requireConfirm, 300, 230))
         Icon = UiTheme.LoadAppIcon()
 
-        Dim label_ As New Label() With {
+        Dim promptLabel As New Label() With {
             .Text = label,
             .Dock = DockStyle.Top,
             .Height = 52,
@@ -124,7 +124,7 @@ Partial Public Class PromptForm
         Controls.Add(_errorLabel)
         Controls.Add(confirmPanel)
         Controls.Add(valuePanel)
-        Controls.Add(label_)
+        Controls.Add(promptLabel)
         Controls.Add(buttons)
         AcceptButton = okButton
         CancelButton = cancel
