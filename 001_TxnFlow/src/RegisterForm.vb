@@ -7,7 +7,7 @@ Public Class RegisterForm
     Private _sendCodeButton As Button
     Private _usernameBox, _displayBox, _passwordBox, _confirmBox As TextBox
     Private _errorLabel As Label
-    Private _button As Button
+    Private _registerButton As Button
     Private _busy As Boolean
     Public Shared Property LastSession As UserSession
 
@@ -59,14 +59,14 @@ Public Class RegisterForm
 
         Dim actions = New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .FlowDirection = FlowDirection.RightToLeft, .Height = 50, .Padding = New Padding(0, 8, 0, 0)}
         Dim cancel = New Button With {.Text = "取消", .Width = 84, .Height = 34, .FlatStyle = FlatStyle.System, .Margin = New Padding(10, 0, 0, 0), .DialogResult = DialogResult.Cancel}
-        _button = New Button With {.Text = "注册并登录", .Width = 120, .Height = 34, .BackColor = UiTheme.Accent, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Margin = New Padding(0)}
-        _button.FlatAppearance.BorderSize = 0
-        AddHandler _button.Click, AddressOf RegisterClicked
+        _registerButton = New Button With {.Text = "注册并登录", .Width = 120, .Height = 34, .BackColor = UiTheme.Accent, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Margin = New Padding(0)}
+        _registerButton.FlatAppearance.BorderSize = 0
+        AddHandler _registerButton.Click, AddressOf RegisterClicked
         _sendCodeButton = New Button With {.Text = "发送验证码", .Width = 110, .Height = 34, .FlatStyle = FlatStyle.System, .Margin = New Padding(10, 0, 0, 0)}
         AddHandler _sendCodeButton.Click, AddressOf SendCodeClicked
         ' With right-to-left flow, Cancel ends up rightmost and the send-code button leftmost.
         actions.Controls.Add(cancel)
-        actions.Controls.Add(_button)
+        actions.Controls.Add(_registerButton)
         actions.Controls.Add(_sendCodeButton)
         ' Docking is laid out from the last-added control backwards, so the field table and action
         ' bar take their space before the error label.
@@ -75,7 +75,7 @@ Public Class RegisterForm
         content.Controls.Add(layout)
         Controls.Add(content)
         Controls.Add(top)
-        AcceptButton = _button
+        AcceptButton = _registerButton
         AddHandler Shown, Sub(s, e) _usernameBox.Focus()
         ResumeLayout(True)
     End Sub
@@ -122,7 +122,7 @@ Public Class RegisterForm
             Return
         End If
         _busy = True
-        _button.Enabled = False
+        _registerButton.Enabled = False
         Try
             Await _auth.RegisterAsync(_emailBox.Text, _codeBox.Text, _usernameBox.Text, _displayBox.Text, _passwordBox.Text)
             ' Sign-in uses the trimmed username and the same password text that was just
@@ -140,7 +140,7 @@ Public Class RegisterForm
             _errorLabel.Text = "注册失败：" & ex.Message
         Finally
             _busy = False
-            _button.Enabled = True
+            _registerButton.Enabled = True
         End Try
     End Sub
 End Class
