@@ -152,9 +152,9 @@ Public Class ReminderForm
     ''' </summary>
     Public Sub AddTasks(tasks As IEnumerable(Of TaskItem))
         For Each task As TaskItem In tasks
-            Dim existing As Integer = _tasks.FindIndex(Function(t) t.Id = task.Id)
-            If existing >= 0 Then
-                _tasks(existing) = task
+            Dim existingIndex As Integer = _tasks.FindIndex(Function(t) t.Id = task.Id)
+            If existingIndex >= 0 Then
+                _tasks(existingIndex) = task
             Else
                 _tasks.Add(task)
             End If
