@@ -179,8 +179,7 @@ Public Class RecycleBinForm
 
     Private Function SelectedTask() As TaskItem
         ' CurrentRow is Nothing when the grid is empty, and callers treat Nothing as no selection.
-        Dim row = _grid.CurrentRow
-        Return TryCast(row?.DataBoundItem, TaskItem)
+        Return TryCast(_grid.CurrentRow?.DataBoundItem, TaskItem)
     End Function
 
     Private Async Sub FormShown(sender As Object, e As EventArgs)
