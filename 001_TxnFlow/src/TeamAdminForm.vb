@@ -149,9 +149,9 @@ Public Class TeamAdminForm
         If _busy Then Exit Function
         _busy = True
         Try
-            Dim t = Await _auth.ListTeamsForOrgAdminAsync(_session.UserId)
-            If _orgFilterId.HasValue Then t = t.Where(Function(x) Nullable.Equals(x.OrgId, _orgFilterId)).ToList()
-            _teams = t
+            Dim teams = Await _auth.ListTeamsForOrgAdminAsync(_session.UserId)
+            If _orgFilterId.HasValue Then teams = teams.Where(Function(x) Nullable.Equals(x.OrgId, _orgFilterId)).ToList()
+            _teams = teams
             ' Clearing first makes the grid rebind even if the same list instance comes back. The
             ' hand-made columns stay because AutoGenerateColumns is off.
             _grid.DataSource = Nothing
@@ -198,14 +198,14 @@ Public Class TeamAdminForm
 
     Private Async Sub DeleteRestoreClicked(sender As Object, e As EventArgs)
         If _grid.CurrentRow Is Nothing Then Exit Sub
-        Dim t = TryCast(_grid.CurrentRow.DataBoundItem, TeamInfo)
-        If t Is Nothing Then Exit Sub
+        Dim team = TryCast(_grid.CurrentRow.DataBoundItem, TeamInfo)
+        If team Is Nothing Then Exit Sub
         Try
-            If t.IsDeleted Then
-                Await _auth.RestoreTeamAsync(_session.UserId, t.Id)
+            If team.IsDeleted Then
+                Await _auth.RestoreTeamAsync(_session.UserId, team.Id)
             Else
                 ' 系统组织的团队不允许删除
-                Dim isSysOrg As Boolean = t.OrgId.HasValue AndAlso Await _auth.IsSystemOrganizationAsync(t.OrgId.Value)
+                Dim isSysOrg As Boolean = team.OrgId.HasValue AndAlso Await _auth.IsSystemOrganizationAsync(team.OrgId.Value)
                 ' A team without an OrgId never counts as a system-organisation team, and AndAlso
                 ' skips the lookup for it.
                 If isSysOrg Then
@@ -214,8 +214,8 @@ Public Class TeamAdminForm
                 End If
                 ' Button2 makes No the default, so pressing Enter does not delete. Restoring above
                 ' asks for no confirmation.
-                If MessageBox.Show(Me, $"确定删除团队「{t.Name}」吗？可恢复。", "删除团队", MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then Exit Sub
-                Await _auth.DeleteTeamAsync(_session.UserId, t.Id)
+                If MessageBox.Show(Me, $"确定删除团队「{team.Name}」吗？可恢复。", "删除团队", MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then Exit Sub
+                Await _auth.DeleteTeamAsync(_session.UserId, team.Id)
             End If
             ' This runs after either branch so the status column shows the change.
             Await RefreshTeamsAsync()
@@ -226,19 +226,19 @@ Public Class TeamAdminForm
 
     Private Async Sub GrantManagerClicked(sender As Object, e As EventArgs)
         If _grid.CurrentRow Is Nothing Then Exit Sub
-        Dim t = TryCast(_grid.CurrentRow.DataBoundItem, TeamInfo)
+        Dim team = TryCast(_grid.CurrentRow.DataBoundItem, TeamInfo)
         ' For a deleted team the action does nothing; it has to be restored before managers can be
         ' granted.
-        If t Is Nothing OrElse t.IsDeleted Then Exit Sub
+        If team Is Nothing OrElse team.IsDeleted Then Exit Sub
         Try
             ' 选项来自该团队成员
-            Dim members = Await _auth.ListTeamMembersAsync(t.Id)
-            Dim managerIds = Await _auth.ListTeamManagerIdsAsync(t.Id)
+            Dim members = Await _auth.ListTeamMembersAsync(team.Id)
+            Dim managerIds = Await _auth.ListTeamManagerIdsAsync(team.Id)
             ' 已有管理权者（含创建者）
             Dim haveManagerIds As New HashSet(Of Long)(managerIds)
             ' The creator counts as having manager rights even when missing from the manager list.
             ' A CreatedBy of zero or less is ignored.
-            If t.CreatedBy > 0 Then haveManagerIds.Add(t.CreatedBy)
+            If team.CreatedBy > 0 Then haveManagerIds.Add(team.CreatedBy)
             ' 已有管理权者在名称后加标注
             For Each u In members
                 ' The suffix is added to the member objects themselves and only marks them in the
@@ -262,7 +262,7 @@ Public Class TeamAdminForm
                     ' list.
                     uid = Await _auth.ResolveUsernameAsync(key)
                 End If
-                Await _auth.GrantTeamManagerAsync(_session.UserId, t.Id, uid)
+                Await _auth.GrantTeamManagerAsync(_session.UserId, team.Id, uid)
                 MessageBox.Show(Me, "已授予团队管理权。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End Using
         Catch ex As Exception
@@ -279,21 +279,21 @@ Public Class TeamAdminForm
                 MessageBox.Show(Me, "团队名称不能为空。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Information) : Exit Sub
             End If
             ' 将中文功能映射到固定功能类型
-            Dim ft As String = Nothing
+            Dim functionType As String = Nothing
             ' The cases must match the labels FunctionSelectForm offers character for character;
-            ' any other label leaves ft Nothing.
+            ' any other label leaves functionType Nothing.
             Select Case dlg.SelectedFunction
-                Case "组织延期" : ft = "extension"
-                Case "创建组织审批" : ft = "approval"
-                Case "团队数量管理" : ft = "team_limit"
-                Case "账号管理" : ft = "account"
-                Case "组织删除恢复" : ft = "org_lifecycle"
-                Case "组织创建" : ft = "org_create"
+                Case "组织延期" : functionType = "extension"
+                Case "创建组织审批" : functionType = "approval"
+                Case "团队数量管理" : functionType = "team_limit"
+                Case "账号管理" : functionType = "account"
+                Case "组织删除恢复" : functionType = "org_lifecycle"
+                Case "组织创建" : functionType = "org_create"
             End Select
             ' An unmatched function exits without a message and nothing is created.
-            If ft Is Nothing Then Exit Sub
+            If functionType Is Nothing Then Exit Sub
             Try
-                Await _auth.CreateFunctionalTeamAsync(_session.UserId, name, ft)
+                Await _auth.CreateFunctionalTeamAsync(_session.UserId, name, functionType)
                 Await RefreshTeamsAsync()
             Catch ex As Exception
                 MessageBox.Show(Me, "创建失败：" & ex.Message, "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -303,12 +303,12 @@ Public Class TeamAdminForm
 
     Private Async Sub InviteByIdClicked(sender As Object, e As EventArgs)
         If _grid.CurrentRow Is Nothing Then Exit Sub
-        Dim t = TryCast(_grid.CurrentRow.DataBoundItem, TeamInfo)
-        If t Is Nothing Then Exit Sub
-        Using dlg As New PromptForm("邀请用户", $"输入要邀请加入「{t.Name}」的用户 ID 或用户名", False, False)
+        Dim team = TryCast(_grid.CurrentRow.DataBoundItem, TeamInfo)
+        If team Is Nothing Then Exit Sub
+        Using dlg As New PromptForm("邀请用户", $"输入要邀请加入「{team.Name}」的用户 ID 或用户名", False, False)
             If dlg.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
             Try
-                Await _auth.InviteUserToTeamByKeyAsync(_session.UserId, t.Id, PromptForm.LastValue)
+                Await _auth.InviteUserToTeamByKeyAsync(_session.UserId, team.Id, PromptForm.LastValue)
                 MessageBox.Show(Me, "邀请已发送，等待用户同意。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Await RefreshTeamsAsync()
             Catch ex As Exception
@@ -319,14 +319,14 @@ Public Class TeamAdminForm
 
     Private Async Sub RenameTeamClicked(sender As Object, e As EventArgs)
         If _grid.CurrentRow Is Nothing Then Exit Sub
-        Dim t = TryCast(_grid.CurrentRow.DataBoundItem, TeamInfo)
+        Dim team = TryCast(_grid.CurrentRow.DataBoundItem, TeamInfo)
         ' Deleted teams cannot be renamed here; the action simply returns.
-        If t Is Nothing OrElse t.IsDeleted Then Exit Sub
+        If team Is Nothing OrElse team.IsDeleted Then Exit Sub
         Using dlg As New PromptForm("团队改名", "新团队名称", False, False)
-            dlg.SetValue(t.Name)
+            dlg.SetValue(team.Name)
             If dlg.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
             Try
-                Await _auth.RenameTeamAsync(_session.UserId, t.Id, PromptForm.LastValue)
+                Await _auth.RenameTeamAsync(_session.UserId, team.Id, PromptForm.LastValue)
                 Await RefreshTeamsAsync()
             Catch ex As Exception
                 MessageBox.Show(Me, "改名失败：" & ex.Message, "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -337,9 +337,9 @@ Public Class TeamAdminForm
     Private Async Sub MembersClicked(sender As Object, e As EventArgs)
         ' 打开团队成员管理
         If _grid.CurrentRow Is Nothing Then Exit Sub
-        Dim t = TryCast(_grid.CurrentRow.DataBoundItem, TeamInfo)
-        If t Is Nothing Then Exit Sub
-        Using dlg As New TeamMembersForm(_auth, _session, t)
+        Dim team = TryCast(_grid.CurrentRow.DataBoundItem, TeamInfo)
+        If team Is Nothing Then Exit Sub
+        Using dlg As New TeamMembersForm(_auth, _session, team)
             ' The list is reloaded only when the members dialog returns OK. Closing it any other
             ' way leaves member counts as they were.
             If dlg.ShowDialog(Me) = DialogResult.OK Then
