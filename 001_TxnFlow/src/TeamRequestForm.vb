@@ -208,8 +208,8 @@ Public Class TeamRequestForm
                 Next
             End If
             ' 用户：管理员发出的邀请
-            For Each i In Await _auth.ListTeamInvitesForUserAsync(_session.UserId)
-                combined(i.Id) = i
+            For Each invite In Await _auth.ListTeamInvitesForUserAsync(_session.UserId)
+                combined(invite.Id) = invite
             Next
             ' 用户自己的申请
             For Each r In Await _auth.ListMyTeamRequestsAsync(_session.UserId)
