@@ -245,10 +245,10 @@ Partial Public Class SystemEventsForm
             End If
             ' The three lists start as empty lists, so a tab the user has no permission for is
             ' counted as 0 rather than hitting Nothing.
-            Me._status.Text = $"创建组织 {_orgItems.Count} 条 · 延期 {_extItems.Count} 条 · 团队数量 {_limitItems.Count} 条"
+            _status.Text = $"创建组织 {_orgItems.Count} 条 · 延期 {_extItems.Count} 条 · 团队数量 {_limitItems.Count} 条"
         Catch ex As Exception
             ' On failure the grids keep the rows they had; only the status line changes.
-            Me._status.Text = "加载失败：" & ex.Message
+            _status.Text = "加载失败：" & ex.Message
         End Try
     End Function
 
