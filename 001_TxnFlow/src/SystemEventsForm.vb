@@ -18,18 +18,12 @@ Partial Public Class SystemEventsForm
         ' Super admins get every permission. Anyone else must be a system organization member and
         ' belong to a team whose FunctionType matches exactly. The flag is read once here, so team
         ' changes take effect only when the form is reopened.
-        _canExtension = If(_isSuper,
-                           True,
-                           If(session.IsSystemOrgMember,
-                           session.Teams.Any(Function(t) t.FunctionType = "extension"), False))
-        _canApproval = If(_isSuper,
-                          True,
-                          If(session.IsSystemOrgMember,
-                          session.Teams.Any(Function(t) t.FunctionType = "approval"), False))
-        _canTeamLimit = If(_isSuper,
-                           True,
-                           If(session.IsSystemOrgMember,
-                           session.Teams.Any(Function(t) t.FunctionType = "team_limit"), False))
+        _canExtension = _isSuper OrElse
+                        (session.IsSystemOrgMember AndAlso session.Teams.Any(Function(t) t.FunctionType = "extension"))
+        _canApproval = _isSuper OrElse
+                       (session.IsSystemOrgMember AndAlso session.Teams.Any(Function(t) t.FunctionType = "approval"))
+        _canTeamLimit = _isSuper OrElse
+                        (session.IsSystemOrgMember AndAlso session.Teams.Any(Function(t) t.FunctionType = "team_limit"))
         InitializeUi()
     End Sub
 
