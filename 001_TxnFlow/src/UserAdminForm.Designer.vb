@@ -8,7 +8,7 @@ Partial Public Class UserAdminForm
 
         Me.AutoScaleMode = AutoScaleMode.None
         Text = "用户管理"
-        Font = TxnFlow.UiTheme.BaseFont
+        Font = UiTheme.BaseFont
         BackColor = Color.White
         StartPosition = FormStartPosition.CenterParent
         ClientSize = New Size(900, 560)
@@ -17,8 +17,8 @@ Partial Public Class UserAdminForm
 
         ' 头部
         Dim headerPanel As New Panel With {.Dock = DockStyle.Top, .Height = 72, .BackColor = Color.FromArgb(245, 248, 253), .Padding = New Padding(20, 10, 20, 6)}
-        headerPanel.Controls.Add(New Label With {.Text = "用户管理", .Font = TxnFlow.UiTheme.TitleFont, .ForeColor = TxnFlow.UiTheme.TextPrimary, .AutoSize = True, .Location = New Point(18, 8)})
-        headerPanel.Controls.Add(New Label With {.Text = "管理员只能管理自己创建的用户；团队成员在团队管理中维护", .Font = TxnFlow.UiTheme.SmallFont, .ForeColor = TxnFlow.UiTheme.TextMuted, .AutoSize = True, .Location = New Point(21, 42)})
+        headerPanel.Controls.Add(New Label With {.Text = "用户管理", .Font = UiTheme.TitleFont, .ForeColor = UiTheme.TextPrimary, .AutoSize = True, .Location = New Point(18, 8)})
+        headerPanel.Controls.Add(New Label With {.Text = "管理员只能管理自己创建的用户；团队成员在团队管理中维护", .Font = UiTheme.SmallFont, .ForeColor = UiTheme.TextMuted, .AutoSize = True, .Location = New Point(21, 42)})
 
         ' 工具栏
         Dim toolbar As New FlowLayoutPanel With {.Dock = DockStyle.Top, .Height = 46, .Padding = New Padding(16, 6, 16, 4), .BackColor = Color.White}
@@ -52,16 +52,16 @@ Partial Public Class UserAdminForm
             .ColumnHeadersHeight = 34,
             .RowTemplate = New DataGridViewRow() With {.Height = 30},
             .DefaultCellStyle = New DataGridViewCellStyle With {
-                .Font = TxnFlow.UiTheme.BaseFont,
-                .ForeColor = TxnFlow.UiTheme.TextPrimary,
+                .Font = UiTheme.BaseFont,
+                .ForeColor = UiTheme.TextPrimary,
                 .SelectionBackColor = Color.FromArgb(219, 234, 254),
-                .SelectionForeColor = TxnFlow.UiTheme.TextPrimary,
+                .SelectionForeColor = UiTheme.TextPrimary,
                 .Padding = New Padding(4, 0, 4, 0)
             },
             .ColumnHeadersDefaultCellStyle = New DataGridViewCellStyle With {
                 .BackColor = Color.FromArgb(243, 245, 249),
-                .ForeColor = TxnFlow.UiTheme.TextMuted,
-                .Font = TxnFlow.UiTheme.BoldFont
+                .ForeColor = UiTheme.TextMuted,
+                .Font = UiTheme.BoldFont
             }
         }
         AddColumn(_grid, "用户 ID", NameOf(UserInfo.Id), 70)
@@ -74,7 +74,7 @@ Partial Public Class UserAdminForm
         AddHandler _grid.SelectionChanged, Sub(s, e) UpdateStatus()
 
         ' 状态栏
-        _statusLabel = New Label With {.Dock = DockStyle.Bottom, .Height = 36, .Padding = New Padding(20, 0, 20, 0), .TextAlign = ContentAlignment.MiddleLeft, .ForeColor = TxnFlow.UiTheme.TextMuted, .Font = TxnFlow.UiTheme.SmallFont, .Text = "加载中…"}
+        _statusLabel = New Label With {.Dock = DockStyle.Bottom, .Height = 36, .Padding = New Padding(20, 0, 20, 0), .TextAlign = ContentAlignment.MiddleLeft, .ForeColor = UiTheme.TextMuted, .Font = UiTheme.SmallFont, .Text = "加载中…"}
 
         ' 底部按钮
         Dim buttonPanel As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .FlowDirection = FlowDirection.RightToLeft, .Height = 56, .Padding = New Padding(16, 10, 16, 10)}

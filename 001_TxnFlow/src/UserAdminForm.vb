@@ -40,7 +40,7 @@ Partial Public Class UserAdminForm
             .Padding = New Padding(8, 0, 8, 0)
         }
         If primary Then
-            b.BackColor = TxnFlow.UiTheme.Accent
+            b.BackColor = UiTheme.Accent
             b.ForeColor = Color.White
             ' The primary button switches to Flat because the System style ignores BackColor.
             b.FlatStyle = FlatStyle.Flat
