@@ -152,11 +152,11 @@ Public Class TableTemplateForm : Inherits DpiForm
                                  ' matches the preview: rows with a blank name are dropped and
                                  ' widths below 40 are raised to 40.
                                  For Each r As DataGridViewRow In _grid.Rows
-                                     Dim cn As String = Convert.ToString(r.Cells("colName").Value).Trim()
-                                     If cn.Length = 0 Then Continue For
+                                     Dim columnName As String = Convert.ToString(r.Cells("colName").Value).Trim()
+                                     If columnName.Length = 0 Then Continue For
                                      Dim w As Integer = 120
                                      If Not Integer.TryParse(Convert.ToString(r.Cells("colWidth").Value), w) Then w = 120
-                                     t.Columns.Add(New TableTemplateColumn() With {.Name = cn, .Width = Math.Max(40, w)})
+                                     t.Columns.Add(New TableTemplateColumn() With {.Name = columnName, .Width = Math.Max(40, w)})
                                  Next
                                  If t.Columns.Count = 0 Then MessageBox.Show(Me, "至少保留一列。", "模板", MessageBoxButtons.OK, MessageBoxIcon.Warning) : Return
                                  TemplateJson = t.ToJson()
@@ -174,10 +174,10 @@ Public Class TableTemplateForm : Inherits DpiForm
         Dim j As Integer = i + delta
         If j < 0 OrElse j >= _grid.Rows.Count Then Return
         ' Only the two cell values travel with the row, so any other row state is not kept.
-        Dim a As Object = _grid.Rows(i).Cells(0).Value, b As Object = _grid.Rows(i).Cells(1).Value
+        Dim nameValue As Object = _grid.Rows(i).Cells(0).Value, widthValue As Object = _grid.Rows(i).Cells(1).Value
         ' After RemoveAt(i), index j still points to the target slot in both directions, because j
         ' is at most Rows.Count - 1 once the row is back.
-        _grid.Rows.RemoveAt(i) : _grid.Rows.Insert(j, a, b)
+        _grid.Rows.RemoveAt(i) : _grid.Rows.Insert(j, nameValue, widthValue)
         ' Keeping the moved row current lets repeated clicks keep moving the same row.
         _grid.CurrentCell = _grid.Rows(j).Cells(0)
     End Sub
@@ -194,11 +194,11 @@ Public Class TableTemplateForm : Inherits DpiForm
         ' Cells are read by index here but by name in the save handler, so colName must stay at
         ' index 0 and colWidth at index 1.
         For Each r As DataGridViewRow In _grid.Rows
-            Dim cn As String = Convert.ToString(r.Cells(0).Value).Trim()
-            If cn.Length = 0 Then Continue For
+            Dim columnName As String = Convert.ToString(r.Cells(0).Value).Trim()
+            If columnName.Length = 0 Then Continue For
             Dim w As Integer = 120
             If Not Integer.TryParse(Convert.ToString(r.Cells(1).Value), w) Then w = 120
-            t.Columns.Add(New TableTemplateColumn() With {.Name = cn, .Width = Math.Max(40, w)})
+            t.Columns.Add(New TableTemplateColumn() With {.Name = columnName, .Width = Math.Max(40, w)})
         Next
 
         Dim g As Graphics = e.Graphics
@@ -216,7 +216,7 @@ Public Class TableTemplateForm : Inherits DpiForm
         Using fmt As New StringFormat() With {.Alignment = StringAlignment.Center}
             ' Header cell text uses FontSize. Math.Max keeps every size positive, since Font
             ' rejects zero or negative sizes.
-            Dim fTitle As New Font(Font.FontFamily, Math.Max(6, t.FontSize))
+            Dim fHeader As New Font(Font.FontFamily, Math.Max(6, t.FontSize))
             Dim fSub As New Font(Font.FontFamily, Math.Max(6, t.SubtitleFontSize))
             Dim fFooter As New Font(Font.FontFamily, Math.Max(6, t.FooterFontSize))
             Dim fName As New Font(Font.FontFamily, Math.Max(6, t.NameFontSize), FontStyle.Bold)
@@ -225,26 +225,26 @@ Public Class TableTemplateForm : Inherits DpiForm
             ' Math.Max(1, ...) avoids division by zero when no columns are left.
             Dim total = Math.Max(1, t.Columns.Sum(Function(c) c.Width))
             ' Shrinks columns to fit the 356px inner width but never enlarges them. For example,
-            ' widths 200+200+312 = 712 give s = 0.5, so each column is drawn at half width.
+            ' widths 200+200+312 = 712 give widthScale = 0.5, so each column is drawn at half width.
             ' Heights are not scaled.
-            Dim s As Double = Math.Min(1, CDbl(pw - 24) / total)
+            Dim widthScale As Double = Math.Min(1, (pw - 24) / total)
             Dim leftX As Single = px + 12
             ' The table starts lower when a subtitle line is drawn above it.
             Dim topY As Single = py + If(t.ShowSubtitle AndAlso t.Subtitle.Length > 0, 68, 50)
             Using pen As New Pen(Color.Gray)
                 Dim x As Single = leftX
                 For Each c As TableTemplateColumn In t.Columns
-                    Dim w As Single = CSng(c.Width * s)
+                    Dim w As Single = CSng(c.Width * widthScale)
                     g.FillRectangle(Brushes.LightSteelBlue, x, topY, w, t.HeaderHeight)
                     g.DrawRectangle(pen, x, topY, w, t.HeaderHeight)
-                    g.DrawString(c.Name, fTitle, Brushes.Black, New RectangleF(x + 3, topY + 6, w - 6, t.HeaderHeight - 8))
+                    g.DrawString(c.Name, fHeader, Brushes.Black, New RectangleF(x + 3, topY + 6, w - 6, t.HeaderHeight - 8))
                     x += w
                 Next
                 ' Six sample body rows are drawn below the header.
                 For i As Integer = 0 To 5
                     x = leftX
                     For Each c As TableTemplateColumn In t.Columns
-                        Dim w As Single = CSng(c.Width * s)
+                        Dim w As Single = CSng(c.Width * widthScale)
                         g.DrawRectangle(pen, x, topY + t.HeaderHeight + i * t.RowHeight, w, t.RowHeight)
                         x += w
                     Next
@@ -255,7 +255,7 @@ Public Class TableTemplateForm : Inherits DpiForm
             Using fArea As New Font(Font.FontFamily, 8)
                 g.DrawString("A4 打印区域", fArea, Brushes.Gray, px + 8, py + ph - 16)
             End Using
-            fTitle.Dispose() : fSub.Dispose() : fFooter.Dispose() : fName.Dispose()
+            fHeader.Dispose() : fSub.Dispose() : fFooter.Dispose() : fName.Dispose()
         End Using
         ' Reports the unscaled template values, not the shrunken preview sizes.
         _infoLabel.Text = "A4 预览　列数：" & t.Columns.Count & "　行高：" & t.RowHeight & "px　表头：" & t.HeaderHeight & "px"
