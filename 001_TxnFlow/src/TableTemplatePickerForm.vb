@@ -8,7 +8,7 @@ Public Class TableTemplatePickerForm
 
     Private ReadOnly _repo As WorkflowRepository
     Private ReadOnly _orgId As Long
-    Private ReadOnly _list As System.Windows.Forms.ListBox
+    Private ReadOnly _list As ListBox
 
     <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)>
     Public Property SelectedDefinition As String = ""
@@ -18,18 +18,18 @@ Public Class TableTemplatePickerForm
         _orgId = orgId
         Text = "选择表格模板"
         Font = UiTheme.BaseFont
-        StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
-        ClientSize = New System.Drawing.Size(420, 380)
+        StartPosition = FormStartPosition.CenterParent
+        ClientSize = New Size(420, 380)
         BackColor = Color.White
         Icon = UiTheme.LoadAppIcon()
 
-        Controls.Add(New System.Windows.Forms.Label With {.Text = "已保存的表格模板", .AutoSize = True, .Location = New System.Drawing.Point(16, 14)})
-        _list = New System.Windows.Forms.ListBox With {.Location = New System.Drawing.Point(16, 38), .Size = New System.Drawing.Size(388, 250)}
+        Controls.Add(New Label With {.Text = "已保存的表格模板", .AutoSize = True, .Location = New Point(16, 14)})
+        _list = New ListBox With {.Location = New Point(16, 38), .Size = New Size(388, 250)}
         Controls.Add(_list)
 
-        Dim btnLoad As New System.Windows.Forms.Button() With {.Text = "使用模板", .Location = New System.Drawing.Point(210, 310), .Width = 90}
-        Dim btnCopy As New System.Windows.Forms.Button() With {.Text = "复制为新模板", .Location = New System.Drawing.Point(306, 310), .Width = 98}
-        Dim btnCancel As New System.Windows.Forms.Button() With {.Text = "取消", .DialogResult = System.Windows.Forms.DialogResult.Cancel, .Location = New System.Drawing.Point(120, 310), .Width = 80}
+        Dim btnLoad As New Button() With {.Text = "使用模板", .Location = New Point(210, 310), .Width = 90}
+        Dim btnCopy As New Button() With {.Text = "复制为新模板", .Location = New Point(306, 310), .Width = 98}
+        Dim btnCancel As New Button() With {.Text = "取消", .DialogResult = DialogResult.Cancel, .Location = New Point(120, 310), .Width = 80}
         Controls.Add(btnLoad)
         Controls.Add(btnCopy)
         Controls.Add(btnCancel)
@@ -45,7 +45,7 @@ Public Class TableTemplatePickerForm
                     ' Set before DialogResult, which closes the modal dialog, so the value is
                     ' ready when the caller sees OK.
                     SelectedDefinition = CType(_list.SelectedItem, TableTemplateRecord).Definition
-                    DialogResult = System.Windows.Forms.DialogResult.OK
+                    DialogResult = DialogResult.OK
                 End If
             End Sub
         ' 将选中的模板复制为一个新的表格模板。
@@ -55,7 +55,7 @@ Public Class TableTemplatePickerForm
                 Dim selected = CType(_list.SelectedItem, TableTemplateRecord)
                 Using form As New PromptForm("复制模板", "新模板名称", False, False)
                     ' Cancelling the name prompt saves nothing.
-                    If form.ShowDialog(Me) <> System.Windows.Forms.DialogResult.OK Then
+                    If form.ShowDialog(Me) <> DialogResult.OK Then
                         Return
                     End If
                     Try
@@ -65,7 +65,7 @@ Public Class TableTemplatePickerForm
                         Await _repo.SaveTableTemplateAsync(_orgId, form.Value, selected.Definition)
                         Await LoadTemplatesAsync()
                     Catch ex As Exception
-                        System.Windows.Forms.MessageBox.Show(Me, ex.Message, "表格模板", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Warning)
+                        MessageBox.Show(Me, ex.Message, "表格模板", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     End Try
                 End Using
             End Sub
@@ -95,7 +95,7 @@ Public Class TableTemplatePickerForm
                 _list.SelectedIndex = 0
             End If
         Catch ex As Exception
-            System.Windows.Forms.MessageBox.Show(Me, ex.Message, "表格模板", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Warning)
+            MessageBox.Show(Me, ex.Message, "表格模板", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Function
 End Class
