@@ -127,10 +127,6 @@ Public Class UserProfileCardControl
         g.SmoothingMode = SmoothingMode.AntiAlias
 
         Dim circle As Rectangle = rc
-        Dim rx = circle.X
-        Dim ry = circle.Y
-        Dim rw = circle.Width
-        Dim rh = circle.Height
 
         Using clipPath As New GraphicsPath()
             clipPath.AddEllipse(circle)
@@ -226,8 +222,8 @@ Public Class UserProfileCardControl
 
             ' This point is the top-left of the weight mark, not its centre. The mark is 16% of
             ' the width, which is 14 pixels at a width of 86.
-            Dim weightCenter = New PointF(rc.X + rc.Width * 0.53F, rc.Y + rc.Height * 0.485F)
-            DrawWeightMark(g, weightCenter, CInt(rc.Width * 0.16F), cStrokeAccent, cStrokePrimary)
+            Dim weightTopLeft = New PointF(rc.X + rc.Width * 0.53F, rc.Y + rc.Height * 0.485F)
+            DrawWeightMark(g, weightTopLeft, CInt(rc.Width * 0.16F), cStrokeAccent, cStrokePrimary)
 
             Dim path As New GraphicsPath()
             path.FillMode = Drawing2D.FillMode.Winding
