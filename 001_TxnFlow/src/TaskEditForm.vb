@@ -337,8 +337,7 @@ Public Class TaskEditForm
 
     Private Sub UpdateTotalLabel()
         If _totalLabel Is Nothing Then Return
-        Dim minutes = TotalRemindMinutes()
-        _totalLabel.Text = $"合计提前 {TaskItem.FormatMinutes(minutes)}"
+        _totalLabel.Text = $"合计提前 {TaskItem.FormatMinutes(TotalRemindMinutes())}"
     End Sub
 
     Private Function TotalRemindMinutes() As Integer
