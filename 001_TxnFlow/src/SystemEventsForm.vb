@@ -18,18 +18,12 @@ Partial Public Class SystemEventsForm
         ' Super admins get every permission. Anyone else must be a system organization member and
         ' belong to a team whose FunctionType matches exactly. The flag is read once here, so team
         ' changes take effect only when the form is reopened.
-        _canExtension = If(_isSuper,
-                           True,
-                           If(session.IsSystemOrgMember,
-                           session.Teams.Any(Function(t) t.FunctionType = "extension"), False))
-        _canApproval = If(_isSuper,
-                          True,
-                          If(session.IsSystemOrgMember,
-                          session.Teams.Any(Function(t) t.FunctionType = "approval"), False))
-        _canTeamLimit = If(_isSuper,
-                           True,
-                           If(session.IsSystemOrgMember,
-                           session.Teams.Any(Function(t) t.FunctionType = "team_limit"), False))
+        _canExtension = _isSuper OrElse
+                        (session.IsSystemOrgMember AndAlso session.Teams.Any(Function(t) t.FunctionType = "extension"))
+        _canApproval = _isSuper OrElse
+                       (session.IsSystemOrgMember AndAlso session.Teams.Any(Function(t) t.FunctionType = "approval"))
+        _canTeamLimit = _isSuper OrElse
+                        (session.IsSystemOrgMember AndAlso session.Teams.Any(Function(t) t.FunctionType = "team_limit"))
         InitializeUi()
     End Sub
 
@@ -245,10 +239,10 @@ Partial Public Class SystemEventsForm
             End If
             ' The three lists start as empty lists, so a tab the user has no permission for is
             ' counted as 0 rather than hitting Nothing.
-            Me._status.Text = $"创建组织 {_orgItems.Count} 条 · 延期 {_extItems.Count} 条 · 团队数量 {_limitItems.Count} 条"
+            _status.Text = $"创建组织 {_orgItems.Count} 条 · 延期 {_extItems.Count} 条 · 团队数量 {_limitItems.Count} 条"
         Catch ex As Exception
             ' On failure the grids keep the rows they had; only the status line changes.
-            Me._status.Text = "加载失败：" & ex.Message
+            _status.Text = "加载失败：" & ex.Message
         End Try
     End Function
 
