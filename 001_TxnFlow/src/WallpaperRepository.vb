@@ -63,10 +63,10 @@ Public NotInheritable Class WallpaperRepository
             Await conn.OpenAsync()
             Using c As New MySqlCommand("SELECT data FROM user_wallpapers WHERE id = @id", conn, Nothing)
                 c.Parameters.AddWithValue("@id", id)
-                Dim obj = Await c.ExecuteScalarAsync()
-                If obj Is Nothing OrElse obj Is DBNull.Value Then Throw New InvalidOperationException("壁纸不存在。")
-                If TypeOf obj Is Byte() Then Return DirectCast(obj, Byte())
-                Return Convert.FromBase64String(Convert.ToString(obj))
+                Dim stored = Await c.ExecuteScalarAsync()
+                If stored Is Nothing OrElse stored Is DBNull.Value Then Throw New InvalidOperationException("壁纸不存在。")
+                If TypeOf stored Is Byte() Then Return DirectCast(stored, Byte())
+                Return Convert.FromBase64String(Convert.ToString(stored))
             End Using
         End Using
     End Function
@@ -91,10 +91,10 @@ Public NotInheritable Class WallpaperRepository
         Using conn As New MySqlConnection(AppConst.ConnectionString)
             Await conn.OpenAsync()
             ' 仅管理员可建立
-            Using cA As New MySqlCommand(
+            Using cAdmin As New MySqlCommand(
                 "SELECT COUNT(*) FROM users WHERE id = @u AND (is_admin = 1 OR is_super_admin = 1) AND is_active = 1", conn, Nothing)
-                cA.Parameters.AddWithValue("@u", creatorId)
-                If Convert.ToInt32(Await cA.ExecuteScalarAsync()) = 0 Then Throw New InvalidOperationException("只有管理员可以创建壁纸事务。")
+                cAdmin.Parameters.AddWithValue("@u", creatorId)
+                If Convert.ToInt32(Await cAdmin.ExecuteScalarAsync()) = 0 Then Throw New InvalidOperationException("只有管理员可以创建壁纸事务。")
             End Using
             Using c As New MySqlCommand(
                 "INSERT INTO wallpaper_tasks (org_id,team_id,creator_id,target_user_id,wallpaper_id,due_at,end_at) " &
