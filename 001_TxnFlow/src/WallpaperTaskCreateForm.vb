@@ -22,23 +22,23 @@ Public Class WallpaperTaskCreateForm
         BackColor = Color.White
         Icon = UiTheme.LoadAppIcon()
 
-        Dim lt As New Label With {.Text = "团队", .Location = New Point(20, 20), .AutoSize = True}
+        Dim teamLabel As New Label With {.Text = "团队", .Location = New Point(20, 20), .AutoSize = True}
         _teamBox = New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(70, 16), .Width = 220, .DisplayMember = "Name"}
         _teamBox.Items.AddRange(_session.Teams.Cast(Of Object).ToArray())
         AddHandler _teamBox.SelectedIndexChanged, AddressOf TeamChanged
-        Controls.Add(lt) : Controls.Add(_teamBox)
+        Controls.Add(teamLabel) : Controls.Add(_teamBox)
 
-        Dim ltu As New Label With {.Text = "目标用户（可多选）", .Location = New Point(20, 60), .AutoSize = True}
+        Dim targetLabel As New Label With {.Text = "目标用户（可多选）", .Location = New Point(20, 60), .AutoSize = True}
         _targets = New CheckedListBox With {.Location = New Point(20, 84), .Size = New Size(260, 150), .CheckOnClick = True, .DisplayMember = "DisplayName"}
         ' ItemCheck fires before the checked state changes. BeginInvoke defers LoadWalls so that
         ' CheckedItems already includes the new check.
         AddHandler _targets.ItemCheck, Sub() BeginInvoke(New Action(AddressOf LoadWalls))
-        Controls.Add(ltu) : Controls.Add(_targets)
+        Controls.Add(targetLabel) : Controls.Add(_targets)
 
-        Dim lw As New Label With {.Text = "壁纸", .Location = New Point(300, 60), .AutoSize = True}
+        Dim wallLabel As New Label With {.Text = "壁纸", .Location = New Point(300, 60), .AutoSize = True}
         _wallBox = New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(300, 84), .Width = 320, .DisplayMember = "Name"}
         AddHandler _wallBox.SelectedIndexChanged, AddressOf WallChanged
-        Controls.Add(lw) : Controls.Add(_wallBox)
+        Controls.Add(wallLabel) : Controls.Add(_wallBox)
 
         _preview = New PictureBox With {.Location = New Point(300, 120), .Size = New Size(320, 150), .SizeMode = PictureBoxSizeMode.Zoom, .BorderStyle = BorderStyle.FixedSingle}
         Controls.Add(_preview)
@@ -47,14 +47,14 @@ Public Class WallpaperTaskCreateForm
         AddHandler btnUp.Click, AddressOf UploadClicked
         Controls.Add(btnUp)
 
-        Dim ldue As New Label With {.Text = "开始时间", .Location = New Point(20, 300), .AutoSize = True}
+        Dim dueLabel As New Label With {.Text = "开始时间", .Location = New Point(20, 300), .AutoSize = True}
         _due = New DateTimePicker With {.Format = DateTimePickerFormat.Custom, .CustomFormat = "yyyy-MM-dd HH:mm", .Location = New Point(90, 296), .Width = 200}
         _due.Value = DateTime.Now.AddMinutes(5)
         _endCheck = New CheckBox With {.Text = "结束时间", .Location = New Point(20, 340), .AutoSize = True}
         _end = New DateTimePicker With {.Format = DateTimePickerFormat.Custom, .CustomFormat = "yyyy-MM-dd HH:mm", .Location = New Point(90, 336), .Width = 200, .Enabled = False}
         _end.Value = DateTime.Now.AddDays(1)
         AddHandler _endCheck.CheckedChanged, Sub() _end.Enabled = _endCheck.Checked
-        Controls.Add(ldue) : Controls.Add(_due) : Controls.Add(_endCheck) : Controls.Add(_end)
+        Controls.Add(dueLabel) : Controls.Add(_due) : Controls.Add(_endCheck) : Controls.Add(_end)
 
         Dim ok As New Button With {.Text = "确定", .Location = New Point(430, 410), .Width = 85, .Height = 34}
         Dim cancel As New Button With {.Text = "取消", .DialogResult = DialogResult.Cancel, .Location = New Point(530, 410), .Width = 85, .Height = 34}
@@ -71,20 +71,20 @@ Public Class WallpaperTaskCreateForm
     End Sub
 
     Private Shared Function Compress(bytes As Byte()) As Byte()
-        Using ms0 As New MemoryStream(bytes)
-            Using img0 As Image = Image.FromStream(ms0)
+        Using input As New MemoryStream(bytes)
+            Using sourceImage As Image = Image.FromStream(input)
                 ' Never enlarges, only shrinks to fit 1920x1080 with the aspect ratio kept. For
                 ' example, 3840x2160 gives a scale of 0.5, so 1920x1080, and 1000x3000 gives a
                 ' scale of 0.36, so 360x1080.
-                Dim scale = Math.Min(1.0, Math.Min(1920.0 / img0.Width, 1080.0 / img0.Height))
+                Dim scale = Math.Min(1.0, Math.Min(1920.0 / sourceImage.Width, 1080.0 / sourceImage.Height))
                 ' Keeps each side at least 1 pixel for extreme aspect ratios, since a zero-sized
                 ' Bitmap cannot be created.
-                Dim w = Math.Max(1, CInt(img0.Width * scale))
-                Dim h = Math.Max(1, CInt(img0.Height * scale))
+                Dim w = Math.Max(1, CInt(sourceImage.Width * scale))
+                Dim h = Math.Max(1, CInt(sourceImage.Height * scale))
                 Using bmp As New Bitmap(w, h)
                     Using g = Graphics.FromImage(bmp)
                         g.InterpolationMode = Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
-                        g.DrawImage(img0, 0, 0, w, h)
+                        g.DrawImage(sourceImage, 0, 0, w, h)
                     End Using
                     ' Tries quality 85, 70, 55 and then 40, and returns the first encoding that
                     ' fits.
