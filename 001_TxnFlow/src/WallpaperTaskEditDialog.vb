@@ -36,7 +36,7 @@ Public Class WallpaperTaskEditDialog
         BackColor = Color.White
         Icon = UiTheme.LoadAppIcon()
 
-        Dim l1 As New Label() With {.Text = "开始时间", .Location = New Point(20, 22), .AutoSize = True}
+        Dim dueLabel As New Label() With {.Text = "开始时间", .Location = New Point(20, 22), .AutoSize = True}
         _due = New DateTimePicker() With {.Format = DateTimePickerFormat.Custom, .CustomFormat = "yyyy-MM-dd HH:mm",
                                          .Location = New Point(100, 18), .Width = 280}
         ' With no start time given, the default is five minutes from now.
@@ -57,7 +57,7 @@ Public Class WallpaperTaskEditDialog
         Dim btnYes As New Button() With {.Text = "确定", .DialogResult = DialogResult.OK, .Location = New Point(240, 135), .Width = 75}
         Dim btnNo As New Button() With {.Text = "取消", .DialogResult = DialogResult.Cancel, .Location = New Point(325, 135), .Width = 75}
         AcceptButton = btnYes : CancelButton = btnNo
-        Controls.Add(l1) : Controls.Add(_due) : Controls.Add(_endCheck) : Controls.Add(_end)
+        Controls.Add(dueLabel) : Controls.Add(_due) : Controls.Add(_endCheck) : Controls.Add(_end)
         Controls.Add(btnYes) : Controls.Add(btnNo)
     End Sub
 End Class

@@ -64,28 +64,28 @@ Public Class WallpaperTaskModifyForm
         BackColor = Color.White
         Icon = UiTheme.LoadAppIcon()
 
-        Dim l1 As New Label() With {.Text = "团队", .Location = New Point(20, 22), .AutoSize = True}
+        Dim teamLabel As New Label() With {.Text = "团队", .Location = New Point(20, 22), .AutoSize = True}
         _teamBox = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(90, 18), .Width = 220, .DisplayMember = "Name"}
         _teamBox.Items.AddRange(_session.Teams.Cast(Of Object)().ToArray())
         AddHandler _teamBox.SelectedIndexChanged, AddressOf TeamChanged
-        Controls.Add(l1) : Controls.Add(_teamBox)
+        Controls.Add(teamLabel) : Controls.Add(_teamBox)
 
-        Dim l2 As New Label() With {.Text = "目标用户（可多选）", .Location = New Point(20, 62), .AutoSize = True}
+        Dim targetLabel As New Label() With {.Text = "目标用户（可多选）", .Location = New Point(20, 62), .AutoSize = True}
         _targets = New CheckedListBox() With {.Location = New Point(20, 86), .Size = New Size(250, 150), .CheckOnClick = True, .DisplayMember = "DisplayName"}
         ' ItemCheck fires before CheckedItems reflects the new state. BeginInvoke defers the
         ' reload until the check has been applied.
         AddHandler _targets.ItemCheck, Sub(s, e) BeginInvoke(New Action(AddressOf LoadWalls))
-        Controls.Add(l2) : Controls.Add(_targets)
+        Controls.Add(targetLabel) : Controls.Add(_targets)
 
-        Dim l3 As New Label() With {.Text = "壁纸", .Location = New Point(290, 62), .AutoSize = True}
+        Dim wallLabel As New Label() With {.Text = "壁纸", .Location = New Point(290, 62), .AutoSize = True}
         _wallBox = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(290, 86), .Width = 300, .DisplayMember = "Name"}
         AddHandler _wallBox.SelectedIndexChanged, AddressOf WallChanged
-        Controls.Add(l3) : Controls.Add(_wallBox)
+        Controls.Add(wallLabel) : Controls.Add(_wallBox)
 
         _preview = New PictureBox() With {.Location = New Point(290, 122), .Size = New Size(300, 150), .SizeMode = PictureBoxSizeMode.Zoom, .BorderStyle = BorderStyle.FixedSingle}
         Controls.Add(_preview)
 
-        Dim l4 As New Label() With {.Text = "开始时间", .Location = New Point(20, 260), .AutoSize = True}
+        Dim dueLabel As New Label() With {.Text = "开始时间", .Location = New Point(20, 260), .AutoSize = True}
         _due = New DateTimePicker() With {.Format = DateTimePickerFormat.Custom, .CustomFormat = "yyyy-MM-dd HH:mm", .Location = New Point(90, 256), .Width = 200}
         _due.Value = task.DueAt
 
@@ -94,13 +94,13 @@ Public Class WallpaperTaskModifyForm
         _end = New DateTimePicker() With {.Format = DateTimePickerFormat.Custom, .CustomFormat = "yyyy-MM-dd HH:mm", .Location = New Point(90, 301), .Width = 200, .Enabled = _endCheck.Checked}
         _end.Value = If(task.EndAt.HasValue, task.EndAt.Value, Date.Now.AddDays(1))
         AddHandler _endCheck.CheckedChanged, Sub(s, e) _end.Enabled = _endCheck.Checked
-        Controls.Add(l4) : Controls.Add(_due) : Controls.Add(_endCheck) : Controls.Add(_end)
+        Controls.Add(dueLabel) : Controls.Add(_due) : Controls.Add(_endCheck) : Controls.Add(_end)
 
         Dim ok As New Button() With {.Text = "确定", .Location = New Point(390, 410), .Width = 85, .Height = 32}
-        Dim cc As New Button() With {.Text = "取消", .DialogResult = DialogResult.Cancel, .Location = New Point(485, 410), .Width = 85, .Height = 32}
+        Dim cancel As New Button() With {.Text = "取消", .DialogResult = DialogResult.Cancel, .Location = New Point(485, 410), .Width = 85, .Height = 32}
         AddHandler ok.Click, AddressOf SaveClicked
-        AcceptButton = ok : CancelButton = cc
-        Controls.Add(ok) : Controls.Add(cc)
+        AcceptButton = ok : CancelButton = cancel
+        Controls.Add(ok) : Controls.Add(cancel)
 
         ' Selecting the team here rather than in the constructor means TeamChanged, with its
         ' member load and any error box, runs only once the form is on screen.
