@@ -151,8 +151,7 @@ Public Class WorkflowForm
                     orgId = _session.Organizations(selectedIndex).Id
                 End If
             End If
-            Dim t As List(Of WorkflowInfo) = Await _repo.ListWorkflowsAsync(orgId)
-            _workflows = t
+            _workflows = Await _repo.ListWorkflowsAsync(orgId)
             Logging.Info($"流程定义组织 {orgId}，共 {_workflows.Count} 条")
             ' Clearing the binding first makes the grid regenerate its columns from the new list,
             ' so the column settings below apply to fresh columns.
