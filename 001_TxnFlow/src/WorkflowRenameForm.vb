@@ -30,7 +30,7 @@ Public Class WorkflowRenameForm
         Controls.Add(New Label() With {.Text = "表格模板", .AutoSize = True, .Location = New Point(20, 78)})
         ' Working copy of the template, captured by both handlers. It reaches TableColumns only on
         ' Save, so template edits are dropped when this dialog is cancelled.
-        Dim _columns = columns
+        Dim workingColumns = columns
         Dim colCountLabel As New Label() With {
             .Text = TableTemplateInfo.Parse(columns).Columns.Count.ToString() & " 列",
             .AutoSize = True, .Location = New Point(150, 80)
@@ -42,12 +42,12 @@ Public Class WorkflowRenameForm
         AddHandler editBtn.Click, Sub(s, e)
                                       ' Passes the name as currently typed, which may not have
                                       ' been saved yet.
-                                      Using dlg As New TableTemplateForm(_columns, nameBox.Text, "")
+                                      Using dlg As New TableTemplateForm(workingColumns, nameBox.Text, "")
                                           If dlg.ShowDialog(Me) = DialogResult.OK Then
                                               ' A cancelled template dialog leaves both the copy
                                               ' and the count label unchanged.
-                                              _columns = dlg.TemplateJson
-                                              colCountLabel.Text = TableTemplateInfo.Parse(_columns).Columns.Count.ToString() & " 列"
+                                              workingColumns = dlg.TemplateJson
+                                              colCountLabel.Text = TableTemplateInfo.Parse(workingColumns).Columns.Count.ToString() & " 列"
                                           End If
                                       End Using
                                   End Sub
@@ -69,7 +69,7 @@ Public Class WorkflowRenameForm
                                         ' Only the trimmed name is returned, e.g. "  Intake  "
                                         ' becomes "Intake".
                                         WorkflowName = nameBox.Text.Trim()
-                                        TableColumns = _columns
+                                        TableColumns = workingColumns
                                     End If
                                 End Sub
     End Sub
