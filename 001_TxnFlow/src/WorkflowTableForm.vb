@@ -39,28 +39,28 @@ Public Class WorkflowTableForm
             Dim prefix = area & ":" & baseName.Replace("{", "").Replace("}", "").Replace("当前", "").Replace("操作人", "操作员")
             Dim used As New HashSet(Of Integer)
             ' With no step or no affected variables, every occurrence is replaced.
-            Dim usedText As Boolean = _step Is Nothing OrElse _step.AffectedVariables.Count = 0
-            If Not usedText Then
+            Dim replaceAll As Boolean = _step Is Nothing OrElse _step.AffectedVariables.Count = 0
+            If Not replaceAll Then
                 ' Subtitle entries may be recorded under either "表前:" or "表外:", so both spellings
                 ' count; for the "表底" area the two prefixes are the same.
                 Dim altPrefix = prefix.Replace("表前:", "表外:")
                 For Each affected In _step.AffectedVariables
                     If affected = prefix OrElse affected = altPrefix Then
-                        usedText = True
+                        replaceAll = True
                     End If
-                    Dim existing As Integer
+                    Dim occurrence As Integer
                     ' An entry like "表前:时间#2" selects only the second occurrence of that
                     ' placeholder in the text; occurrence numbers are 1-based and non-numeric
                     ' suffixes are ignored.
-                    If affected.StartsWith(prefix & "#") AndAlso Integer.TryParse(affected.Substring(prefix.Length + 1), existing) Then used.Add(existing)
-                    Dim existingAlt As Integer
-                    If affected.StartsWith(altPrefix & "#") AndAlso Integer.TryParse(affected.Substring(altPrefix.Length + 1), existingAlt) Then used.Add(existingAlt)
+                    If affected.StartsWith(prefix & "#") AndAlso Integer.TryParse(affected.Substring(prefix.Length + 1), occurrence) Then used.Add(occurrence)
+                    Dim altOccurrence As Integer
+                    If affected.StartsWith(altPrefix & "#") AndAlso Integer.TryParse(affected.Substring(altPrefix.Length + 1), altOccurrence) Then used.Add(altOccurrence)
                 Next
             End If
             ' If the step lists variables but none name this placeholder, all occurrences are
             ' replaced rather than none.
-            If Not usedText AndAlso used.Count = 0 Then
-                usedText = True
+            If Not replaceAll AndAlso used.Count = 0 Then
+                replaceAll = True
             End If
             ' Splitting on the placeholder makes boundary i the i-th occurrence, so with
             ' "A{x}B{x}C" and only "#2" selected the result keeps the first "{x}" and replaces the
@@ -69,7 +69,7 @@ Public Class WorkflowTableForm
             If parts.Length > 1 Then
                 Dim replaced = parts(0)
                 For i As Integer = 1 To parts.Length - 1
-                    replaced &= If(usedText OrElse used.Contains(i), item.Value, baseName)
+                    replaced &= If(replaceAll OrElse used.Contains(i), item.Value, baseName)
                     replaced &= parts(i)
                 Next
                 result = replaced
@@ -186,11 +186,11 @@ Public Class WorkflowTableForm
 
     Private Sub PrintRows(rows As List(Of WorkflowTableRowInfo))
         Using pages As New PrintDocument()
-            Dim pageIndex As Integer = 0
-            ' pageIndex lives outside the handler so each PrintPage call resumes where the
+            Dim startRow As Integer = 0
+            ' startRow lives outside the handler so each PrintPage call resumes where the
             ' previous page stopped; every page repeats the title, subtitle and column header.
             ' Each run (the preview, then the printout from it) starts again at the first row.
-            AddHandler pages.BeginPrint, Sub(s, e) pageIndex = 0
+            AddHandler pages.BeginPrint, Sub(s, e) startRow = 0
             AddHandler pages.PrintPage, Sub(s, e)
                                             Dim g = e.Graphics
                                             Dim y As Integer = e.MarginBounds.Top
@@ -226,7 +226,7 @@ Public Class WorkflowTableForm
                                                 Next
                                                 g.DrawString("状态", printFont, Brushes.Black, CSng(x), y)
                                                 y += 24
-                                                For index = pageIndex To rows.Count - 1
+                                                For index = startRow To rows.Count - 1
                                                     Dim row = rows(index)
                                                     x = e.MarginBounds.Left
                                                     For i = 0 To _columns.Count - 1
@@ -240,12 +240,12 @@ Public Class WorkflowTableForm
                                                     ' remains, and the next page starts with the
                                                     ' following row, if there is one.
                                                     If y > e.MarginBounds.Bottom - 24 AndAlso index < rows.Count - 1 Then
-                                                        pageIndex = index + 1
+                                                        startRow = index + 1
                                                         e.HasMorePages = True
                                                         Return
                                                     End If
                                                 Next
-                                                pageIndex = rows.Count
+                                                startRow = rows.Count
                                             End Using
                                         End Sub
             Using preview As New PrintPreviewDialog()
