@@ -1,7 +1,7 @@
 Partial Class WallpaperCenterForm
     Inherits DpiForm
 
-    Private _enabled As CheckBox
+    Private _enabledCheck As CheckBox
     Private _wallGrid As DataGridView
     Private _preview As PictureBox
     Private _taskGrid As DataGridView

@@ -18,9 +18,9 @@ Public Class WallpaperCenterForm
         BackColor = Color.White
         Icon = UiTheme.LoadAppIcon()
 
-        _enabled = New CheckBox() With {.Text = "允许本机由壁纸事务更换桌面壁纸", .AutoSize = True, .Location = New Point(20, 16)}
-        _enabled.Checked = WallpaperSettings.Load().Enabled
-        Controls.Add(_enabled)
+        _enabledCheck = New CheckBox() With {.Text = "允许本机由壁纸事务更换桌面壁纸", .AutoSize = True, .Location = New Point(20, 16)}
+        _enabledCheck.Checked = WallpaperSettings.Load().Enabled
+        Controls.Add(_enabledCheck)
 
         Dim wallLabel As New Label() With {.Text = "我的壁纸", .Location = New Point(20, 54), .AutoSize = True, .Font = UiTheme.BoldFont}
         Controls.Add(wallLabel)
@@ -104,7 +104,7 @@ Public Class WallpaperCenterForm
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
         ' The checkbox is saved only when the form closes, so changes take effect then.
-        WallpaperSettings.Save(New WallpaperSettings() With {.Enabled = _enabled.Checked})
+        WallpaperSettings.Save(New WallpaperSettings() With {.Enabled = _enabledCheck.Checked})
         MyBase.OnFormClosing(e)
     End Sub
 
