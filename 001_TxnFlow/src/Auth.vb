@@ -3,13 +3,13 @@ Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.Json
 
-'''<summary>UI/UX preferences kept where Dashboard can see them without touching MainForm. Deliberately not tied to encryption/HWID — plain JSON, since they are not a secret.</summary>
+'''<summary>UI preferences, kept as plain JSON, since they are not a secret.</summary>
 Public NotInheritable Class UiSettings
     Public Property StartMinimized As Boolean = False
     Public Property CloseToTray As Boolean = True
 End Class
 Module StringExtensions
-    '<summary>Boşluk ise varsayılanı döndür, değilse kendisi.</summary>
+    '<summary>Returns the fallback when the value is blank, else the value itself.</summary>
     <System.Runtime.CompilerServices.Extension>
     Public Function IfBlank(value As String, fallback As String) As String
         ' A whitespace-only value also counts as blank.
@@ -55,8 +55,8 @@ Public NotInheritable Class PasswordHasher
             ' Uses the stored iteration count and hash length instead of the constant, so hashes
             ' made with a different Iterations value still verify.
             Dim actual = New Rfc2898DeriveBytes(password, salt, iter, HashAlgorithmName.SHA256).GetBytes(expected.Length)
-            ' FixedTimeEquals takes time independent of where the bytes differ, and returns False
-            ' when the lengths differ.
+            ' The XOR loop takes time independent of where the bytes differ; different lengths
+            ' return False.
             If actual.Length <> expected.Length Then Return False
             Dim diff = 0
             For i = 0 To actual.Length - 1

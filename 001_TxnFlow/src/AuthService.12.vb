@@ -6,7 +6,7 @@ Partial Public NotInheritable Class AuthService
         If String.IsNullOrEmpty(newPassword) OrElse newPassword.Length < 6 Then Throw New AuthException("新密码至少 6 位。")
         Using conn = Await OpenAsync()
             Dim hash As String
-            ' Inactive or missing accounts return no hash and are rejected above.
+            ' Inactive or missing accounts return no hash and are rejected below.
             Using cmd As New MySqlCommand("SELECT password_hash FROM users WHERE id = @id AND is_active = 1", conn, Nothing)
                 cmd.Parameters.AddWithValue("@id", userId)
                 hash = TryCast(Await cmd.ExecuteScalarAsync(), String)

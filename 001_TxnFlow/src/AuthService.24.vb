@@ -3,7 +3,7 @@ Imports TxnFlow.Data
 
 Partial Public NotInheritable Class AuthService
 
-    ''' <summary>לקוחות בארגון הקרוב (ע"י צוות משותף).</summary>
+    ''' <summary>Users of the organization (through its teams).</summary>
     Public Async Function ListOrganizationMembersAsync(orgId As Long) As Task(Of List(Of UserInfo))
         ' Returns users in any non-deleted team of the organisation, sorted by display name. A
         ' user in three such teams joins three times, so DISTINCT keeps one row each.
@@ -26,7 +26,7 @@ Partial Public NotInheritable Class AuthService
         Return result
     End Function
 
-    ''' <summary>מזהי לקוח שהם חברי-צוות של צוות נתון.</summary>
+    ''' <summary>Ids of the users who are members of the given team.</summary>
     Public Async Function GetTeamMemberIdsAsync(teamId As Long) As Task(Of List(Of Long))
         ' Does not check deleted_at, so members of a deleted team are still returned. The list is
         ' empty for an unknown team.
@@ -45,7 +45,7 @@ Partial Public NotInheritable Class AuthService
         Return result
     End Function
 
-    ''' <summary>עדכון מרווחי התזכור/המערכת של הלקוח.</summary>
+    ''' <summary>Updates the user's reminder and check intervals.</summary>
     Public Async Function UpdatePreferencesAsync(userId As Long,
                                                  repeatRemindMinutes As Integer,
                                                  snoozeMinutes As Integer,
@@ -67,7 +67,7 @@ Partial Public NotInheritable Class AuthService
         End Using
     End Function
 
-    ''' <summary>רשימת כל האדמינים, כולל ספירת צוותים שניהלו.</summary>
+    ''' <summary>Lists all admins, with the numbers of teams and users each created.</summary>
     Public Async Function ListAdminsAsync(superUserId As Long) As Task(Of List(Of UserInfo))
         ' The super-admin check runs before any connection is opened or admin data is read.
         Await EnsureSuperAdminAsync(superUserId)

@@ -8,7 +8,7 @@ Imports System.Text.Json.Serialization
 Partial Public NotInheritable Class AuthService
 
     ' ══════════════════════════════════════════════════════════════════
-    '  団队 ZU
+    '  团队
     ' ══════════════════════════════════════════════════════════════════
 
     Public Async Function RenameTeamAsync(adminUserId As Long, teamId As Long, newName As String) As Task

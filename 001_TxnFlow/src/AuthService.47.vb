@@ -2,7 +2,7 @@ Imports TxnFlow.Data
 
 Partial Public NotInheritable Class AuthService
 
-    ''' <summary>削除から1年以上経過した組織（システム組織を除く）の所属データを完全削除（super 限定）</summary>
+    ''' <summary>Purges the data of organizations deleted more than a year ago, system organizations aside (super admins only).</summary>
     Public Async Function PurgeExpiredOrganizationsAsync(ByVal superUserId As Long) As Task(Of Integer)
         ' The permission check runs before any connection opens, so a non-super caller never
         ' reaches a read or delete.
@@ -45,7 +45,7 @@ Partial Public NotInheritable Class AuthService
         Return expired.Count
     End Function
 
-    ''' <summary>直近N日分の組織・チームログ（org_team_logs）を操作者の紐づき付きで取得</summary>
+    ''' <summary>Organization and team logs (org_team_logs) of the last N days, with the acting user.</summary>
     Public Async Function ListOrgTeamLogsAsync(ByVal days As Integer) As Task(Of List(Of OperationLogInfo))
         Return Await ReadLogsAsync(
             "SELECT l.id, l.org_id, o.name AS org_name, l.team_id, t.name AS team_name, " &
@@ -58,7 +58,7 @@ Partial Public NotInheritable Class AuthService
             days)
     End Function
 
-    ''' <summary>直近N日分のタスク進捗ログ（task_progress）を操作者の紐づき付きで取得</summary>
+    ''' <summary>Task progress logs (task_progress) of the last N days, with the acting user.</summary>
     Public Async Function ListTaskOperationLogsAsync(ByVal days As Integer) As Task(Of List(Of OperationLogInfo))
         Return Await ReadLogsAsync(
             "SELECT p.id, tm.org_id, o.name AS org_name, t.team_id, t.title AS team_name, " &

@@ -6,10 +6,10 @@ Partial Public NotInheritable Class AuthService
 
 
     ''' <summary>
-    ''' Удаляет событие.
+    ''' Deletes an event.
     ''' </summary>
     ''' <remarks>
-    ''' Сценарий: пользователь удаляет событие.
+    ''' Used when the user deletes one of their events.
     ''' </remarks>
     Public Async Function DeleteRecurringEventAsync(userId As Long, id As Long) As Task
         Using db = Await OpenAsync()
@@ -23,7 +23,7 @@ Partial Public NotInheritable Class AuthService
         End Using
     End Function
     ''' <summary>
-    ''' Возвращает события, срок которых наступил и требуется уведомление.
+    ''' Returns the events that are due and need a notice.
     ''' </summary>
     Public Async Function GetDueRecurringEventsAsync(userId As Long) As Task(Of List(Of RecurringEventInfo))
         Dim events = Await ListRecurringEventsAsync(userId)
@@ -33,7 +33,7 @@ Partial Public NotInheritable Class AuthService
     End Function
 
     ''' <summary>
-    ''' Помечает событие как уведомлённое и обновляет следующую дату.
+    ''' Marks an event as notified and moves on its next date.
     ''' </summary>
     Public Async Function MarkRecurringNotifiedAsync(ev As RecurringEventInfo) As Task
         ' The next date is reckoned from the current time, not from the old NextAt.
