@@ -24,14 +24,14 @@ Partial Public NotInheritable Class AuthService
         End Using
     End Function
 
-    Public Async Function ListOrganizationsAsync(superUserId As Long) _
+    Public Async Function ListOrganizationsAsync(callerUserId As Long) _
                 As Task(Of List(Of OrganizationInfo))
-        Dim isSuper = Await IsSuperAdminAsync(superUserId)
+        Dim isSuper = Await IsSuperAdminAsync(callerUserId)
         ' OrElse stops at the first grant, so the permission queries run only when earlier checks
         ' fail.
         Dim canView = isSuper OrElse
-                      Await HasFunctionalPermissionAsync(superUserId, "org_lifecycle") OrElse
-                      Await HasFunctionalPermissionAsync(superUserId, "org_create")
+                      Await HasFunctionalPermissionAsync(callerUserId, "org_lifecycle") OrElse
+                      Await HasFunctionalPermissionAsync(callerUserId, "org_create")
         ' Rejects before any organization data is read.
         If Not canView Then Throw New AuthException(
             "只有系统管理组织的组织功能团队可以查看全部组织。")

@@ -2,10 +2,10 @@ Imports TxnFlow.Data
 
 Partial Public NotInheritable Class AuthService
 
-    Public Async Function CreateOrganizationAsync(superUserId As Long, name As String, adminUserId As Long) As Task(Of Long)
+    Public Async Function CreateOrganizationAsync(callerUserId As Long, name As String, adminUserId As Long) As Task(Of Long)
         ' Super administrators skip the permission lookup; anyone else needs the "org_create"
         ' functional permission.
-        If Not Await IsSuperAdminAsync(superUserId) AndAlso Not Await HasFunctionalPermissionAsync(superUserId, "org_create") Then
+        If Not Await IsSuperAdminAsync(callerUserId) AndAlso Not Await HasFunctionalPermissionAsync(callerUserId, "org_create") Then
             Throw New AuthException("只有超级管理员或组织创建团队可以创建组织。")
         End If
         name = If(name, "").Trim()
@@ -25,13 +25,13 @@ Partial Public NotInheritable Class AuthService
                 Using cmd = New MySqlCommand("INSERT INTO organizations (name, admin_user_id, created_by, max_teams, expires_at) VALUES (@name, @admin, @creator, 0, NULL)", conn, Nothing)
                     cmd.Parameters.AddWithValue("@name", name)
                     cmd.Parameters.AddWithValue("@admin", adminUserId)
-                    cmd.Parameters.AddWithValue("@creator", superUserId)
+                    cmd.Parameters.AddWithValue("@creator", callerUserId)
                     Await cmd.ExecuteNonQueryAsync()
                     ' Read the new id right after the insert, before other commands run on this
                     ' connection.
                     Dim orgId As Long = cmd.LastInsertedId
-                    Await WriteOrgLogAsync(conn, orgId, Nothing, superUserId, "org_create", $"创建组织：{name}", Nothing)
-                    Await EnsureOrgMemberAsync(conn, orgId, adminUserId, superUserId, "创建组织时自动加入")
+                    Await WriteOrgLogAsync(conn, orgId, Nothing, callerUserId, "org_create", $"创建组织：{name}", Nothing)
+                    Await EnsureOrgMemberAsync(conn, orgId, adminUserId, callerUserId, "创建组织时自动加入")
                     Return orgId
                 End Using
             Catch ex As MySqlException When ex.Number = 1062

@@ -4,7 +4,7 @@ Imports TxnFlow.Data
 
 Partial Public NotInheritable Class AuthService
 
-    Public Async Function SetOrganizationAdminAsync(callerUserId As Long, orgId As Long, newCreatorUserId As Long) As Task
+    Public Async Function TransferOrganizationCreatorAsync(callerUserId As Long, orgId As Long, newCreatorUserId As Long) As Task
         Dim session = Await GetSessionAsync(callerUserId)
         If session Is Nothing OrElse session.IsReadOnly Then Throw New AuthException("当前账号为只读状态。")
         Using conn = Await OpenAsync()

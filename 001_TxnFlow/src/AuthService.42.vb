@@ -8,19 +8,19 @@ Partial Public NotInheritable Class AuthService
     ''' A missing orgId passes this check and is only rejected when the UPDATE below affects no
     ''' rows.
     ''' </summary>
-    Public Async Function SetOrganizationTeamLimitAsync(superUserId As Long, orgId As Long, maxTeams As Integer) As Task
+    Public Async Function SetOrganizationTeamLimitAsync(callerUserId As Long, orgId As Long, maxTeams As Integer) As Task
         Using cn = Await OpenAsync()
             Using cmd As New MySqlCommand("SELECT COUNT(*) FROM organizations WHERE id = @id AND is_system = 1", cn, Nothing)
                 cmd.Parameters.AddWithValue("@id", orgId)
                 If Convert.ToInt32(Await cmd.ExecuteScalarAsync()) > 0 Then Throw New AuthException("系统管理组织不能调整团队上限。")
             End Using
         End Using
-        If Not Await IsSuperAdminAsync(superUserId) Then
+        If Not Await IsSuperAdminAsync(callerUserId) Then
             Using gate = Await OpenAsync()
                 ' Non-super-admins need membership in a live team whose function_type is
                 ' 'team_limit'.
                 Using cmd As New MySqlCommand("SELECT COUNT(*) FROM team_members m JOIN teams t ON t.id = m.team_id WHERE m.user_id = @user AND t.function_type = 'team_limit' AND t.deleted_at IS NULL", gate, Nothing)
-                    cmd.Parameters.AddWithValue("@user", superUserId)
+                    cmd.Parameters.AddWithValue("@user", callerUserId)
                     If Convert.ToInt32(Await cmd.ExecuteScalarAsync()) = 0 Then Throw New AuthException("只有团队数量管理团队可以调整上限。")
                 End Using
             End Using
@@ -32,7 +32,7 @@ Partial Public NotInheritable Class AuthService
                 If Await cmd.ExecuteNonQueryAsync() = 0 Then Throw New AuthException("组织不存在。")
             End Using
             ' The log is written only after the update has found the organization.
-            Await WriteOrgLogAsync(cn, orgId, Nothing, superUserId, "org_team_limit", $"设置团队数量上限：{maxTeams}", Nothing)
+            Await WriteOrgLogAsync(cn, orgId, Nothing, callerUserId, "org_team_limit", $"设置团队数量上限：{maxTeams}", Nothing)
         End Using
     End Function
 

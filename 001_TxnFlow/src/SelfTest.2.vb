@@ -40,8 +40,7 @@ Partial Public NotInheritable Class SelfTest
             Check("超级管理员新建组织无团队上限", orgs.Any(Function(o) o.Id = _orgId AndAlso o.TeamLimit Is Nothing), "无限制")
             Check("超级管理员新建组织无有效期", orgs.Any(Function(o) o.Id = _orgId AndAlso o.ExpiresAt Is Nothing), "永久")
             ' The limit is set well above the number of teams this run creates. Otherwise the
-            ' CreateTeamAsync calls below could hit it before the deliberate limit test at
-            ' 344.
+            ' CreateTeamAsync calls below could hit it before the deliberate limit test.
             Await auth.SetOrganizationTeamLimitAsync(_adminId, _orgId, 50)
             _teamId = Await auth.CreateTeamAsync(_adminId, "自检团队A-" & suffix)
             _team2Id = Await auth.CreateTeamAsync(_adminId, "自检团队B-" & suffix)
@@ -102,7 +101,7 @@ Partial Public NotInheritable Class SelfTest
 
             ' The due time one minute ago plus RemindBeforeMinutes 15 makes the reminder due
             ' at once, which the GetDueRemindersAsync checks need. RepeatRemindMinutes 3
-            ' drives the rescheduling check at 172.
+            ' drives the rescheduling check below.
             Dim teamTaskId As Long = Await aliceRepo.CreateTaskAsync(New TaskItem() With {
                 .Title = "自检-团队事务",
                 .Detail = "同团队可见，处理人跟踪",
@@ -183,7 +182,7 @@ Partial Public NotInheritable Class SelfTest
             Check("创建组织消耗数量并成为创建者", applicantAfter.OrgCreateQuota = 0 AndAlso applicantAfter.IsAdmin, "数量 0，已成为组织创建者")
 
             ' Bob's step makes him the current handler. From then on only he gets the team
-            ' reminder, not Alice as creator (166/168).
+            ' reminder, not Alice as creator.
             Dim stepResult As TaskItem = Await bobRepo.AddStepAsync(teamTaskId, "已联系客户，等待回复", "doing")
             Check("处理步骤记录处理人", stepResult.HandlerName = "测试-乙", $"{stepResult.HandlerName} / {stepResult.StatusText}")
             Check("处理步骤更新最后处理时间", stepResult.LastProcessedAt.HasValue, If(stepResult.LastProcessedAt?.ToString("yyyy-MM-dd HH:mm:ss"), "NULL"))
@@ -338,8 +337,8 @@ Partial Public NotInheritable Class SelfTest
             Check("普通用户不能彻底删除", purgeRejected, "已拒绝")
 
             Dim adminRepo As New TaskRepository(_config, adminSession)
-            ' The admin restores the task straight away, because teamTaskId is used again at
-            ' 403.
+            ' The admin restores the task straight away, because teamTaskId is used again
+            ' below.
             Await adminRepo.DeleteTaskAsync(teamTaskId)
             Check("管理员可删除他人事务", (Await adminRepo.GetTaskAsync(teamTaskId)) Is Nothing, "已软删除")
             Await adminRepo.RestoreTaskAsync(teamTaskId)
@@ -438,7 +437,7 @@ Partial Public NotInheritable Class SelfTest
             End Try
             Check("组织过期后不能新建团队", expiredOrgBlocked, "已阻止")
 
-            ' Nothing means no expiry, matching the permanent organization checked at 32.
+            ' Nothing means no expiry, matching the permanent organization checked at the start.
             Await auth.SetOrganizationExpiryAsync(_adminId, orgId, Nothing)
             Await auth.DissolveOrganizationAsync(_adminId, orgId)
             Dim dissolvedOrgs = Await auth.ListOrganizationsAsync(_adminId)
@@ -485,7 +484,7 @@ Partial Public NotInheritable Class SelfTest
             End Try
             Check("一年未登录账号自动清理", purgedCount >= 1 AndAlso regLoginRejected, "已清理")
 
-            ' Making Bob an organization admin is what lets him create the account at 423.
+            ' Making Bob an organization admin is what lets him create the account below.
             Await auth.AddOrgAdminAsync(_adminId, _orgId, bobId)
             Dim orgAdmins = Await auth.ListOrgAdminsAsync(_orgId)
             Check("组织可增加管理员", orgAdmins.Any(Function(u) u.Id = bobId), "已增加")

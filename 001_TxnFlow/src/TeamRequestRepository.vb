@@ -12,7 +12,7 @@ Public NotInheritable Class TeamRequestInfo
     Public Property TeamName As String = ""
     Public Property UserId As Long                ' 请求者（user）= 被邀请者（admin_invite）
     Public Property UserName As String = ""
-    Public Property Direction As String = ""      ' user_apply|admin_invite
+    Public Property Direction As String = ""      ' user_request|admin_invite
     Public Property Status As String = "pending"
     Public Property CreatedAt As Date
     Public Property Note As String = ""
@@ -48,10 +48,10 @@ End Class
 ''' <summary>团队申请表（user ↔ admin 双向共用一张表，以 direction 区分方向）。</summary>
 Public Module TeamRequestRepository
 
-#Region "旧版兼容方法（redirect to JSON storage）"
+#Region "旧版兼容方法"
 
-    ''' <summary>旧版——已弃用，请通过 TeamMemberRepository.RequestJoinTeam 申请。</summary>
-    <Obsolete("Use TeamMemberRepository.RequestJoinTeam")>
+    ''' <summary>旧版——已弃用，请通过 AuthService.RequestJoinTeamAsync 申请。</summary>
+    <Obsolete("Use AuthService.RequestJoinTeamAsync")>
     Public Sub CreateTeamRequest(teamId As Long, userId As Long)
     End Sub
 
@@ -75,8 +75,8 @@ Public Module TeamRequestRepository
         Return GetAdminVisibleMemberRequestHistory(CheckAuth.AdminID)
     End Function
 
-    ''' <summary>旧版——已弃用，请通过 TeamMemberRepository.ApproveMemberRequest / RejectMemberRequest 审批。</summary>
-    <Obsolete("Use TeamMemberRepository.ApproveMemberRequest / RejectMemberRequest")>
+    ''' <summary>旧版——已弃用，请通过 AuthService.ApproveJoinRequestAsync / RejectJoinRequestAsync 审批。</summary>
+    <Obsolete("Use AuthService.ApproveJoinRequestAsync / RejectJoinRequestAsync")>
     Public Sub SetTeamRequestStatus(requestId As Long, status As String)
     End Sub
 

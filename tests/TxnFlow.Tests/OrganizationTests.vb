@@ -72,8 +72,8 @@ Public Class OrganizationTests
         Dim org = Await TestData.NewOrganizationAsync()
         Dim creator = Await AccountAsync(super.UserId)
         Dim appointed = Await AccountAsync(super.UserId)
-        Await Assert.ThrowsAsync(Of AuthException)(Function() TestData.Auth.SetOrganizationAdminAsync(org.Admin.UserId, org.OrgId, creator))
-        Await TestData.Auth.SetOrganizationAdminAsync(super.UserId, org.OrgId, creator)
+        Await Assert.ThrowsAsync(Of AuthException)(Function() TestData.Auth.TransferOrganizationCreatorAsync(org.Admin.UserId, org.OrgId, creator))
+        Await TestData.Auth.TransferOrganizationCreatorAsync(super.UserId, org.OrgId, creator)
         Assert.Equal(creator, (Await OrgAsync(super, org.OrgId)).CreatedBy)
 
         Await Assert.ThrowsAsync(Of AuthException)(Function() TestData.Auth.SetOrganizationAdministratorAsync(org.Admin.UserId, org.OrgId, appointed))
