@@ -1,6 +1,5 @@
 Imports System.Text.Json
 Imports TxnFlow.Data
-Imports TxnFlow.Models
 Imports System.Net.Http
 Imports System.Net.Http.Headers
 Imports System.Security.Cryptography

@@ -1,6 +1,5 @@
 Imports System.Text.Json
 Imports TxnFlow.Data
-Imports TxnFlow.Models
 
 Partial Public NotInheritable Class AuthService
 
