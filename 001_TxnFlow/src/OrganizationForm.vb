@@ -315,8 +315,7 @@ Public Class OrganizationForm
                 ElseIf Not Long.TryParse(picker.TypedText.Trim(), newCreator) Then
                     newCreator = Await _auth.ResolveUsernameAsync(picker.TypedText.Trim())
                 End If
-                ' The creator transfer goes through TransferOrganizationCreatorAsync. Appointing the
-                ' organization administrator uses SetOrganizationAdministratorAsync instead.
+                ' Appointing the organization administrator uses SetOrganizationAdministratorAsync instead.
                 Await _auth.TransferOrganizationCreatorAsync(_session.UserId, org.Id, newCreator)
                 MessageBox.Show(Me, "创建者已移交；管理员由新创建者任命或撤换，团队管理员不变。", "TxnFlow", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Await RefreshOrgsAsync()
